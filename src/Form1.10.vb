@@ -21,9 +21,6 @@ Partial Public Class Form1
 
     ' Holds the current collection of devices
 
-    Private Declare Auto Function FindClose Lib "kernel32" (ByVal hFindFile As IntPtr) As Boolean
-    Private Declare Auto Function FindFirstFile Lib "kernel32" (ByVal lpFileName As String, ByRef lpFindFileData As WIN32_FIND_DATA) As IntPtr
-    Private Declare Auto Function FindNextFile Lib "kernel32" (ByVal hFindFile As IntPtr, ByRef lpFindFileData As WIN32_FIND_DATA) As UInteger
 
 #End Region
 

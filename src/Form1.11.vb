@@ -223,7 +223,7 @@ Partial Public Class Form1
             iRep = Decode(myBytes)
             s = System.Text.Encoding.ASCII.GetString(myBytes)
         Catch ex As Exception
-            logText = "Error in " & ex.TargetSite.Name & vbNewLine & ex.Message & vbNewLine & ex.StackTrace
+            logText = "Error in " & ex.TargetSite?.Name & vbNewLine & ex.Message & vbNewLine & ex.StackTrace
             SaveToLogFile(logFileName, logText)
         End Try
 

@@ -16,48 +16,6 @@ Partial Public Class Form1
 #Region "Structures"
 
     ''' <summary>
-    ''' Structure that defines the format of the file information.
-    ''' </summary>
-    <StructLayout(LayoutKind.Sequential, CharSet:=CharSet.Auto)> Private Structure WIN32_FIND_DATA
-
-        ''' <summary>
-        ''' Field order, types and fixed lengths must match the native find-data layout exactly.
-        ''' Reordering or resizing any field shifts every field after it when the record is
-        ''' marshalled.
-        ''' </summary>
-        Public dwFileAttributes As Integer
-        Public ftCreationTime As FILETIME
-        Public ftLastAccessTime As FILETIME
-        Public ftLastWriteTime As FILETIME
-        ''' <summary>
-        ''' The file size is split into two 32-bit halves: size = nFileSizeHigh * 2^32 +
-        ''' nFileSizeLow. For example, high 1 and low 16 gives 4294967312 bytes. Both fields are
-        ''' signed Integers, so the low half must be read as unsigned before combining.
-        ''' </summary>
-        Public nFileSizeHigh As Integer
-        Public nFileSizeLow As Integer
-        Public dwReserved0 As Integer
-        Public dwReserved1 As Integer
-
-        ''' <summary>
-        ''' The buffer is fixed at 260 characters. CharSet.Auto sets the character width, so the
-        ''' byte size follows the platform's character size.
-        ''' </summary>
-        <VBFixedString(260), _
-            MarshalAsAttribute(UnmanagedType.ByValTStr, SizeConst:=260)> _
-        Public cFileName As String
-
-        ''' <summary>
-        ''' This 14-character short name field must stay last, right after cFileName, to keep the
-        ''' native size.
-        ''' </summary>
-        <VBFixedString(14), _
-            MarshalAsAttribute(UnmanagedType.ByValTStr, SizeConst:=14)> _
-        Public cAlternate As String
-
-    End Structure
-
-    ''' <summary>
     ''' Structure that defines the file time.
     ''' </summary>
     <StructLayout(LayoutKind.Sequential)> _
@@ -78,10 +36,6 @@ Partial Public Class Form1
 #Region "Importing Objects from the Win32 API"
 
 
-    ''' <summary>
-    ''' Delegate for EnumWindows callback
-    ''' </summary>
-    Private Delegate Function EnumWindowsProc(ByVal hWnd As IntPtr, ByVal lParam As Integer) As Boolean
 #End Region
 #End Region
 

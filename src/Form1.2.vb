@@ -179,9 +179,14 @@ Partial Public Class Form1
             myUpdateListViewItem.SubItems.Add("")
 
             ' Bar 0 is the horizontal scroll bar.
-            ShowScrollBar(ListView1.Handle, 0, False)
+            Try
+                ShowScrollBar(ListView1.Handle, 0, False)
 
-            RegisterDeviceNotifications(Me.Handle)
+                RegisterDeviceNotifications(Me.Handle)
+            Catch ex As Exception
+                logText = "Error in " & ex.TargetSite?.Name & vbCrLf & ex.Message & vbCrLf & ex.StackTrace
+                SaveToLogFile(logFileName, logText)
+            End Try
 
             my8BModuleList = GetModuleList()
             myDeviceIDList = GetDeviceIDList()
@@ -533,32 +538,6 @@ Partial Public Class Form1
 
 #End Region
 
-    <DllImport("USER32.DLL", EntryPoint:="GetShellWindow")>
-    Private Shared Function GetShellWindow() As IntPtr
-    End Function
-
-    <DllImport("USER32.DLL", EntryPoint:="GetWindowText")>
-    Private Shared Function GetWindowText(ByVal hWnd As IntPtr, ByVal lpString As StringBuilder, ByVal nMaxCount As Integer) As Integer
-    End Function
-
-    <DllImport("USER32.DLL", EntryPoint:="GetWindowTextLength")>
-    Private Shared Function GetWindowTextLength(ByVal hWnd As IntPtr) As Integer
-    End Function
-
-    Private Declare Ansi Function ShowScrollBar Lib "user32" (ByVal hwnd As IntPtr, _
-     ByVal wBar As Integer, ByVal bShow As Boolean) As Integer
-
-    <DllImport("user32.dll", EntryPoint:="GetWindowThreadProcessId", SetLastError:=True)>
-    Private Shared Function GetWindowThreadProcessId(ByVal hWnd As IntPtr, <Out()> ByRef lpdwProcessId As UInteger) As UInteger
-    End Function
-
-    <DllImport("USER32.DLL", EntryPoint:="IsWindowVisible")>
-    Private Shared Function IsWindowVisible(ByVal hWnd As IntPtr) As Boolean
-    End Function
-
-    <DllImport("USER32.DLL", EntryPoint:="EnumWindows")>
-    Private Shared Function EnumWindows(ByVal enumFunc As EnumWindowsProc, ByVal lParam As Integer) As Boolean
-    End Function
 
 #End Region
 
@@ -573,10 +552,10 @@ Partial Public Class Form1
     Dim m_usbFinder1 As New UsbDeviceFinder(&H683, &H2008, mySerialNumber)
 
     ''' <summary>
-    ''' This handle is taken once, when the form is created, and is used to leave the desktop shell
+    ''' This handle is taken when the windows are enumerated, and is used to leave the desktop shell
     ''' window out of the enumeration.
     ''' </summary>
-    Dim hShellWindow As IntPtr = GetShellWindow()
+    Dim hShellWindow As IntPtr
 
     Dim dictWindows As New Dictionary(Of IntPtr, String)
 
@@ -586,6 +565,7 @@ Partial Public Class Form1
     ''' </summary>
     Public Function GetOpenWindowsFromPID(ByVal processID As Integer) As IDictionary(Of IntPtr, String)
         dictWindows.Clear()
+        hShellWindow = GetShellWindow()
         currentProcessID = processID
         EnumWindows(New EnumWindowsProc(AddressOf enumWindowsInternal), 0)
         Return dictWindows

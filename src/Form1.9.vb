@@ -40,7 +40,7 @@ Partial Public Class Form1
             ' counts keys rather than devices. A failing Add is swallowed so one bad entry does
             ' not stop the loop.
             For Each dev In FoundDevices
-                For Each str In dev.SerialNumber
+                For Each str As String In dev.SerialNumber
                     Try
                         myDevices.Add(str, dev)
                     Catch ex As Exception

@@ -1515,6 +1515,20 @@ Module Header
 
     End Function
 
+    ''' <summary>
+    ''' FileStorageMode values of the header (0 = CSV, 1 = binary WelroVan format, as
+    ''' Constants.FileStorageFormat). StorageMode and StorageModes name the 0 that the devices compare.
+    ''' </summary>
+    Public Enum FileStorageModeEnum
+        CSV = 0
+        Binary = 1
+    End Enum
+    Public Enum StorageMode
+        FILE_STORAGE = 0
+    End Enum
+    Public Enum StorageModes
+        HighThroughput = 0
+    End Enum
     Public Class Constants
         Public Enum FileStorageFormat
             csvFormat

@@ -936,7 +936,7 @@ Module Module1
             tmp2 = Math.Round(input, roundingDigits)
             roundedValue = tmp2
         Catch ex As Exception
-            logText = "Error in " & ex.TargetSite.Name & ControlChars.CrLf & ex.Message & ControlChars.CrLf & ex.StackTrace
+            logText = "Error in " & ex.TargetSite?.Name & ControlChars.CrLf & ex.Message & ControlChars.CrLf & ex.StackTrace
             SaveToLogFile(logFileName, logText)
             Return 0
         End Try

@@ -49,8 +49,8 @@ Public Class frmConfigureTrigger
         Dim sensorMaxLevel As Double
         Dim sensorMinLevel As Double
         Try
-            preTriggerLength = currentDevice.PreTriggerLength
-            postTriggerLength = currentDevice.PostTriggerLength
+            preTriggerLength = CType(currentDevice, Pribero.Trigger.ITrigger).PreTriggerLength
+            postTriggerLength = CType(currentDevice, Pribero.Trigger.ITrigger).PostTriggerLength
             samplingInterval = currentDevice.SampleInterval
             ' Populate the channels drop down with enabled analog channels
             cmbTriggerChannel.Items.Clear()
@@ -64,7 +64,7 @@ Public Class frmConfigureTrigger
                         ' right channel only when a channel's position in Channels equals its
                         ' Number.
                         cmbTriggerChannel.Items.Add(myChn.Number + 1)
-                        If myChn.Number = currentDevice.ChannelNumber Then
+                        If myChn.Number = CType(currentDevice, Pribero.Trigger.ITrigger).ChannelNumber Then
                             trigChn = myChn.Number
                             currentChannel = myChn
                             ' Setting SelectedIndex raises cmbTriggerChannel_SelectedIndexChanged,
@@ -81,14 +81,14 @@ Public Class frmConfigureTrigger
             If trigFound = False Then
                 currentChannel = currentDevice.Channels(0)
                 cmbTriggerChannel.SelectedIndex = 0
-                currentDevice.ChannelNumber = currentChannel.Number
-                currentDevice.ChannelIndex = 0
-                currentDevice.Enabled = 1
-                currentDevice.PreTriggerLength = 0
-                currentDevice.PostTriggerLength = 0
-                currentDevice.HysteresisValue = 0.0
-                currentDevice.Level = 0.0
-                currentDevice.Slope = 0
+                CType(currentDevice, Pribero.Trigger.ITrigger).ChannelNumber = currentChannel.Number
+                CType(currentDevice, Pribero.Trigger.ITrigger).ChannelIndex = 0
+                CType(currentDevice, Pribero.Trigger.ITrigger).Enabled = 1
+                CType(currentDevice, Pribero.Trigger.ITrigger).PreTriggerLength = 0
+                CType(currentDevice, Pribero.Trigger.ITrigger).PostTriggerLength = 0
+                CType(currentDevice, Pribero.Trigger.ITrigger).HysteresisValue = 0.0
+                CType(currentDevice, Pribero.Trigger.ITrigger).Level = 0.0
+                CType(currentDevice, Pribero.Trigger.ITrigger).Slope = 0
             End If
 
             scansToRecord = preTriggerLength + postTriggerLength
@@ -101,8 +101,8 @@ Public Class frmConfigureTrigger
                 Dim msg As String = ex.Message
             End Try
             ' Get slope and offset of trigger channel
-            Dim m As Double = currentChannel.m
-            Dim b As Double = currentChannel.b
+            Dim m As Double = CType(currentChannel, ISensor).m
+            Dim b As Double = CType(currentChannel, ISensor).b
 
             Dim maxLevel As Double = (32768 * m) + b
             Dim minLevel As Double = (-32768 * m) + b
@@ -113,27 +113,27 @@ Public Class frmConfigureTrigger
             ' A list position matches the position in PossibleHysteresisValues, which
             ' HysteresisValue stores as an index. Math.Abs keeps the shown value positive when m
             ' is negative.
-            For Each val In currentDevice.PossibleHysteresisValues
+            For Each val In CType(currentDevice, Pribero.Trigger.ITrigger).PossibleHysteresisValues
                 Dim holder As Double = val
                 Dim displayval As Double = Math.Abs(holder * m)
                 cmbHysteresis.Items.Add(displayval.ToString("F3"))
             Next
             ' HysteresisValue is used as a list index and must be below the number of possible
             ' values.
-            cmbHysteresis.SelectedIndex = currentDevice.HysteresisValue
-            lblUnits.Text = currentChannel.SensorUnits
+            cmbHysteresis.SelectedIndex = CType(currentDevice, Pribero.Trigger.ITrigger).HysteresisValue
+            lblUnits.Text = CType(currentChannel, ISensor).SensorUnits
 
             ' Initialize trigger fields
-            lblHysteresisUnits.Text = currentChannel.SensorUnits
+            lblHysteresisUnits.Text = CType(currentChannel, ISensor).SensorUnits
             ' The device keeps the level as a raw count. The shown value is raw × m + b in sensor
             ' units.
-            txtTriggerLevel.Text = RoundValue((currentDevice.Level * m) + b, 16)
-            If currentDevice.Slope = 1 Then
+            txtTriggerLevel.Text = RoundValue((CType(currentDevice, Pribero.Trigger.ITrigger).Level * m) + b, 16)
+            If CType(currentDevice, Pribero.Trigger.ITrigger).Slope = 1 Then
                 rbSlopePos.Checked = True
             Else
                 rbSlopeNeg.Checked = True
             End If
-            If currentDevice.ReArm = True Then
+            If CType(currentDevice, Pribero.Trigger.ITrigger).ReArm = True Then
                 chkRe_arm.Checked = True
             Else
                 chkRe_arm.Checked = False
@@ -176,8 +176,8 @@ Public Class frmConfigureTrigger
             Next
 
             ' update the device's trigger parameters
-            m = currentDevice.Channels(Val(cmbTriggerChannel.Text) - 1).m
-            b = currentDevice.Channels(Val(cmbTriggerChannel.Text) - 1).b
+            m = CType(currentDevice.Channels(Val(cmbTriggerChannel.Text) - 1), ISensor).m
+            b = CType(currentDevice.Channels(Val(cmbTriggerChannel.Text) - 1), ISensor).b
             ' Bytes for a length = scans × enabled channels × 2. For 1,000,000 scans on 4 channels
             ' this is 8,000,000, well under the UInt32 limit.
             updatePeriod = Val(txtPreTriggerLength.Text) * channelCount * 2
@@ -241,40 +241,40 @@ Public Class frmConfigureTrigger
             End If
 
             ' reconfigure trigger in currentDevice and myHeader
-            currentDevice.ReArm = chkRe_arm.Checked
+            CType(currentDevice, Pribero.Trigger.ITrigger).ReArm = chkRe_arm.Checked
             myHeader.RearmAfterTrigger = chkRe_arm.Checked
-            currentDevice.PreTriggerLength = preTriggerLengthTemp
+            CType(currentDevice, Pribero.Trigger.ITrigger).PreTriggerLength = preTriggerLengthTemp
             myHeader.PretriggerCount = preTriggerLengthTemp
-            currentDevice.PostTriggerLength = postTriggerLengthTemp
+            CType(currentDevice, Pribero.Trigger.ITrigger).PostTriggerLength = postTriggerLengthTemp
             myHeader.PostTriggerCount = postTriggerLengthTemp
-            currentDevice.ChannelIndex = cmbTriggerChannel.SelectedIndex
+            CType(currentDevice, Pribero.Trigger.ITrigger).ChannelIndex = cmbTriggerChannel.SelectedIndex
             ' Looks up the header channel at the same combo index, so myHeader.ChannelInfo must
             ' list channels in the same order as the combo.
             myHeader.TriggerChannel = myHeader.ChannelInfo.Item(cmbTriggerChannel.SelectedIndex).ChannelNumber
-            currentDevice.ChannelNumber = cmbTriggerChannel.SelectedItem - 1
-            idx = currentDevice.ChannelNumber
+            CType(currentDevice, Pribero.Trigger.ITrigger).ChannelNumber = cmbTriggerChannel.SelectedItem - 1
+            idx = CType(currentDevice, Pribero.Trigger.ITrigger).ChannelNumber
 
-            currentDevice.Enabled = 1
+            CType(currentDevice, Pribero.Trigger.ITrigger).Enabled = 1
             ' Raw count = (level - b) / m, rounded by CInt, then the low two bits are cleared,
             ' giving the multiple of four at or below it. With m = 0.001 and b = 0, a level of
             ' 1.0013 gives 1001, stored as 1000, and -1.0013 gives -1001, stored as -1004.
-            currentDevice.Level = CInt((Val(txtTriggerLevel.Text) - currentDevice.Channels(Val(cmbTriggerChannel.Text) - 1).b) / currentDevice.Channels(Val(cmbTriggerChannel.Text) - 1).m) And (&HFFFFFFFC)
-            myHeader.TriggerLevel = CInt((Val(txtTriggerLevel.Text) - currentDevice.Channels(Val(cmbTriggerChannel.Text) - 1).b) / currentDevice.Channels(Val(cmbTriggerChannel.Text) - 1).m) And (&HFFFFFFFC)
+            CType(currentDevice, Pribero.Trigger.ITrigger).Level = CInt((Val(txtTriggerLevel.Text) - CType(currentDevice.Channels(Val(cmbTriggerChannel.Text) - 1), ISensor).b) / CType(currentDevice.Channels(Val(cmbTriggerChannel.Text) - 1), ISensor).m) And (&HFFFFFFFC)
+            myHeader.TriggerLevel = CInt((Val(txtTriggerLevel.Text) - CType(currentDevice.Channels(Val(cmbTriggerChannel.Text) - 1), ISensor).b) / CType(currentDevice.Channels(Val(cmbTriggerChannel.Text) - 1), ISensor).m) And (&HFFFFFFFC)
             updatePeriod = 1
-            currentDevice.HysteresisValue = cmbHysteresis.SelectedIndex
+            CType(currentDevice, Pribero.Trigger.ITrigger).HysteresisValue = cmbHysteresis.SelectedIndex
             myHeader.HysteresisIndex = cmbHysteresis.SelectedIndex
             If rbSlopePos.Checked Then
-                currentDevice.Slope = 1
+                CType(currentDevice, Pribero.Trigger.ITrigger).Slope = 1
             Else
-                currentDevice.Slope = 0
+                CType(currentDevice, Pribero.Trigger.ITrigger).Slope = 0
             End If
-            myHeader.TriggerSlope = currentDevice.Slope
+            myHeader.TriggerSlope = CType(currentDevice, Pribero.Trigger.ITrigger).Slope
             If chkRe_arm.Checked Then
-                currentDevice.ReArm = True
+                CType(currentDevice, Pribero.Trigger.ITrigger).ReArm = True
             Else
-                currentDevice.ReArm = False
+                CType(currentDevice, Pribero.Trigger.ITrigger).ReArm = False
             End If
-            myHeader.RearmAfterTrigger = currentDevice.ReArm
+            myHeader.RearmAfterTrigger = CType(currentDevice, Pribero.Trigger.ITrigger).ReArm
 
         Catch ex As System.Exception
             logText = "Error in " & ex.TargetSite.Name & ControlChars.NewLine & ex.Message & ControlChars.NewLine & ex.StackTrace
@@ -430,27 +430,27 @@ Public Class frmConfigureTrigger
     End Sub
 
     Private Sub cmbTriggerChannel_SelectedIndexChanged(sender As Object, e As EventArgs) Handles cmbTriggerChannel.SelectedIndexChanged
-        Dim m As Double = currentDevice.Channels(Val(cmbTriggerChannel.Text) - 1).m
-        Dim b As Double = currentDevice.Channels(Val(cmbTriggerChannel.Text) - 1).b
+        Dim m As Double = CType(currentDevice.Channels(Val(cmbTriggerChannel.Text) - 1), ISensor).m
+        Dim b As Double = CType(currentDevice.Channels(Val(cmbTriggerChannel.Text) - 1), ISensor).b
         ' Fill Hysteresis dropdown box with values
         cmbHysteresis.Items.Clear()
-        For Each val As Double In currentDevice.PossibleHysteresisValues
+        For Each val As Double In CType(currentDevice, Pribero.Trigger.ITrigger).PossibleHysteresisValues
             Dim holder As Double = val
             Dim displayval As Double = Math.Abs(holder * m)
             cmbHysteresis.Items.Add(displayval.ToString("F3"))
         Next
-        cmbHysteresis.SelectedIndex = currentDevice.HysteresisValue
+        cmbHysteresis.SelectedIndex = CType(currentDevice, Pribero.Trigger.ITrigger).HysteresisValue
 
         ' Set units labels
         lblUnits.Text = myTrigger.Units
         lblHysteresisUnits.Text = myTrigger.Units
 
         ' Set current trigger level
-        txtTriggerLevel.Text = RoundValue((currentDevice.Level * m) + b, 16)
+        txtTriggerLevel.Text = RoundValue((CType(currentDevice, Pribero.Trigger.ITrigger).Level * m) + b, 16)
         ' Set after the myTrigger units above, so the labels end up showing the channel's
         ' SensorUnits.
-        lblUnits.Text = currentDevice.Channels(Val(cmbTriggerChannel.Text) - 1).SensorUnits
-        lblHysteresisUnits.Text = currentDevice.Channels(Val(cmbTriggerChannel.Text) - 1).SensorUnits
+        lblUnits.Text = CType(currentDevice.Channels(Val(cmbTriggerChannel.Text) - 1), ISensor).SensorUnits
+        lblHysteresisUnits.Text = CType(currentDevice.Channels(Val(cmbTriggerChannel.Text) - 1), ISensor).SensorUnits
     End Sub
 
 End Class

@@ -31,7 +31,7 @@ Public Class frmDigitalDirection
                     Else
                         iDigitalChannel = tempChannel.Number
                         ' Ports.Maximum is the highest line index, so Maximum 7 gives 8 lines.
-                        iDigitalBitCount = CType(tempChannel, IDigital).Ports.Maximum() + 1
+                        iDigitalBitCount = CType(tempChannel, IDigital).Ports.Maximum + 1
                         Exit For
                     End If
                 End If
@@ -51,7 +51,7 @@ Public Class frmDigitalDirection
                 If ctrl.GetType() Is GetType(ComboBox) Then
                     ' This cast relies on tempChannel still holding the channel where the first
                     ' loop stopped, because the loop variable is this field.
-                    If CInt(ctrl.Tag) <= CType(tempChannel, IDigital).Ports.Maximum() Then
+                    If CInt(ctrl.Tag) <= CType(tempChannel, IDigital).Ports.Maximum Then
                         ctrl.Enabled = True
                         ' The items are re-added so that index 0 is Input and index 1 is Switch,
                         ' matching the bit test below.
@@ -89,7 +89,7 @@ Public Class frmDigitalDirection
 
             If ctrl.GetType() Is GetType(ComboBox) Then
                 ' Lines above the port maximum are skipped, so their bits are sent as 0.
-                If CInt(ctrl.Tag) <= CType(tempChannel, IDigital).Ports.Maximum() Then
+                If CInt(ctrl.Tag) <= CType(tempChannel, IDigital).Ports.Maximum Then
                     If CType(ctrl, ComboBox).SelectedIndex = 1 Then
                         ' Every Switch line sets its bit, so Switch on D0 and D2 gives 1 Or 4 = 5
                         ' and sends "endo 5".

@@ -25,7 +25,10 @@ Public Class frmFileManagement
             ListView1.Columns(2).Width = (ListView1.ClientSize.Width - 1) * 0.2
             Dim iRv As Integer
             ' wBar 0 is the horizontal bar, so it is hidden; the return value is not checked.
-            iRv = ShowScrollBar(Me.ListView1.Handle, 0, False)
+            Try
+                iRv = ShowScrollBar(Me.ListView1.Handle, 0, False)
+            Catch ex As Exception
+            End Try
         End If
         UpdateList()
     End Sub

@@ -394,7 +394,7 @@ Partial Public Class frmStandaloneSetup
     ''' and characters 8-11 match characters 4-7 of serialNumber. Any exception inside the Try is
     ''' logged and leaves the result False.
     ''' </summary>
-    Private Function GetStandAloneUnlockedFlag(ByVal key As String, ByVal serialNumber As String) As Boolean
+    Friend Shared Function GetStandAloneUnlockedFlag(ByVal key As String, ByVal serialNumber As String) As Boolean
 
         Dim unlockedFlag As Boolean = False
 
@@ -434,7 +434,7 @@ Partial Public Class frmStandaloneSetup
             End If
 
         Catch ex As Exception
-            logText = "Error in " & ex.TargetSite.Name & vbCrLf & ex.Message & vbCrLf & ex.StackTrace
+            logText = "Error in " & ex.TargetSite?.Name & vbCrLf & ex.Message & vbCrLf & ex.StackTrace
             Call SaveToLogFile(logFileName, logText)
         End Try
 

@@ -178,7 +178,7 @@ Partial Public Class frmStandaloneSetup
                     ' This cast assumes every IStorage device also implements ITrigger. If it does
                     ' not, the cast throws after the controls above have already changed, and the
                     ' exception is only logged.
-                    CType(currentDevice, ITrigger).Enabled = True
+                    CType(currentDevice, ITrigger).Enabled = 1
                 End If
             End If
         Catch ex As Exception

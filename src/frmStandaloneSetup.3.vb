@@ -120,6 +120,7 @@ Partial Public Class frmStandaloneSetup
                 ' Trigger settings and the rearm state are read only when the header is in
                 ' circular mode. Otherwise ReArm is simply turned off.
                 If myHeader.CircularRecordState = 0 Then
+                    If TypeOf currentDevice Is WindowsApplication1.Pribero.Trigger.ITrigger Then myTrigger = CType(currentDevice, WindowsApplication1.Pribero.Trigger.ITrigger)
                     myTrigger.ReArm = False
                 Else
                     myTrigger = GetTrigger(myByteArray, 0)

@@ -26,7 +26,7 @@ Partial Public Class frmStandaloneSetup
         Dim digitalChannels As Integer = 0
         Dim sampleRateChange As Boolean
         Dim sampleInterval As Double
-        Dim sampleRange As SampleIntervalRange
+        Dim sampleRange As Pribero.Range(Of Double)
         Dim sampleAsString As String
         Dim triggerChanFound As Boolean = False
         Dim channelIndex As Integer = 0
@@ -43,7 +43,7 @@ Partial Public Class frmStandaloneSetup
                 If myChannel.Enabled = True Then
                     Dim myTempChannelInfo As New ChannelInfo
                     chanEnabeld = chanEnabeld + 1
-                    If TypeOf myChannel Is Pribero.DI.IDigital Then
+                    If TypeOf myChannel Is Pribero.Channels.IDigital Then
                         digitalChannels = digitalChannels + 1
                     End If
 
@@ -179,7 +179,7 @@ Partial Public Class frmStandaloneSetup
 
                 For Each myChannel As Pribero.Channels.IChannel In currentDevice.Channels
                     If myChannel.Enabled Then
-                        If TypeOf myChannel Is Pribero.DI.IDigital Then
+                        If TypeOf myChannel Is Pribero.Channels.IDigital Then
                         Else
                             analogChannelsSelected = analogChannelsSelected + 1
                         End If

@@ -136,7 +136,7 @@ Partial Public Class frmStandaloneSetup
                     productName = "4x08E"
                 Case Else
                     tempString = modelString
-                    productName = tempString.Substring(InStr(0, "-", 1) + 1)
+                    productName = tempString.Substring(InStr(1, tempString, "-"))
             End Select
 
             ' The default folder is <parent>\<productName>\<first serial number>, so a DI-4108
@@ -308,7 +308,7 @@ Partial Public Class frmStandaloneSetup
                     productName = "4x08E"
                 Case Else
                     tempString = modelString
-                    productName = tempString.Substring(InStr(0, "-", 1) + 1)
+                    productName = tempString.Substring(InStr(1, tempString, "-"))
             End Select
 
 

@@ -199,7 +199,7 @@ Public Class frmTimedStorage
                 ' strings carry only a time of day, so both parse onto the same date and only the
                 ' times are compared. Abs lets the window cross midnight: start 23:30:00 and end
                 ' 00:15:00 give -83700, which becomes 83700 and passes.
-                timeRange = Math.Abs(DateDiff(DIFF_IN_SECONDS, Date.Parse(dtpEndTime.Value.ToLongTimeString), Date.Parse(dtpStartTime.Value.ToLongTimeString)))
+                timeRange = Math.Abs(DateDiff(DateInterval.Second, Date.Parse(dtpEndTime.Value.ToLongTimeString), Date.Parse(dtpStartTime.Value.ToLongTimeString)))
                 If timeRange < 60 Then
                     MsgBox("End time must be at least 1 minute before or after Start time.")
                     Exit Sub

@@ -9,6 +9,7 @@ Public Enum IODirection
     [Input]
     Output
     Both
+    READ = 0
 End Enum
 
 Public Enum OversamplingMethod

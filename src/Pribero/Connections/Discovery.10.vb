@@ -52,9 +52,15 @@ Partial Public NotInheritable Class Discovery
         Friend cAlternateFileName As String
 
     End Structure
-    Public Enum DeviceStatus
+    ''' <summary>
+    ''' Status values given to discovered DI-188 (Arduino) devices: IsNew shows as Available, and
+    ''' NotConnected (port held elsewhere) as Busy.
+    ''' </summary>
+    Public Enum DeviceStates
         Ready
         Busy
+        IsNew = Ready
+        NotConnected = Busy
     End Enum
 #End Region
 

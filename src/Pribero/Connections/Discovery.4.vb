@@ -253,7 +253,7 @@ Partial Public NotInheritable Class Discovery
     ''' 50 ms per address. A device whose MAC is already listed is reconfigured in place rather than
     ''' added again.
     ''' </summary>
-    Function DiscoverEthernet() As List(Of IDevice)
+    Overloads Function DiscoverEthernet() As List(Of IDevice)
         Try
             'start by sending broadcast
 

@@ -111,7 +111,7 @@ Namespace Pribero.Connections
 
                     End Select
 
-                    localConnection.IPAddress(0) = myProperties(0)
+                    localConnection.IPAddress.Add(myProperties(0))
                     localConnection.MACAddress = myProperties(1)
                     myDevice.FirmwareRev = myProperties(2)
 

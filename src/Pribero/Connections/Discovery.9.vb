@@ -12,12 +12,18 @@ Partial Public NotInheritable Class Discovery
 #Region "Privates"
 
     ''' <summary>
+    ''' XPort adapters heard by ListenUDP, probed by DiscoverLocalXPORT.
+    ''' </summary>
+    Private Shared deviceBroadcasts As New List(Of TCPConnection)
+
+    ''' <summary>
     ''' This runs until an exception ends it. Each pass binds a new socket, takes exactly one
     ''' datagram and closes it. Packets under 30 bytes are ignored. A MAC already in _IPList is not
     ''' added again, so a known device keeps its first IP address. Every new entry is created with
     ''' the Devices.DI710 type.
     ''' </summary>
-    Private Shared Sub ListenerFTDI(ByVal ep As IPEndPoint, _IPList As List(Of TCPConnection))
+    Private Shared Sub ListenUDP(ByVal ep As IPEndPoint)
+        Dim _IPList As List(Of TCPConnection) = deviceBroadcasts
         'Creating a udp datagramsocket for reading the broadcastmessages 
         Dim FTDIPointOfCall() As Byte = {&H0, &H0, &H0, 247}
         Dim udpListener As UdpClient

@@ -156,13 +156,13 @@ Public Class DI1100
         End Get
     End Property
 
-    ReadOnly Property StandaloneSupported As Boolean
+    ReadOnly Property StandaloneSupported As Boolean Implements Devices.IDevice.StandaloneSupported
         Get
             Return _StandaloneFlag
         End Get
     End Property
 
-    ReadOnly Property EthernetSupported As Boolean
+    ReadOnly Property EthernetSupported As Boolean Implements Devices.IDevice.EthernetSupported
         Get
             Return _ethernetSupportedFlag
         End Get
@@ -245,7 +245,7 @@ Public Class DI1100
         End Get
     End Property
 
-    ReadOnly Property RecordOnPUSupported As Boolean
+    ReadOnly Property RecordOnPUSupported As Boolean Implements Devices.IDevice.RecordOnPUSupported
         Get
             Return False
         End Get

@@ -173,14 +173,14 @@ Public Class DI1100old
 
         End Get
     End Property
-    ReadOnly Property StandaloneSupported As Boolean
+    ReadOnly Property StandaloneSupported As Boolean Implements IDevice.StandaloneSupported
         Get
 
             Return _StandaloneFlag
         End Get
 
     End Property
-    ReadOnly Property EthernetSupported As Boolean
+    ReadOnly Property EthernetSupported As Boolean Implements IDevice.EthernetSupported
         Get
             Return _ethernetSupportedFlag
         End Get
@@ -258,7 +258,7 @@ Public Class DI1100old
         End Get
     End Property
 
-    Public ReadOnly Property RecordOnPUSupported As Boolean
+    Public ReadOnly Property RecordOnPUSupported As Boolean Implements IDevice.RecordOnPUSupported
         Get
             Return False
         End Get

@@ -440,7 +440,7 @@ Public Class DI1210
         End Get
     End Property
 
-    Public ReadOnly Property StandaloneSupported As Boolean
+    Public ReadOnly Property StandaloneSupported As Boolean Implements IDevice.StandaloneSupported
         Get
             ' HardwareRev is hex text, which Val parses after the &H prefix. Example: "4E" gives
             ' 78, which meets the threshold. Reading HardwareRev may query the device if no
@@ -459,7 +459,7 @@ Public Class DI1210
     ''' connection is cast to LibUSBConnection and asked with "info E", and the reply must contain
     ''' "1". Each read over USB queries the device again.
     ''' </summary>
-    Public ReadOnly Property EthernetSupported As Boolean
+    Public ReadOnly Property EthernetSupported As Boolean Implements IDevice.EthernetSupported
         Get
             Dim alreadyConnectedFlag As Boolean = False
             'check if hardware supports it
@@ -511,7 +511,7 @@ Public Class DI1210
     End Property
 
 
-    Public ReadOnly Property RecordOnPUSupported As Boolean
+    Public ReadOnly Property RecordOnPUSupported As Boolean Implements IDevice.RecordOnPUSupported
         Get
             ' 80 is &H50. The comparison is numeric on the parsed hex, not a string comparison.
             If Val("&H" & HardwareRev) >= HARDWARE_REV_RECORD_ON_PU_SUPPORTED Then
@@ -669,7 +669,7 @@ Public Class DI1210
         End Set
     End Property
 
-    Public Property Enabled As Integer
+    Public Property Enabled As Integer Implements Trigger.ITrigger.Enabled
         Get
             Return _triggerEnabled
         End Get
@@ -678,7 +678,7 @@ Public Class DI1210
         End Set
     End Property
 
-    Public Property ChannelNumber As Integer
+    Public Property ChannelNumber As Integer Implements Trigger.ITrigger.ChannelNumber
         Get
             Return _triggerChannel
         End Get
@@ -687,7 +687,7 @@ Public Class DI1210
         End Set
     End Property
 
-    Public Property ChannelIndex As Integer
+    Public Property ChannelIndex As Integer Implements Trigger.ITrigger.ChannelIndex
         Get
             Return _triggerIndex
         End Get
@@ -696,7 +696,7 @@ Public Class DI1210
         End Set
     End Property
 
-    Public Property HysteresisValue As Double
+    Public Property HysteresisValue As Double Implements Trigger.ITrigger.HysteresisValue
         Get
             Return _triggerHysteresis
         End Get
@@ -705,7 +705,7 @@ Public Class DI1210
         End Set
     End Property
 
-    Public Property Level As Double
+    Public Property Level As Double Implements Trigger.ITrigger.Level
         Get
             Return _triggerLevel
         End Get
@@ -732,7 +732,7 @@ Public Class DI1210
         End Set
     End Property
 
-    Public Property ReArm As Boolean
+    Public Property ReArm As Boolean Implements Trigger.ITrigger.ReArm
         Get
             Return _triggerReArm
         End Get
@@ -741,7 +741,7 @@ Public Class DI1210
         End Set
     End Property
 
-    Public Property Slope As Integer
+    Public Property Slope As Integer Implements Trigger.ITrigger.Slope
         Get
             Return _TriggerSlope
         End Get
@@ -750,7 +750,7 @@ Public Class DI1210
         End Set
     End Property
 
-    Public Property Units As String
+    Public Property Units As String Implements Trigger.ITrigger.Units
         Get
             Return _triggerUnits
         End Get
@@ -759,7 +759,7 @@ Public Class DI1210
         End Set
     End Property
 
-    Public ReadOnly Property PossibleHysteresisValues As List(Of Double)
+    Public ReadOnly Property PossibleHysteresisValues As List(Of Double) Implements Trigger.ITrigger.PossibleHysteresisValues
         Get
             Return _possibleHysteresisValues
         End Get

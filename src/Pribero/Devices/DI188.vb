@@ -102,6 +102,21 @@ Namespace Pribero.Devices
          Get
          End Get
       End Property
+      Public ReadOnly Property StandaloneSupported As Boolean Implements WindowsApplication1.Pribero.Devices.IDevice.StandaloneSupported
+         Get
+            Return False
+         End Get
+      End Property
+      Public ReadOnly Property EthernetSupported As Boolean Implements WindowsApplication1.Pribero.Devices.IDevice.EthernetSupported
+         Get
+            Return False
+         End Get
+      End Property
+      Public ReadOnly Property RecordOnPUSupported As Boolean Implements WindowsApplication1.Pribero.Devices.IDevice.RecordOnPUSupported
+         Get
+            Return False
+         End Get
+      End Property
       ''' <summary>
       ''' Holds the return code of the last operation. Setting it only overwrites the stored code.
       ''' </summary>

@@ -108,7 +108,7 @@ Namespace Pribero.Devices
             End Get
         End Property
 
-        ReadOnly Property StandaloneSupported As Boolean
+        ReadOnly Property StandaloneSupported As Boolean Implements IDevice.StandaloneSupported
             Get
                 ' HardwareRev is a hex string, so Val("&H" & ...) turns "FF" into 255, which meets
                 ' the &HFF threshold. An empty revision becomes Val("&H") = 0, so a failed query
@@ -121,7 +121,7 @@ Namespace Pribero.Devices
                 Return _StandaloneFlag
             End Get
         End Property
-        ReadOnly Property RecordOnPUSupported As Boolean
+        ReadOnly Property RecordOnPUSupported As Boolean Implements IDevice.RecordOnPUSupported
             Get
                 If (Val("&H" & Me.HardwareRev) >= HARDWARE_REV_RECORD_ON_PU_SUPPORTED) Then
                     _recordOnPUSupportedFlag = True
@@ -131,7 +131,7 @@ Namespace Pribero.Devices
                 Return _recordOnPUSupportedFlag
             End Get
         End Property
-        Public ReadOnly Property EthernetSupported As Boolean
+        Public ReadOnly Property EthernetSupported As Boolean Implements IDevice.EthernetSupported
             Get
                 ' The threshold is &H100 = 256: "FF" (255) reports False and "100" (256) reports
                 ' True. The flag is recomputed on every read; the field only keeps the last

@@ -1369,7 +1369,7 @@ Public Class DI2104
         End Get
     End Property
 
-    Public ReadOnly Property StandaloneSupported As Boolean
+    Public ReadOnly Property StandaloneSupported As Boolean Implements IDevice.StandaloneSupported
         Get
             ' Example: revision "4E" parses to 78, the lowest value that qualifies. An empty
             ' revision parses to 0, so every Supported check is False until a revision has been
@@ -1383,7 +1383,7 @@ Public Class DI2104
         End Get
     End Property
 
-    Public ReadOnly Property EthernetSupported As Boolean
+    Public ReadOnly Property EthernetSupported As Boolean Implements IDevice.EthernetSupported
         Get
             Dim initialState As Boolean = False
             ' Ethernet needs revision &H100 (256) or higher. A UDP connection counts as supported
@@ -1428,7 +1428,7 @@ Public Class DI2104
         End Set
     End Property
 
-    Public ReadOnly Property RecordOnPUSupported As Boolean
+    Public ReadOnly Property RecordOnPUSupported As Boolean Implements IDevice.RecordOnPUSupported
         Get
             ' &HFF is 255, so a revision of "FF" or higher qualifies.
             If Val("&H" & Me.HardwareRev) >= DI2104.HARDWARE_REV_RECORD_ON_PU_SUPPORTED Then
@@ -1563,7 +1563,7 @@ Public Class DI2104
     End Property
     ''************************************************************************
     ''ITrigger
-    Public Property Enabled As Integer
+    Public Property Enabled As Integer Implements Pribero.Trigger.ITrigger.Enabled
         Get
             Return Me._triggerEnabled
         End Get
@@ -1571,7 +1571,7 @@ Public Class DI2104
             Me._triggerEnabled = value
         End Set
     End Property
-    Public Property ChannelNumber As Integer
+    Public Property ChannelNumber As Integer Implements Pribero.Trigger.ITrigger.ChannelNumber
         Get
             Return _triggerChannel
         End Get
@@ -1579,7 +1579,7 @@ Public Class DI2104
             _triggerChannel = value
         End Set
     End Property
-    Public Property ChannelIndex As Integer
+    Public Property ChannelIndex As Integer Implements Pribero.Trigger.ITrigger.ChannelIndex
         Get
             Return _triggerIndex
         End Get
@@ -1587,7 +1587,7 @@ Public Class DI2104
             _triggerIndex = value
         End Set
     End Property
-    Public Property HysteresisValue As Double
+    Public Property HysteresisValue As Double Implements Pribero.Trigger.ITrigger.HysteresisValue
         Get
             Return _triggerHysteresis
         End Get
@@ -1595,7 +1595,7 @@ Public Class DI2104
             _triggerHysteresis = value
         End Set
     End Property
-    Public Property Level As Double
+    Public Property Level As Double Implements Pribero.Trigger.ITrigger.Level
         Get
             Return _triggerLevel
         End Get
@@ -1619,7 +1619,7 @@ Public Class DI2104
             _preTriggerLength = value
         End Set
     End Property
-    Public Property ReArm As Boolean
+    Public Property ReArm As Boolean Implements Pribero.Trigger.ITrigger.ReArm
         Get
             Return _triggerReArm
         End Get
@@ -1627,7 +1627,7 @@ Public Class DI2104
             _triggerReArm = value
         End Set
     End Property
-    Public Property Slope As Integer
+    Public Property Slope As Integer Implements Pribero.Trigger.ITrigger.Slope
         Get
             Return _TriggerSlope
         End Get
@@ -1635,7 +1635,7 @@ Public Class DI2104
             _TriggerSlope = value
         End Set
     End Property
-    Public Property Units As String
+    Public Property Units As String Implements Pribero.Trigger.ITrigger.Units
         Get
             Return _triggerUnits
         End Get
@@ -1643,7 +1643,7 @@ Public Class DI2104
             _triggerUnits = value
         End Set
     End Property
-    Public ReadOnly Property PossibleHysteresisValues As List(Of Double)
+    Public ReadOnly Property PossibleHysteresisValues As List(Of Double) Implements Pribero.Trigger.ITrigger.PossibleHysteresisValues
         Get
             Return _possibleHysteresisValues
         End Get

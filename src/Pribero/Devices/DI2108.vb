@@ -326,7 +326,7 @@ Public Class DI2108
             Return False
         End Get
     End Property
-    Public ReadOnly Property StandaloneSupported As Boolean
+    Public ReadOnly Property StandaloneSupported As Boolean Implements WindowsApplication1.Pribero.Devices.IDevice.StandaloneSupported
         Get
             ' The hardware revision is read as hex, so &H50 means 80. Reading HardwareRev the
             ' first time queries the device. A reply that does not parse as hex counts as 0, which
@@ -339,7 +339,7 @@ Public Class DI2108
             Return _StandaloneFlag
         End Get
     End Property
-    Public ReadOnly Property EthernetSupported As Boolean
+    Public ReadOnly Property EthernetSupported As Boolean Implements WindowsApplication1.Pribero.Devices.IDevice.EthernetSupported
         Get
             Dim wasConnected As Boolean = False
             ' Needs hardware revision 256 or later. Over UDP the answer is yes without asking. Any
@@ -381,7 +381,7 @@ Public Class DI2108
             _syncSupportedFlag = value
         End Set
     End Property
-    Public ReadOnly Property RecordOnPUSupported As Boolean
+    Public ReadOnly Property RecordOnPUSupported As Boolean Implements WindowsApplication1.Pribero.Devices.IDevice.RecordOnPUSupported
         Get
             ' Same hardware limit as StandaloneSupported; both constants are &H50.
             If Val("&H" & HardwareRev) >= HARDWARE_REV_RECORD_ON_PU_SUPPORTED Then
@@ -506,7 +506,7 @@ Public Class DI2108
     ''' This and the trigger properties below only hold values; nothing in this class sends them to
     ''' the device.
     ''' </summary>
-    Public Property Enabled As Integer
+    Public Property Enabled As Integer Implements WindowsApplication1.Pribero.Trigger.ITrigger.Enabled
         Get
             Return _triggerEnabled
         End Get
@@ -514,7 +514,7 @@ Public Class DI2108
             _triggerEnabled = value
         End Set
     End Property
-    Public Property ChannelNumber As Integer
+    Public Property ChannelNumber As Integer Implements WindowsApplication1.Pribero.Trigger.ITrigger.ChannelNumber
         Get
             Return _triggerChannel
         End Get
@@ -522,7 +522,7 @@ Public Class DI2108
             _triggerChannel = value
         End Set
     End Property
-    Public Property ChannelIndex As Integer
+    Public Property ChannelIndex As Integer Implements WindowsApplication1.Pribero.Trigger.ITrigger.ChannelIndex
         Get
             Return _triggerIndex
         End Get
@@ -530,7 +530,7 @@ Public Class DI2108
             _triggerIndex = value
         End Set
     End Property
-    Public Property HysteresisValue As Double
+    Public Property HysteresisValue As Double Implements WindowsApplication1.Pribero.Trigger.ITrigger.HysteresisValue
         Get
             Return _triggerHysteresis
         End Get
@@ -538,7 +538,7 @@ Public Class DI2108
             _triggerHysteresis = value
         End Set
     End Property
-    Public Property Level As Double
+    Public Property Level As Double Implements WindowsApplication1.Pribero.Trigger.ITrigger.Level
         Get
             Return _triggerLevel
         End Get
@@ -562,7 +562,7 @@ Public Class DI2108
             _preTriggerLength = value
         End Set
     End Property
-    Public Property ReArm As Boolean
+    Public Property ReArm As Boolean Implements WindowsApplication1.Pribero.Trigger.ITrigger.ReArm
         Get
             Return _triggerReArm
         End Get
@@ -570,7 +570,7 @@ Public Class DI2108
             _triggerReArm = value
         End Set
     End Property
-    Public Property Slope As Integer
+    Public Property Slope As Integer Implements WindowsApplication1.Pribero.Trigger.ITrigger.Slope
         Get
             Return _TriggerSlope
         End Get
@@ -578,7 +578,7 @@ Public Class DI2108
             _TriggerSlope = value
         End Set
     End Property
-    Public Property Units As String
+    Public Property Units As String Implements WindowsApplication1.Pribero.Trigger.ITrigger.Units
         Get
             Return _triggerUnits
         End Get
@@ -589,7 +589,7 @@ Public Class DI2108
     ''' <summary>
     ''' Returns the live list, not a copy, so callers that change it change the device's list.
     ''' </summary>
-    Public ReadOnly Property PossibleHysteresisValues As List(Of Double)
+    Public ReadOnly Property PossibleHysteresisValues As List(Of Double) Implements WindowsApplication1.Pribero.Trigger.ITrigger.PossibleHysteresisValues
         Get
             Return _possibleHysteresisValues
         End Get

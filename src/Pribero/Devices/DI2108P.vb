@@ -374,7 +374,7 @@ Public Class DI2108P
     ''' Each read compares the current HardwareRev. While no revision is cached, that queries the
     ''' device.
     ''' </summary>
-    ReadOnly Property StandaloneSupported As Boolean
+    ReadOnly Property StandaloneSupported As Boolean Implements IDevice.StandaloneSupported
         Get
             ' Val("&H" & revision) parses the revision text as hexadecimal. "50" gives 80 and
             ' passes; an empty revision gives 0 and fails.
@@ -387,7 +387,7 @@ Public Class DI2108P
         End Get
     End Property
 
-    ReadOnly Property EthernetSupported As Boolean
+    ReadOnly Property EthernetSupported As Boolean Implements IDevice.EthernetSupported
         Get
             ' value records whether the USB connection was already open, so only a connection
             ' opened here is closed again below. Revision text "100" read as hexadecimal is 256,
@@ -435,7 +435,7 @@ Public Class DI2108P
         End Set
     End Property
 
-    ReadOnly Property RecordOnPUSupported As Boolean
+    ReadOnly Property RecordOnPUSupported As Boolean Implements IDevice.RecordOnPUSupported
         Get
             ' Same hexadecimal comparison as StandaloneSupported, with the same threshold of 80.
             If Val("&H" & HardwareRev) >= HARDWARE_REV_RECORD_ON_PU_SUPPORTED Then
@@ -578,7 +578,7 @@ Public Class DI2108P
         End Set
     End Property
 
-    Public Property Enabled As Int32
+    Public Property Enabled As Int32 Implements ITrigger.Enabled
         Get
             Return _triggerEnabled
         End Get
@@ -587,7 +587,7 @@ Public Class DI2108P
         End Set
     End Property
 
-    Public Property ChannelNumber As Int32
+    Public Property ChannelNumber As Int32 Implements ITrigger.ChannelNumber
         Get
             Return _triggerChannel
         End Get
@@ -596,7 +596,7 @@ Public Class DI2108P
         End Set
     End Property
 
-    Public Property ChannelIndex As Integer
+    Public Property ChannelIndex As Integer Implements ITrigger.ChannelIndex
         Get
             Return _triggerIndex
         End Get
@@ -605,7 +605,7 @@ Public Class DI2108P
         End Set
     End Property
 
-    Public Property HysteresisValue As Double
+    Public Property HysteresisValue As Double Implements ITrigger.HysteresisValue
         Get
             Return _triggerHysteresis
         End Get
@@ -614,7 +614,7 @@ Public Class DI2108P
         End Set
     End Property
 
-    Public Property Level As Double
+    Public Property Level As Double Implements ITrigger.Level
         Get
             Return _triggerLevel
         End Get
@@ -642,7 +642,7 @@ Public Class DI2108P
         End Set
     End Property
 
-    Public Property ReArm As Boolean
+    Public Property ReArm As Boolean Implements ITrigger.ReArm
         Get
             Return _triggerReArm
         End Get
@@ -651,7 +651,7 @@ Public Class DI2108P
         End Set
     End Property
 
-    Public Property Slope As Integer
+    Public Property Slope As Integer Implements ITrigger.Slope
         Get
             Return _TriggerSlope
         End Get
@@ -660,7 +660,7 @@ Public Class DI2108P
         End Set
     End Property
 
-    Public Property Units As String
+    Public Property Units As String Implements ITrigger.Units
         Get
             Return _triggerUnits
         End Get
@@ -669,7 +669,7 @@ Public Class DI2108P
         End Set
     End Property
 
-    ReadOnly Property PossibleHysteresisValues As List(Of Double)
+    ReadOnly Property PossibleHysteresisValues As List(Of Double) Implements ITrigger.PossibleHysteresisValues
         Get
             ' Returns the live list, so changes made by the caller persist here.
             Return _possibleHysteresisValues

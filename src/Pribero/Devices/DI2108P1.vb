@@ -149,13 +149,13 @@ Public Class DI2108P1
         End Get
     End Property
 
-    Public ReadOnly Property StandaloneSupported() As Boolean
+    Public ReadOnly Property StandaloneSupported() As Boolean Implements IDevice.StandaloneSupported
         Get
             Return Me._StandaloneFlag
         End Get
     End Property
 
-    Public ReadOnly Property EthernetSupported() As Boolean
+    Public ReadOnly Property EthernetSupported() As Boolean Implements IDevice.EthernetSupported
         Get
             Return Me._ethernetSupportedFlag
         End Get
@@ -231,7 +231,7 @@ Public Class DI2108P1
         End Get
     End Property
 
-    Public ReadOnly Property RecordOnPUSupported() As Boolean
+    Public ReadOnly Property RecordOnPUSupported() As Boolean Implements IDevice.RecordOnPUSupported
         Get
             Return False
         End Get

@@ -420,7 +420,7 @@ Namespace Pribero.Devices
         'OUTPUTS:   true or false depending on support for standalone operation
         'NOTES:     none
         '###############################################################################################
-        Public ReadOnly Property StandaloneSupported() As Boolean
+        Public ReadOnly Property StandaloneSupported() As Boolean Implements IDevice.StandaloneSupported
             Get
                 ' HardwareRev is hex text, and the &H prefix makes Val read it as hex: "50" is 80,
                 ' the first supported revision, while "4F" is 79. An empty revision parses as 0
@@ -434,7 +434,7 @@ Namespace Pribero.Devices
             End Get
         End Property
 
-        Public ReadOnly Property EthernetSupported() As Boolean
+        Public ReadOnly Property EthernetSupported() As Boolean Implements IDevice.EthernetSupported
             Get
                 Dim previouslyConnectedFlag As Boolean = False
                 ' The threshold 256 is &H100, so a revision must read at least "100" in hex.
@@ -480,7 +480,7 @@ Namespace Pribero.Devices
             End Set
         End Property
 
-        Public ReadOnly Property RecordOnPUSupported() As Boolean
+        Public ReadOnly Property RecordOnPUSupported() As Boolean Implements IDevice.RecordOnPUSupported
             Get
                 ' Uses the same hex parse and the same threshold (80 = &H50) as
                 ' StandaloneSupported.
@@ -692,7 +692,7 @@ Namespace Pribero.Devices
         End Property
 
         'Trigger settings
-        Public Property Enabled() As Integer
+        Public Property Enabled() As Integer Implements ITrigger.Enabled
             Get
                 Return _triggerEnabled
             End Get
@@ -708,7 +708,7 @@ Namespace Pribero.Devices
         'OUTPUTS:   none
         'NOTES:     Gets or Sets the trigger channel
         '##################################################################################################
-        Public Property ChannelNumber() As Integer
+        Public Property ChannelNumber() As Integer Implements ITrigger.ChannelNumber
             Get
                 'the trigger channel number is also displayed in the channel number dropdown of the UI
                 'ths means that all multiplexers cause the channel number that we want to displat for the trigger number to vary
@@ -720,7 +720,7 @@ Namespace Pribero.Devices
             End Set
         End Property
 
-        Public Property ChannelIndex() As Integer
+        Public Property ChannelIndex() As Integer Implements ITrigger.ChannelIndex
             Get
                 Return _triggerIndex
             End Get
@@ -729,7 +729,7 @@ Namespace Pribero.Devices
             End Set
         End Property
 
-        Public Property HysteresisValue() As Double
+        Public Property HysteresisValue() As Double Implements ITrigger.HysteresisValue
             Get
                 Return _triggerHysteresis
             End Get
@@ -745,7 +745,7 @@ Namespace Pribero.Devices
         'OUTPUTS:   none
         'NOTES:     Gets or Sets the trigger level
         '##################################################################################################
-        Public Property Level() As Double
+        Public Property Level() As Double Implements ITrigger.Level
             Get
                 Return _triggerLevel
             End Get
@@ -791,7 +791,7 @@ Namespace Pribero.Devices
         'OUTPUTS:   none
         'NOTES:     Gets or Sets whether the trigger re-arms
         '##################################################################################################
-        Public Property ReArm() As Boolean
+        Public Property ReArm() As Boolean Implements ITrigger.ReArm
             Get
                 Return _triggerReArm
             End Get
@@ -806,7 +806,7 @@ Namespace Pribero.Devices
         'OUTPUTS:   none
         'NOTES:     Gets or Sets the slope for the trigger
         '##################################################################################################
-        Public Property Slope() As Integer
+        Public Property Slope() As Integer Implements ITrigger.Slope
             Get
                 Return _TriggerSlope
             End Get
@@ -821,7 +821,7 @@ Namespace Pribero.Devices
         'OUTPUTS:   none
         'NOTES:     Gets the trigger units
         '##################################################################################################
-        Public Property Units() As String
+        Public Property Units() As String Implements ITrigger.Units
             Get
                 Return _triggerUnits
             End Get
@@ -836,7 +836,7 @@ Namespace Pribero.Devices
         'OUTPUTS:   List<double> - list of possible hysteresis values
         'NOTES:     Gets the list of possible hysteresis values
         '##################################################################################################
-        Public ReadOnly Property PossibleHysteresisValues() As List(Of Double)
+        Public ReadOnly Property PossibleHysteresisValues() As List(Of Double) Implements ITrigger.PossibleHysteresisValues
             Get
                 ' Returns the internal list itself, so changes made by callers persist in the
                 ' device.

@@ -980,7 +980,7 @@ NextSamplesPCycle:  samplesPCycle = samplesPCycle + 1
         ''' HardwareRev is read as hex, so "50" gives 80 and qualifies while "4F" gives 79 and does
         ''' not. An empty revision gives 0. The first read of HardwareRev may query the unit.
         ''' </summary>
-        Public ReadOnly Property StandaloneSupported As Boolean
+        Public ReadOnly Property StandaloneSupported As Boolean Implements IDevice.StandaloneSupported
             ' Test for standalone mode, first digit in firmware = 8
             Get
                 Dim retString As String = ""
@@ -1004,7 +1004,7 @@ NextSamplesPCycle:  samplesPCycle = samplesPCycle + 1
         ''' open. A connection that is neither UDP nor LibUSB fails the DirectCast, and the
         ''' exception leaves this property.
         ''' </summary>
-        Public ReadOnly Property EthernetSupported() As Boolean
+        Public ReadOnly Property EthernetSupported() As Boolean Implements IDevice.EthernetSupported
             Get
                 Dim wasConnected As Boolean = False
                 Dim command As String = "info E"
@@ -1056,7 +1056,7 @@ NextSamplesPCycle:  samplesPCycle = samplesPCycle + 1
         ''' <summary>
         ''' Uses the same hex test and threshold (&amp;H50 = 80) as StandaloneSupported.
         ''' </summary>
-        Public ReadOnly Property RecordOnPUSupported() As Boolean
+        Public ReadOnly Property RecordOnPUSupported() As Boolean Implements IDevice.RecordOnPUSupported
             Get
                 If Val("&H" & HardwareRev) >= HARDWARE_REV_RECORD_ON_PU_SUPPORTED Then
                     _recordOnPUSupportedFlag = True
@@ -1228,7 +1228,7 @@ NextSamplesPCycle:  samplesPCycle = samplesPCycle + 1
             End Set
         End Property
 
-        Public Property Enabled As Integer
+        Public Property Enabled As Integer Implements ITrigger.Enabled
             Get
                 Return _triggerEnabled
             End Get
@@ -1236,7 +1236,7 @@ NextSamplesPCycle:  samplesPCycle = samplesPCycle + 1
                 _triggerEnabled = Value
             End Set
         End Property
-        Public Property ChannelNumber As Integer
+        Public Property ChannelNumber As Integer Implements ITrigger.ChannelNumber
             Get
                 Return _triggerChannel
             End Get
@@ -1245,7 +1245,7 @@ NextSamplesPCycle:  samplesPCycle = samplesPCycle + 1
             End Set
         End Property
 
-        Public Property ChannelIndex As Integer
+        Public Property ChannelIndex As Integer Implements ITrigger.ChannelIndex
             Get
                 Return _triggerIndex
             End Get
@@ -1257,7 +1257,7 @@ NextSamplesPCycle:  samplesPCycle = samplesPCycle + 1
         ''' <summary>
         ''' Stored as given; the value is not compared with PossibleHysteresisValues.
         ''' </summary>
-        Public Property HysteresisValue As Double
+        Public Property HysteresisValue As Double Implements ITrigger.HysteresisValue
             Get
                 Return _triggerHysteresis
             End Get
@@ -1266,7 +1266,7 @@ NextSamplesPCycle:  samplesPCycle = samplesPCycle + 1
             End Set
         End Property
 
-        Public Property Level As Double
+        Public Property Level As Double Implements ITrigger.Level
             Get
                 Return _triggerLevel
             End Get
@@ -1293,7 +1293,7 @@ NextSamplesPCycle:  samplesPCycle = samplesPCycle + 1
             End Set
         End Property
 
-        Public Property ReArm As Boolean
+        Public Property ReArm As Boolean Implements ITrigger.ReArm
             Get
                 Return _triggerReArm
             End Get
@@ -1302,7 +1302,7 @@ NextSamplesPCycle:  samplesPCycle = samplesPCycle + 1
             End Set
         End Property
 
-        Public Property Slope As Integer
+        Public Property Slope As Integer Implements ITrigger.Slope
             Get
                 Return _TriggerSlope
             End Get
@@ -1311,7 +1311,7 @@ NextSamplesPCycle:  samplesPCycle = samplesPCycle + 1
             End Set
         End Property
 
-        Public Property Units As String
+        Public Property Units As String Implements ITrigger.Units
             Get
                 Return _triggerUnits
             End Get
@@ -1323,7 +1323,7 @@ NextSamplesPCycle:  samplesPCycle = samplesPCycle + 1
         ''' <summary>
         ''' Returns the live list, not a copy, so changes made by callers persist in this device.
         ''' </summary>
-        Public ReadOnly Property PossibleHysteresisValues As List(Of Double)
+        Public ReadOnly Property PossibleHysteresisValues As List(Of Double) Implements ITrigger.PossibleHysteresisValues
             Get
                 Return _possibleHysteresisValues
             End Get

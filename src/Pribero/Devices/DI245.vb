@@ -92,13 +92,13 @@ Namespace Pribero.Devices
             End Get
         End Property
 
-        Public ReadOnly Property StandaloneSupported As Boolean
+        Public ReadOnly Property StandaloneSupported As Boolean Implements IDevice.StandaloneSupported
             Get
                 Return Me._StandAloneFlag
             End Get
         End Property
 
-        Public ReadOnly Property EthernetSupported As Boolean
+        Public ReadOnly Property EthernetSupported As Boolean Implements IDevice.EthernetSupported
             Get
                 Return Me._ethernetSupportedFlag
             End Get
@@ -112,7 +112,7 @@ Namespace Pribero.Devices
             End Set
         End Property
 
-        Public ReadOnly Property RecordOnPUSupported As Boolean
+        Public ReadOnly Property RecordOnPUSupported As Boolean Implements IDevice.RecordOnPUSupported
             Get
                 Return Me._recordOnPUSupportedFlag
             End Get

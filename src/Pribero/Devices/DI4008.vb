@@ -455,7 +455,7 @@ Namespace Pribero.Devices
             Get
             End Get
         End Property
-        Public ReadOnly Property StandaloneSupported() As Boolean
+        Public ReadOnly Property StandaloneSupported() As Boolean Implements IDevice.StandaloneSupported
             Get
                 ' The revision string is parsed as hexadecimal. "41" is 65 and meets the
                 ' stand-alone threshold; "40" is 64 and does not.
@@ -467,7 +467,7 @@ Namespace Pribero.Devices
                 Return Me._StandaloneFlag
             End Get
         End Property
-        Public ReadOnly Property EthernetSupported() As Boolean
+        Public ReadOnly Property EthernetSupported() As Boolean Implements IDevice.EthernetSupported
             Get
                 Dim wasConnected As Boolean = False
                 ' Ethernet needs a hex revision of at least "100" (256). Over UDP that is enough
@@ -513,7 +513,7 @@ Namespace Pribero.Devices
                 Me._syncSupportedFlag = value
             End Set
         End Property
-        Public ReadOnly Property RecordOnPUSupported() As Boolean
+        Public ReadOnly Property RecordOnPUSupported() As Boolean Implements IDevice.RecordOnPUSupported
             Get
                 ' Also parsed as hex: record on power-up needs revision "50" (80) or above.
                 If Val("&H" & Me.HardwareRev) >= DI4008.HARDWARE_REV_RECORD_ON_PU_SUPPORTED Then
@@ -646,7 +646,7 @@ Namespace Pribero.Devices
                 Me._recordingMode = value
             End Set
         End Property
-        Public Property Enabled() As Integer
+        Public Property Enabled() As Integer Implements ITrigger.Enabled
             Get
                 Return Me._triggerEnabled
             End Get
@@ -654,7 +654,7 @@ Namespace Pribero.Devices
                 Me._triggerEnabled = value
             End Set
         End Property
-        Public Property ChannelNumber() As Integer
+        Public Property ChannelNumber() As Integer Implements ITrigger.ChannelNumber
             Get
                 Return Me._triggerChannel
             End Get
@@ -662,7 +662,7 @@ Namespace Pribero.Devices
                 Me._triggerChannel = value
             End Set
         End Property
-        Public Property ChannelIndex() As Integer
+        Public Property ChannelIndex() As Integer Implements ITrigger.ChannelIndex
             Get
                 Return Me._triggerIndex
             End Get
@@ -670,7 +670,7 @@ Namespace Pribero.Devices
                 Me._triggerIndex = value
             End Set
         End Property
-        Public Property HysteresisValue() As Double
+        Public Property HysteresisValue() As Double Implements ITrigger.HysteresisValue
             Get
                 Return Me._triggerHysteresis
             End Get
@@ -678,7 +678,7 @@ Namespace Pribero.Devices
                 Me._triggerHysteresis = value
             End Set
         End Property
-        Public Property Level() As Double
+        Public Property Level() As Double Implements ITrigger.Level
             Get
                 Return Me._triggerLevel
             End Get
@@ -702,7 +702,7 @@ Namespace Pribero.Devices
                 Me._preTriggerLength = value
             End Set
         End Property
-        Public Property ReArm() As Boolean
+        Public Property ReArm() As Boolean Implements ITrigger.ReArm
             Get
                 Return Me._triggerReArm
             End Get
@@ -710,7 +710,7 @@ Namespace Pribero.Devices
                 Me._triggerReArm = value
             End Set
         End Property
-        Public Property Slope() As Integer
+        Public Property Slope() As Integer Implements ITrigger.Slope
             Get
                 Return Me._TriggerSlope
             End Get
@@ -718,7 +718,7 @@ Namespace Pribero.Devices
                 Me._TriggerSlope = value
             End Set
         End Property
-        Public Property Units() As String
+        Public Property Units() As String Implements ITrigger.Units
             Get
                 ' Always reports "LSB", whatever was assigned.
                 Return "LSB"
@@ -727,7 +727,7 @@ Namespace Pribero.Devices
                 Me._triggerUnits = value
             End Set
         End Property
-        Public ReadOnly Property PossibleHysteresisValues() As List(Of Double)
+        Public ReadOnly Property PossibleHysteresisValues() As List(Of Double) Implements ITrigger.PossibleHysteresisValues
             Get
                 ' Returns the live list, not a copy, so a caller's changes alter this device's
                 ' hysteresis choices.

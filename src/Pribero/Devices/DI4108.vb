@@ -2014,7 +2014,7 @@ Namespace Pribero.Devices
             End Get
         End Property
 
-        ReadOnly Property StandaloneSupported() As Boolean
+        ReadOnly Property StandaloneSupported() As Boolean Implements IDevice.StandaloneSupported
             Get
                 ' HardwareRev is parsed as hex, so "4E" is 78 and qualifies while "4D" is 77 and
                 ' does not. An empty revision parses as 0 and gives False. Reading HardwareRev may
@@ -2032,7 +2032,7 @@ Namespace Pribero.Devices
         ''' <summary>
         ''' Recomputed on every read, and over USB every read sends a query to the device.
         ''' </summary>
-        ReadOnly Property EthernetSupported() As Boolean
+        ReadOnly Property EthernetSupported() As Boolean Implements IDevice.EthernetSupported
             Get
                 Dim isAlreadyConnected As Boolean = False
                 Dim returnData As String
@@ -2087,7 +2087,7 @@ Namespace Pribero.Devices
             End Set
         End Property
 
-        ReadOnly Property RecordOnPUSupported() As Boolean
+        ReadOnly Property RecordOnPUSupported() As Boolean Implements IDevice.RecordOnPUSupported
             Get
                 ' Needs a revision of "50" (80) or higher under the same hex rule.
                 If Val("&H" & HardwareRev) >= HARDWARE_REV_RECORD_ON_PU_SUPPORTED Then
@@ -2238,7 +2238,7 @@ Namespace Pribero.Devices
         ''' This Enabled is the trigger switch, an Integer, and is separate from each channel's
         ''' Enabled.
         ''' </summary>
-        Property Enabled() As Integer
+        Property Enabled() As Integer Implements ITrigger.Enabled
             Get
                 Return _triggerEnabled
             End Get
@@ -2246,7 +2246,7 @@ Namespace Pribero.Devices
                 _triggerEnabled = value
             End Set
         End Property
-        Property ChannelNumber() As Integer
+        Property ChannelNumber() As Integer Implements ITrigger.ChannelNumber
             Get
                 Return _triggerChannel
             End Get
@@ -2254,7 +2254,7 @@ Namespace Pribero.Devices
                 _triggerChannel = value
             End Set
         End Property
-        Property ChannelIndex() As Integer
+        Property ChannelIndex() As Integer Implements ITrigger.ChannelIndex
             Get
                 Return _triggerIndex
             End Get
@@ -2262,7 +2262,7 @@ Namespace Pribero.Devices
                 _triggerIndex = value
             End Set
         End Property
-        Property HysteresisValue() As Double
+        Property HysteresisValue() As Double Implements ITrigger.HysteresisValue
             Get
                 Return _triggerHysteresis
             End Get
@@ -2270,7 +2270,7 @@ Namespace Pribero.Devices
                 _triggerHysteresis = value
             End Set
         End Property
-        Property Level() As Double
+        Property Level() As Double Implements ITrigger.Level
             Get
                 Return _triggerLevel
             End Get
@@ -2294,7 +2294,7 @@ Namespace Pribero.Devices
                 _preTriggerLength = value
             End Set
         End Property
-        Property ReArm() As Boolean
+        Property ReArm() As Boolean Implements ITrigger.ReArm
             Get
                 Return _triggerReArm
             End Get
@@ -2302,7 +2302,7 @@ Namespace Pribero.Devices
                 _triggerReArm = value
             End Set
         End Property
-        Property Slope() As Integer
+        Property Slope() As Integer Implements ITrigger.Slope
             Get
                 Return _TriggerSlope
             End Get
@@ -2314,7 +2314,7 @@ Namespace Pribero.Devices
         ''' <summary>
         ''' Trigger units, separate from the channels' Units.
         ''' </summary>
-        Property Units() As String
+        Property Units() As String Implements ITrigger.Units
             Get
                 Return _triggerUnits
             End Get
@@ -2325,7 +2325,7 @@ Namespace Pribero.Devices
         ''' <summary>
         ''' Returns the list itself, so changes made by a caller show up here.
         ''' </summary>
-        ReadOnly Property PossibleHysteresisValues() As List(Of Double)
+        ReadOnly Property PossibleHysteresisValues() As List(Of Double) Implements ITrigger.PossibleHysteresisValues
             Get
                 Return _possibleHysteresisValues
             End Get

@@ -408,7 +408,7 @@ Namespace Pribero.Devices
         ''' <summary>
         ''' Reading HardwareRev may open and close the USB connection until the revision is cached.
         ''' </summary>
-        ReadOnly Property StandaloneSupported As Boolean
+        ReadOnly Property StandaloneSupported As Boolean Implements IDevice.StandaloneSupported
             Get
                 If Val("&H" + HardwareRev) >= HARDWARE_REV_STAND_ALONE_SUPPORTED Then
                     _StandaloneFlag = True
@@ -424,7 +424,7 @@ Namespace Pribero.Devices
         ''' without asking the device. Over USB every read sends "info E" and treats any reply
         ''' containing "1" as true; a failed exchange gives an empty reply, which reads as false.
         ''' </summary>
-        ReadOnly Property EthernetSupported As Boolean
+        ReadOnly Property EthernetSupported As Boolean Implements IDevice.EthernetSupported
             Get
                 Dim ReopenFlag As Boolean = False
                 If Val("&H" + HardwareRev) >= HARDWARE_REV_ETHERNET_SUPPORTED Then
@@ -477,7 +477,7 @@ Namespace Pribero.Devices
         ''' Requires a hardware revision of at least 0x50 (80). It is re-evaluated from the cached
         ''' revision on every read.
         ''' </summary>
-        ReadOnly Property RecordOnPUSupported As Boolean
+        ReadOnly Property RecordOnPUSupported As Boolean Implements IDevice.RecordOnPUSupported
             Get
                 If Val("&H" + HardwareRev) >= HARDWARE_REV_RECORD_ON_PU_SUPPORTED Then
                     _recordOnPUSupportedFlag = True
@@ -641,7 +641,7 @@ Namespace Pribero.Devices
         ''' this region hold the storage trigger's settings, not a channel's. None of them is
         ''' validated; HysteresisValue is not checked against PossibleHysteresisValues.
         ''' </summary>
-        Public Property Enabled As Integer
+        Public Property Enabled As Integer Implements ITrigger.Enabled
             Get
                 Return _triggerEnabled
             End Get
@@ -650,7 +650,7 @@ Namespace Pribero.Devices
             End Set
         End Property
 
-        Public Property ChannelNumber As Integer
+        Public Property ChannelNumber As Integer Implements ITrigger.ChannelNumber
             Get
                 Return _triggerChannel
             End Get
@@ -659,7 +659,7 @@ Namespace Pribero.Devices
             End Set
         End Property
 
-        Public Property ChannelIndex As Integer
+        Public Property ChannelIndex As Integer Implements ITrigger.ChannelIndex
             Get
                 Return _triggerIndex
             End Get
@@ -668,7 +668,7 @@ Namespace Pribero.Devices
             End Set
         End Property
 
-        Public Property HysteresisValue As Double
+        Public Property HysteresisValue As Double Implements ITrigger.HysteresisValue
             Get
                 Return _triggerHysteresis
             End Get
@@ -677,7 +677,7 @@ Namespace Pribero.Devices
             End Set
         End Property
 
-        Public Property Level As Double
+        Public Property Level As Double Implements ITrigger.Level
             Get
                 Return _triggerLevel
             End Get
@@ -704,7 +704,7 @@ Namespace Pribero.Devices
             End Set
         End Property
 
-        Public Property ReArm As Boolean
+        Public Property ReArm As Boolean Implements ITrigger.ReArm
             Get
                 Return _triggerReArm
             End Get
@@ -713,7 +713,7 @@ Namespace Pribero.Devices
             End Set
         End Property
 
-        Public Property Slope As Integer
+        Public Property Slope As Integer Implements ITrigger.Slope
             Get
                 Return _TriggerSlope
             End Get
@@ -722,7 +722,7 @@ Namespace Pribero.Devices
             End Set
         End Property
 
-        Public Property Units As String
+        Public Property Units As String Implements ITrigger.Units
             Get
                 Return _triggerUnits
             End Get
@@ -734,7 +734,7 @@ Namespace Pribero.Devices
         ''' <summary>
         ''' Returns the live list, so a caller's changes are seen by every later reader.
         ''' </summary>
-        Public ReadOnly Property PossibleHysteresisValues As List(Of Double)
+        Public ReadOnly Property PossibleHysteresisValues As List(Of Double) Implements ITrigger.PossibleHysteresisValues
             Get
                 Return _possibleHysteresisValues
             End Get

@@ -69,7 +69,7 @@ Namespace Pribero.Devices
 
         Private _dllName As String
         Friend _status As Integer = 0
-        Private _ModelNumber As String = ModelName
+        Protected _ModelNumber As String = ModelName
         Friend _key As String = ""
         Private _analogChannelsRange As Range(Of Integer)
         Private _digitalChannelsRange As Range(Of Integer)
@@ -345,7 +345,7 @@ Namespace Pribero.Devices
         ''' an empty revision parses as 0 and fails. Reading HardwareRev may query the device on
         ''' first use.
         ''' </summary>
-        ReadOnly Property StandaloneSupported() As Boolean
+        ReadOnly Property StandaloneSupported() As Boolean Implements IDevice.StandaloneSupported
             Get
                 If Val("&H" & HardwareRev) >= HARDWARE_REV_STAND_ALONE_SUPPORTED Then
                     _StandaloneFlag = True
@@ -363,7 +363,7 @@ Namespace Pribero.Devices
         ''' containing "1" counts as supported. The link is closed afterwards only if it was closed
         ''' before; EthernetOpened records that it was already open.
         ''' </summary>
-        Public ReadOnly Property EthernetSupported() As Boolean
+        Public ReadOnly Property EthernetSupported() As Boolean Implements IDevice.EthernetSupported
             Get
                 Dim EthernetOpened As Boolean = False
                 If Val("&H" & HardwareRev) >= HARDWARE_REV_STAND_ALONE_SUPPORTED Then
@@ -407,7 +407,7 @@ Namespace Pribero.Devices
         ''' <summary>
         ''' Uses the stand-alone threshold and the same hexadecimal parse as StandaloneSupported.
         ''' </summary>
-        ReadOnly Property RecordOnPUSupported() As Boolean
+        ReadOnly Property RecordOnPUSupported() As Boolean Implements IDevice.RecordOnPUSupported
             Get
                 If Val("&H" & HardwareRev) >= HARDWARE_REV_STAND_ALONE_SUPPORTED Then
                     _recordOnPUSupportedFlag = True
@@ -562,7 +562,7 @@ Namespace Pribero.Devices
 
 #End Region
 #Region "ITrigger Interface Implementations"
-        Public Property Enabled() As Int32
+        Public Property Enabled() As Int32 Implements ITrigger.Enabled
             Get
                 Return _triggerEnabled
             End Get
@@ -573,7 +573,7 @@ Namespace Pribero.Devices
         End Property
 
 
-        Public Property ChannelNumber() As Int32
+        Public Property ChannelNumber() As Int32 Implements ITrigger.ChannelNumber
             Get
                 Return _triggerChannel
             End Get
@@ -583,7 +583,7 @@ Namespace Pribero.Devices
         End Property
 
 
-        Public Property ChannelIndex() As Int32
+        Public Property ChannelIndex() As Int32 Implements ITrigger.ChannelIndex
             Get
                 Return _triggerIndex
             End Get
@@ -592,7 +592,7 @@ Namespace Pribero.Devices
             End Set
         End Property
 
-        Public Property HysteresisValue() As Double
+        Public Property HysteresisValue() As Double Implements ITrigger.HysteresisValue
             Get
                 Return _triggerHysteresis
             End Get
@@ -601,7 +601,7 @@ Namespace Pribero.Devices
             End Set
         End Property
 
-        Public Property Level() As Double
+        Public Property Level() As Double Implements ITrigger.Level
             Get
                 Return _triggerLevel
             End Get
@@ -628,7 +628,7 @@ Namespace Pribero.Devices
             End Set
         End Property
 
-        Public Property ReArm() As Boolean
+        Public Property ReArm() As Boolean Implements ITrigger.ReArm
             Get
                 Return _triggerReArm
             End Get
@@ -637,7 +637,7 @@ Namespace Pribero.Devices
             End Set
         End Property
 
-        Public Property Slope() As Int32
+        Public Property Slope() As Int32 Implements ITrigger.Slope
             Get
                 Return _TriggerSlope
             End Get
@@ -646,7 +646,7 @@ Namespace Pribero.Devices
             End Set
         End Property
 
-        Public Property Units() As String
+        Public Property Units() As String Implements ITrigger.Units
             Get
                 Return _triggerUnits
             End Get
@@ -655,7 +655,7 @@ Namespace Pribero.Devices
             End Set
         End Property
 
-        ReadOnly Property PossibleHysteresisValues() As List(Of Double)
+        ReadOnly Property PossibleHysteresisValues() As List(Of Double) Implements ITrigger.PossibleHysteresisValues
             Get
                 Return _possibleHysteresisValues
             End Get

@@ -371,7 +371,7 @@ Namespace Pribero.Devices
             Get
             End Get
         End Property
-        Public ReadOnly Property StandaloneSupported As Boolean
+        Public ReadOnly Property StandaloneSupported As Boolean Implements Devices.IDevice.StandaloneSupported
             Get
 
                 ' The revision string is parsed as hexadecimal, so "4E" is 78. With a two-digit
@@ -385,7 +385,7 @@ Namespace Pribero.Devices
                 Return _StandaloneFlag
             End Get
         End Property
-        Public ReadOnly Property EthernetSupported As Boolean
+        Public ReadOnly Property EthernetSupported As Boolean Implements Devices.IDevice.EthernetSupported
             Get
                 Dim wasConnectedFlag As Boolean = False
                 ' This reads the _HardwareRev field and not the HardwareRev property. It stays
@@ -433,7 +433,7 @@ Namespace Pribero.Devices
             End Set
         End Property
 
-        Public ReadOnly Property RecordOnPUSupported As Boolean
+        Public ReadOnly Property RecordOnPUSupported As Boolean Implements Devices.IDevice.RecordOnPUSupported
             Get
                 ' This also reads the cached field, so it is False until HardwareRev has been
                 ' read. The threshold of 255 needs "FF" from a two-digit revision.
@@ -600,7 +600,7 @@ Namespace Pribero.Devices
             End Set
         End Property
 
-        Public Property Enabled As Integer
+        Public Property Enabled As Integer Implements Trigger.ITrigger.Enabled
             Get
                 Return _triggerEnabled
             End Get
@@ -609,7 +609,7 @@ Namespace Pribero.Devices
             End Set
         End Property
 
-        Public Property ChannelNumber As Integer
+        Public Property ChannelNumber As Integer Implements Trigger.ITrigger.ChannelNumber
             Get
                 Return _triggerChannel
             End Get
@@ -618,7 +618,7 @@ Namespace Pribero.Devices
             End Set
         End Property
 
-        Public Property ChannelIndex As Integer
+        Public Property ChannelIndex As Integer Implements Trigger.ITrigger.ChannelIndex
             Get
                 Return _triggerIndex
             End Get
@@ -627,7 +627,7 @@ Namespace Pribero.Devices
             End Set
         End Property
 
-        Public Property HysteresisValue As Double
+        Public Property HysteresisValue As Double Implements Trigger.ITrigger.HysteresisValue
             Get
                 Return _triggerHysteresis
             End Get
@@ -636,7 +636,7 @@ Namespace Pribero.Devices
             End Set
         End Property
 
-        Public Property Level As Double
+        Public Property Level As Double Implements Trigger.ITrigger.Level
             Get
                 Return _triggerLevel
             End Get
@@ -663,7 +663,7 @@ Namespace Pribero.Devices
             End Set
         End Property
 
-        Public Property ReArm As Boolean
+        Public Property ReArm As Boolean Implements Trigger.ITrigger.ReArm
             Get
                 Return _triggerReArm
             End Get
@@ -672,7 +672,7 @@ Namespace Pribero.Devices
             End Set
         End Property
 
-        Public Property Slope As Integer
+        Public Property Slope As Integer Implements Trigger.ITrigger.Slope
             Get
                 Return _TriggerSlope
             End Get
@@ -681,7 +681,7 @@ Namespace Pribero.Devices
             End Set
         End Property
 
-        Public Property Units As String
+        Public Property Units As String Implements Trigger.ITrigger.Units
             Get
                 Return _triggerUnits
             End Get
@@ -690,7 +690,7 @@ Namespace Pribero.Devices
             End Set
         End Property
 
-        Public ReadOnly Property PossibleHysteresisValues As List(Of Double)
+        Public ReadOnly Property PossibleHysteresisValues As List(Of Double) Implements Trigger.ITrigger.PossibleHysteresisValues
             Get
                 ' The internal list is returned, so changes made by a caller persist in this
                 ' object.

@@ -445,7 +445,7 @@ Namespace Pribero.Devices
 
             End Get
         End Property
-        Public ReadOnly Property StandaloneSupported() As Boolean
+        Public ReadOnly Property StandaloneSupported() As Boolean Implements IDevice.StandaloneSupported
             Get
                 ' HardwareRev is parsed with Val as hexadecimal, so "FF" gives 255 and passes. The
                 ' first read of HardwareRev may query the device.
@@ -458,7 +458,7 @@ Namespace Pribero.Devices
                 Return _StandaloneFlag
             End Get
         End Property
-        Public ReadOnly Property EthernetSupported() As Boolean
+        Public ReadOnly Property EthernetSupported() As Boolean Implements IDevice.EthernetSupported
             Get
                 'to determine if we support Ethernet we need to check the hardware revision
                 Dim wasConnected As Boolean = False
@@ -514,7 +514,7 @@ Namespace Pribero.Devices
                 _syncSupportedFlag = value
             End Set
         End Property
-        Public ReadOnly Property RecordOnPUSupported() As Boolean
+        Public ReadOnly Property RecordOnPUSupported() As Boolean Implements IDevice.RecordOnPUSupported
             Get
                 ' Same hexadecimal comparison and the same 255 threshold as StandaloneSupported.
                 If Val("&H" + HardwareRev) >= HARDWARE_REV_RECORD_ON_PU_SUPPORTED Then
@@ -648,7 +648,7 @@ Namespace Pribero.Devices
                 _recordingMode = value
             End Set
         End Property
-        Public Property Enabled() As Integer
+        Public Property Enabled() As Integer Implements Trigger.ITrigger.Enabled
             Get
                 Return _triggerEnabled
             End Get
@@ -656,7 +656,7 @@ Namespace Pribero.Devices
                 _triggerEnabled = value
             End Set
         End Property
-        Public Property ChannelNumber() As Integer
+        Public Property ChannelNumber() As Integer Implements Trigger.ITrigger.ChannelNumber
             Get
                 Return _triggerChannel
             End Get
@@ -664,7 +664,7 @@ Namespace Pribero.Devices
                 _triggerChannel = value
             End Set
         End Property
-        Public Property ChannelIndex() As Integer
+        Public Property ChannelIndex() As Integer Implements Trigger.ITrigger.ChannelIndex
             Get
                 Return _triggerIndex
             End Get
@@ -672,7 +672,7 @@ Namespace Pribero.Devices
                 _triggerIndex = value
             End Set
         End Property
-        Public Property HysteresisValue() As Double
+        Public Property HysteresisValue() As Double Implements Trigger.ITrigger.HysteresisValue
             Get
                 Return _triggerHysteresis
             End Get
@@ -680,7 +680,7 @@ Namespace Pribero.Devices
                 _triggerHysteresis = value
             End Set
         End Property
-        Public Property Level() As Double
+        Public Property Level() As Double Implements Trigger.ITrigger.Level
             Get
                 Return _triggerLevel
             End Get
@@ -704,7 +704,7 @@ Namespace Pribero.Devices
                 _preTriggerLength = value
             End Set
         End Property
-        Public Property ReArm() As Boolean
+        Public Property ReArm() As Boolean Implements Trigger.ITrigger.ReArm
             Get
                 Return _triggerReArm
             End Get
@@ -712,7 +712,7 @@ Namespace Pribero.Devices
                 _triggerReArm = value
             End Set
         End Property
-        Public Property Slope() As Integer
+        Public Property Slope() As Integer Implements Trigger.ITrigger.Slope
             Get
                 Return _TriggerSlope
             End Get
@@ -720,7 +720,7 @@ Namespace Pribero.Devices
                 _TriggerSlope = value
             End Set
         End Property
-        Public Property Units() As String
+        Public Property Units() As String Implements Trigger.ITrigger.Units
             Get
                 Return _triggerUnits
             End Get
@@ -731,7 +731,7 @@ Namespace Pribero.Devices
         ''' <summary>
         ''' Returns the live list, not a copy, so changes made by callers affect this device.
         ''' </summary>
-        Public ReadOnly Property PossibleHysteresisValues() As List(Of Double)
+        Public ReadOnly Property PossibleHysteresisValues() As List(Of Double) Implements Trigger.ITrigger.PossibleHysteresisValues
             Get
                 Return _possibleHysteresisValues
             End Get

@@ -2096,7 +2096,7 @@ Public Class DI5108
     ''' creating uninterupted files.
     ''' </returns>
     ''' <remarks></remarks>
-    Public ReadOnly Property StandaloneSupported As Boolean
+    Public ReadOnly Property StandaloneSupported As Boolean Implements IDevice.StandaloneSupported
         Get
             ' The revision is a hexadecimal string: "4E" is 78, the lowest value accepted here. An
             ' empty revision parses as 0 and reads as unsupported.
@@ -2118,7 +2118,7 @@ Public Class DI5108
     ''' Ethernet communication.
     ''' </returns>
     ''' <remarks></remarks>
-    Public ReadOnly Property EthernetSupported As Boolean
+    Public ReadOnly Property EthernetSupported As Boolean Implements IDevice.EthernetSupported
         Get
             Dim wasConnected As Boolean = False
             'bug at rev77 ethernet communication was supported 2/5/2016
@@ -2184,7 +2184,7 @@ Public Class DI5108
     ''' record on power up feature.
     ''' </returns>
     ''' <remarks></remarks>
-    Public ReadOnly Property RecordOnPUSupported() As Boolean
+    Public ReadOnly Property RecordOnPUSupported() As Boolean Implements IDevice.RecordOnPUSupported
         Get
             ' Hexadecimal again: "50" is 80, the lowest value accepted here.
             If Val("&H" & HardwareRev) >= HARDWARE_REV_RECORD_ON_PU_SUPPORTED Then
@@ -2456,7 +2456,7 @@ Public Class DI5108
     ''' Trigger settings are only stored here; these setters neither check ranges nor send anything
     ''' to the device.
     ''' </summary>
-    Public Property Enabled() As Integer
+    Public Property Enabled() As Integer Implements ITrigger.Enabled
         Get
             Return _triggerEnabled
         End Get
@@ -2465,7 +2465,7 @@ Public Class DI5108
         End Set
     End Property
 
-    Public Property ChannelNumber() As Integer
+    Public Property ChannelNumber() As Integer Implements ITrigger.ChannelNumber
         Get
             Return _triggerChannel
         End Get
@@ -2474,7 +2474,7 @@ Public Class DI5108
         End Set
     End Property
 
-    Public Property ChannelIndex() As Integer
+    Public Property ChannelIndex() As Integer Implements ITrigger.ChannelIndex
         Get
             Return _triggerIndex
         End Get
@@ -2483,7 +2483,7 @@ Public Class DI5108
         End Set
     End Property
 
-    Public Property HysteresisValue() As Double
+    Public Property HysteresisValue() As Double Implements ITrigger.HysteresisValue
         Get
             Return _triggerHysteresis
         End Get
@@ -2492,7 +2492,7 @@ Public Class DI5108
         End Set
     End Property
 
-    Public Property Level() As Double
+    Public Property Level() As Double Implements ITrigger.Level
         Get
             Return _triggerLevel
         End Get
@@ -2519,7 +2519,7 @@ Public Class DI5108
         End Set
     End Property
 
-    Public Property ReArm() As Boolean
+    Public Property ReArm() As Boolean Implements ITrigger.ReArm
         Get
             Return _triggerReArm
         End Get
@@ -2528,7 +2528,7 @@ Public Class DI5108
         End Set
     End Property
 
-    Public Property Slope() As Integer
+    Public Property Slope() As Integer Implements ITrigger.Slope
         Get
             Return _TriggerSlope
         End Get
@@ -2537,7 +2537,7 @@ Public Class DI5108
         End Set
     End Property
 
-    Public Property Units() As String
+    Public Property Units() As String Implements ITrigger.Units
         Get
             Return _triggerUnits
         End Get
@@ -2549,7 +2549,7 @@ Public Class DI5108
     ''' <summary>
     ''' Returns the list itself, so changes a caller makes show up here.
     ''' </summary>
-    Public ReadOnly Property PossibleHysteresisValues() As List(Of Double)
+    Public ReadOnly Property PossibleHysteresisValues() As List(Of Double) Implements ITrigger.PossibleHysteresisValues
         Get
             Return _possibleHysteresisValues
         End Get

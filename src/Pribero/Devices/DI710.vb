@@ -118,12 +118,12 @@ Namespace Pribero.Devices
             Return _Running
          End Get
       End Property
-      Public ReadOnly Property StandaloneSupported As Boolean
+      Public ReadOnly Property StandaloneSupported As Boolean Implements IDevice.StandaloneSupported
          Get
             Return _StandaloneFlag
          End Get
       End Property
-      Public ReadOnly Property EthernetSupported As Boolean
+      Public ReadOnly Property EthernetSupported As Boolean Implements IDevice.EthernetSupported
          Get
             Return _ethernetSupportedFlag
          End Get
@@ -336,7 +336,7 @@ Namespace Pribero.Devices
       ''' <summary>
       ''' Always False for this model.
       ''' </summary>
-      Public ReadOnly Property RecordOnPUSupported As Boolean
+      Public ReadOnly Property RecordOnPUSupported As Boolean Implements IDevice.RecordOnPUSupported
 
          Get
             Return False

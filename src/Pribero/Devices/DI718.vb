@@ -119,7 +119,7 @@ Public Class DI718
         End Get
     End Property
 
-    Public ReadOnly Property StandaloneSupported() As Boolean
+    Public ReadOnly Property StandaloneSupported() As Boolean Implements IDevice.StandaloneSupported
         Get
             If (_StandaloneFlag = True) Then
                 Return True
@@ -129,7 +129,7 @@ Public Class DI718
         End Get
     End Property
 
-    Public ReadOnly Property EthernetSupported() As Boolean
+    Public ReadOnly Property EthernetSupported() As Boolean Implements IDevice.EthernetSupported
         Get
             Return _ethernetSupportedFlag
         End Get
@@ -371,7 +371,7 @@ Public Class DI718
             Return New List(Of IChannel)(_Channels)
         End Get
     End Property
-    Public ReadOnly Property RecordOnPUSupported As Boolean
+    Public ReadOnly Property RecordOnPUSupported As Boolean Implements IDevice.RecordOnPUSupported
         Get
             Return False
         End Get

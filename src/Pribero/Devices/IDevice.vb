@@ -99,5 +99,18 @@ Public Interface IDevice
     ''' </summary>
     Function SendCommandWithEcho(ByVal command As String, ByVal returnLength As Integer, ByVal timeout As Integer) As String
 
+    ReadOnly Property RecordOnPUSupported() As Boolean
+    ReadOnly Property StandaloneSupported() As Boolean
+    ReadOnly Property EthernetSupported() As Boolean
+
+    ''' <summary>
+    ''' The Status values that discovery stores: 0 = Available, 1 = Busy, 2 = Recording.
+    ''' </summary>
+    Enum DeviceStatus
+        Available = 0
+        Busy = 1
+        Recording = 2
+    End Enum
+
 End Interface
 End Namespace

@@ -38,7 +38,7 @@ Friend Class AcquisitionTrigger
     ''' Stored as an Integer rather than a Boolean; the constructor sets 0 and any value is
     ''' accepted.
     ''' </summary>
-    Public Property Enabled As Integer
+    Public Property Enabled As Integer Implements ITrigger.Enabled
         Get
             Return _enabled
         End Get
@@ -46,7 +46,7 @@ Friend Class AcquisitionTrigger
             _enabled = value
         End Set
     End Property
-    Public Property ChannelNumber As Integer
+    Public Property ChannelNumber As Integer Implements ITrigger.ChannelNumber
         Get
             Return _channelNumber
         End Get
@@ -54,7 +54,7 @@ Friend Class AcquisitionTrigger
             _channelNumber = value
         End Set
     End Property
-    Public Property ChannelIndex As Integer
+    Public Property ChannelIndex As Integer Implements ITrigger.ChannelIndex
         Get
             Return _channelIndex
         End Get
@@ -62,7 +62,7 @@ Friend Class AcquisitionTrigger
             _channelIndex = value
         End Set
     End Property
-    Public Property HysteresisValue As Double
+    Public Property HysteresisValue As Double Implements ITrigger.HysteresisValue
         Get
             Return _hysteresisValue
         End Get
@@ -70,7 +70,7 @@ Friend Class AcquisitionTrigger
             _hysteresisValue = value
         End Set
     End Property
-    Public Property Level As Double
+    Public Property Level As Double Implements ITrigger.Level
         Get
             Return _level
         End Get
@@ -81,7 +81,7 @@ Friend Class AcquisitionTrigger
     ''' <summary>
     ''' Returns the live list, which starts empty; callers add or remove values directly.
     ''' </summary>
-    Public ReadOnly Property PossibleHysteresisValues As List(Of Double)
+    Public ReadOnly Property PossibleHysteresisValues As List(Of Double) Implements ITrigger.PossibleHysteresisValues
         Get
             Return _PossibleHysteresisValues
         End Get
@@ -106,7 +106,7 @@ Friend Class AcquisitionTrigger
             _preTriggerLength = value
         End Set
     End Property
-    Public Property ReArm As Boolean
+    Public Property ReArm As Boolean Implements ITrigger.ReArm
         Get
             Return _reArm
         End Get
@@ -114,7 +114,7 @@ Friend Class AcquisitionTrigger
             _reArm = value
         End Set
     End Property
-    Public Property Slope As Integer
+    Public Property Slope As Integer Implements ITrigger.Slope
         Get
             Return _slope
         End Get
@@ -122,7 +122,7 @@ Friend Class AcquisitionTrigger
             _slope = value
         End Set
     End Property
-    Public Property Units As String
+    Public Property Units As String Implements ITrigger.Units
         Get
             Return _units
         End Get
