@@ -52,7 +52,7 @@ Module Program
             description = "SIM " & model
             ResetDefaults()
 
-            commandSocket = New UdpClient(New IPEndPoint(IPAddress.Any, 51235))
+            commandSocket = New UdpClient(New IPEndPoint(If(announceIP = "", IPAddress.Any, IPAddress.Parse(announceIP)), 51235))
             Dim discovery As New Thread(AddressOf DiscoveryLoop)
             discovery.IsBackground = True
             discovery.Start()

@@ -1,0 +1,93 @@
+' Test helpers: the Ethernet device stand-in started in the device namespace of the private network
+' the tests run in (netns.sh, $DASH_NET), and pumping the program's window messages while a test waits.
+
+''' <summary>
+''' One running stubs/DeviceSim: New starts it, Dispose stops it.
+''' </summary>
+Public Class DeviceStandIn
+    Implements IDisposable
+
+    Public Shared ReadOnly RepoRoot As String =
+        Path.GetFullPath(Path.Combine(Path.GetDirectoryName(GetType(DeviceStandIn).Assembly.Location), "..", "..", "..", ".."))
+    Public ReadOnly IP As String
+    Private ReadOnly sim As Process
+
+    ''' <param name="args">model, serial, files folder, address (10.77.0.2 or 10.77.0.3)</param>
+    Public Sub New(Optional model As String = "4108", Optional serial As String = "0000A001",
+                   Optional folder As String = "-", Optional address As String = "10.77.0.2")
+        IP = address
+        Dim exe As String = Path.Combine(RepoRoot, "stubs", "DeviceSim", "bin", "Debug", "net48", "DeviceSim.exe")
+        Dim net As String = If(Environment.GetEnvironmentVariable("DASH_NET"), "welrovan")
+        Dim psi As New ProcessStartInfo("ip", String.Join(" ", "netns exec", net & "-dev mono", exe, model, serial, folder, address))
+        psi.UseShellExecute = False
+        psi.RedirectStandardOutput = True
+        sim = Process.Start(psi)
+        sim.StandardOutput.ReadLine()
+    End Sub
+
+    Public Shared Function MakeSamples() As String
+        Dim folder As String = Path.Combine(Path.GetTempPath(), "welrovan-files-" & Guid.NewGuid().ToString("N"))
+        Dim exe As String = Path.Combine(RepoRoot, "stubs", "DeviceSim", "bin", "Debug", "net48", "DeviceSim.exe")
+        Process.Start("mono", exe & " --make-samples " & folder).WaitForExit()
+        Return folder
+    End Function
+
+    Public Sub Dispose() Implements IDisposable.Dispose
+        If Not sim.HasExited Then sim.Kill()
+        sim.WaitForExit()
+    End Sub
+End Class
+
+Public Module Ui
+
+    ''' <summary>
+    ''' Runs the window messages (the program's BeginInvoke'd discovery passes among them) until the
+    ''' condition holds or the time is up; returns the condition.
+    ''' </summary>
+    Public Function PumpUntil(condition As Func(Of Boolean), Optional timeoutMs As Integer = 10000) As Boolean
+        Dim watch As Stopwatch = Stopwatch.StartNew()
+        Do
+            Application.DoEvents()
+            If condition() Then Return True
+            Threading.Thread.Sleep(20)
+        Loop While watch.ElapsedMilliseconds < timeoutMs
+        Return condition()
+    End Function
+
+    ''' <summary>
+    ''' Once a form of type T is open (a modal dialog the program shows), runs the action on it.
+    ''' </summary>
+    Public Sub WhenShown(Of T As Form)(action As Action(Of T))
+        Dim timer As New Timer With {.Interval = 100}
+        AddHandler timer.Tick,
+            Sub()
+                Dim shown As T = Application.OpenForms.OfType(Of T)().FirstOrDefault(Function(f) f.Visible)
+                If shown IsNot Nothing Then
+                    timer.Stop()
+                    timer.Dispose()
+                    action(shown)
+                End If
+            End Sub
+        timer.Start()
+    End Sub
+
+    ''' <summary>
+    ''' A private field of the program's object, read as the program holds it.
+    ''' </summary>
+    Public Function Field(Of T)(owner As Object, name As String) As T
+        Dim flags = Reflection.BindingFlags.Instance Or Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Public
+        Return CType(owner.GetType().GetField(name, flags).GetValue(owner), T)
+    End Function
+
+    ''' <summary>
+    ''' The main window as the program's start builds it (My.Application's OnCreateMainForm), shown.
+    ''' </summary>
+    Public Function StartMainWindow() As Form1
+        Dim app As New WindowsApplication1.My.MyApplication()
+        Dim flags = Reflection.BindingFlags.Instance Or Reflection.BindingFlags.NonPublic
+        app.GetType().GetMethod("OnCreateMainForm", flags).Invoke(app, Nothing)
+        Dim main As Form1 = CType(GetType(Microsoft.VisualBasic.ApplicationServices.WindowsFormsApplicationBase).GetProperty("MainForm", flags).GetValue(app), Form1)
+        main.Show()
+        Return main
+    End Function
+End Module
