@@ -18,11 +18,6 @@ Public Enum DeviceStatus
     Failure = ConnectionError
 End Enum
 
-Public Enum DeviceStates
-    IsNew = 0
-    NotConnected = 1
-End Enum
-
 ''' <summary>DI-4208 acquisition modes (the same codes as DI4718bxModes).</summary>
 Public Enum DI4208AcquisitionMode
     AnalogIn = 0
