@@ -14,8 +14,10 @@
 '       writes three small recordings SAMPLE01.WHC .. SAMPLE03.WHC into the folder and exits.
 '
 ' Ports: UDP 1235 takes "probe47219053disc,<port>" and answers one line to the prober's port.
-' UDP 51235 takes commands; "port N" records the reply port, every other command gets one datagram
-' "<command> <value>" + CR sent from 51235 to the sender's address at the recorded port.
+' UDP 51235 takes commands; "port N" records the port (answered with nothing), every other command
+' gets one datagram "<command> <value>" + CR sent from 51235 to the sender's address and port: the
+' program reconnects from a new local port without a "port" command (Form1.12:55,
+' frmStandaloneSetup.3:86, frmSetClock:46) and reads the replies there.
 Module Program
 
     Private model As String = "4108"
@@ -148,7 +150,7 @@ Module Program
         Dim echo As String = text.TrimEnd(ControlChars.Cr, ControlChars.Lf, ControlChars.NullChar, " "c)
         Dim parts() As String = echo.Split(New Char() {" "c}, StringSplitOptions.RemoveEmptyEntries)
         If parts.Length = 0 Then Return
-        Dim target As New IPEndPoint(sender.Address, If(replyPort > 0, replyPort, sender.Port))
+        Dim target As New IPEndPoint(sender.Address, sender.Port)
         Dim arg As String = If(parts.Length > 1, echo.Substring(echo.IndexOf(" ") + 1).Trim, "")
         Dim value As String = "0"
 
