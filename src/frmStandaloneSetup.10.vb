@@ -351,9 +351,10 @@ Partial Public Class frmStandaloneSetup
 
         If TypeOf currentDevice Is IStorage Then
 
-            ' This runs both for user clicks and when triggered mode unchecks the box.
+            ' This runs both for user clicks and when triggered mode unchecks the box. The flag is
+            ' stored as 1, since MyDeviceHeaderToArray shifts it into bit 5 of header byte 109.
             If chkRemoteStorage.Checked Then
-                CType(currentDevice, IStorage).RemoteStorageEnabled = True
+                CType(currentDevice, IStorage).RemoteStorageEnabled = 1
             Else
                 CType(currentDevice, IStorage).RemoteStorageEnabled = False
             End If
