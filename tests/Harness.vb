@@ -10,6 +10,7 @@ Public Class DeviceStandIn
     Public Shared ReadOnly RepoRoot As String =
         Path.GetFullPath(Path.Combine(Path.GetDirectoryName(GetType(DeviceStandIn).Assembly.Location), "..", "..", "..", ".."))
     Public ReadOnly IP As String
+    Public ReadOnly Received As New Collections.Concurrent.ConcurrentQueue(Of String)
     Private ReadOnly sim As Process
 
     ''' <param name="args">model, serial, files folder, address (10.77.0.2 or 10.77.0.3)</param>
@@ -23,6 +24,17 @@ Public Class DeviceStandIn
         psi.RedirectStandardOutput = True
         sim = Process.Start(psi)
         sim.StandardOutput.ReadLine()
+        ' The stand-in logs each command it gets ("<- ud_start"); the lines are kept in Received,
+        ' which also keeps a long run (a 1536-byte header) from filling the pipe and stalling it.
+        Dim reader As New Threading.Thread(
+            Sub()
+                Dim line As String = sim.StandardOutput.ReadLine()
+                While line IsNot Nothing
+                    Received.Enqueue(line)
+                    line = sim.StandardOutput.ReadLine()
+                End While
+            End Sub) With {.IsBackground = True}
+        reader.Start()
     End Sub
 
     Public Shared Function MakeSamples() As String
