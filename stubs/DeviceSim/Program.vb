@@ -15,7 +15,9 @@
 '
 ' Ports: UDP 1235 takes "probe47219053disc,<port>" and answers one line to the prober's port.
 ' UDP 51235 takes commands; "port N" records the reply port, every other command gets one datagram
-' "<command> <value>" + CR sent from 51235 to the sender's address at the recorded port.
+' "<command> <value>" + CR sent from 51235 back to the sender's address and port: the program's
+' forms connect a fresh socket and send commands without "port" (frmDeviceInfo, frmSetClock), and
+' the callers that send it name their own socket's port, the one a listener streams data to.
 Module Program
 
     Private model As String = "4108"
@@ -148,7 +150,7 @@ Module Program
         Dim echo As String = text.TrimEnd(ControlChars.Cr, ControlChars.Lf, ControlChars.NullChar, " "c)
         Dim parts() As String = echo.Split(New Char() {" "c}, StringSplitOptions.RemoveEmptyEntries)
         If parts.Length = 0 Then Return
-        Dim target As New IPEndPoint(sender.Address, If(replyPort > 0, replyPort, sender.Port))
+        Dim target As New IPEndPoint(sender.Address, sender.Port)
         Dim arg As String = If(parts.Length > 1, echo.Substring(echo.IndexOf(" ") + 1).Trim, "")
         Dim value As String = "0"
 
