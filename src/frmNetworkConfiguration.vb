@@ -52,11 +52,12 @@ Public Class frmNetworkConfiguration
             configvalue = configvalue.Trim(arrTrimChars)
             index = configvalue.Length
 
+            ' Trimmed like the address: a CR left on them fails the TryParse checks in OK.
             command = "netmask"
-            Dim netmask As String = currentDevice.SendCommandWithEcho(command, 7, 200)
+            Dim netmask As String = currentDevice.SendCommandWithEcho(command, 7, 200).Trim(arrTrimChars)
 
             command = "gateway"
-            Dim gateway As String = currentDevice.SendCommandWithEcho(command, 7, 200)
+            Dim gateway As String = currentDevice.SendCommandWithEcho(command, 7, 200).Trim(arrTrimChars)
 
             Dim ip As System.Net.IPAddress = Nothing
             Dim ipTest As Boolean = System.Net.IPAddress.TryParse(configvalue, ip)
