@@ -364,6 +364,10 @@ Partial Public Class Form1
         Dim strNull As String
 
         Try
+            ' Mono's ListViewItem.Checked applies the asked-for state whatever NewValue ends as, so
+            ' a check refused below (NewValue set back to Unchecked) is taken back once it is done.
+            Dim checkedItem As ListViewItem = Me.ListView1.Items(e.Index)
+            If e.NewValue = CheckState.Checked Then Me.BeginInvoke(Sub() If e.NewValue = CheckState.Unchecked Then checkedItem.Checked = False)
 
 
             ' This code will apply only for ListViews in which the Groups property is set. If Not Nothing...
