@@ -72,7 +72,12 @@ Partial Public Class Form1
             ' The folder is opened only when it contains codaspar.bin. A folder without that file
             ' counts as no configuration.
             If (File.Exists(fullConfigFolderName & "\codaspar.bin")) Then
-                System.Diagnostics.Process.Start(fullConfigFolderName)
+                Try
+                    System.Diagnostics.Process.Start(fullConfigFolderName)
+                Catch ex As System.ComponentModel.Win32Exception
+                    ' Mono's shell start opens files but not folders: the desktop's opener does.
+                    System.Diagnostics.Process.Start("xdg-open", """" & fullConfigFolderName.Replace("\", "/") & """")
+                End Try
             Else
                 MsgBox("A folder for this configuration doesn't exist.  Verify you have selected the correct devices.")
             End If
