@@ -1,6 +1,7 @@
 ' The Ethernet jobs run against the device stand-in, each through the main window's own menus,
 ' buttons and dialogs, as a user starts them.
 Public Class EthernetTests
+    Inherits ProgramTest
 
     ''' <summary>
     ''' The main window with the stand-in's row listed and checked, so the menus pick its device.

@@ -3,6 +3,7 @@
 ' Management opens frmFileManagement, which lists (ud_ls), deletes (ud_del) and retrieves through
 ' frmFileProgress (ud_read).
 Public Class FileManagementTests
+    Inherits ProgramTest
 
     ''' <summary>
     ''' Runs action on the frmFileManagement that Configure > File Management opens for the

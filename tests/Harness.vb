@@ -50,6 +50,23 @@ Public Class DeviceStandIn
     End Sub
 End Class
 
+''' <summary>
+''' Base of the test classes that open the program's windows: after each test it disposes the
+''' dialogs the program keeps as default instances (My.Forms), while the window system still runs.
+''' </summary>
+Public MustInherit Class ProgramTest
+    Implements IDisposable
+
+    Public Overridable Sub Dispose() Implements IDisposable.Dispose
+        Dim forms As Object = WindowsApplication1.My.MyProject.Forms
+        For Each p As Reflection.PropertyInfo In forms.GetType().GetProperties()
+            If GetType(Form).IsAssignableFrom(p.PropertyType) AndAlso p.CanWrite Then p.SetValue(forms, Nothing)
+        Next
+        GC.Collect()
+        GC.WaitForPendingFinalizers()
+    End Sub
+End Class
+
 Public Module Ui
 
     ''' <summary>

@@ -2,6 +2,7 @@
 ' about, the list's check rules, the switches and closing, each through Form1's handlers.
 
 Public Class MainWindowTests
+    Inherits ProgramTest
 
     <Fact>
     Public Sub StartWelroVanFindsNoDriverHereSaysSoAndGivesTheButtonBack()

@@ -2,7 +2,7 @@
 ' menu as a user opens it. The stand-in's device is locked (no teadll.dll here), so the form loads
 ' one channel of the stand-in's 8-channel header.
 Public Class StandaloneSetupTests
-    Implements IDisposable
+    Inherits ProgramTest
 
     Private Const Flags As Reflection.BindingFlags = Reflection.BindingFlags.Instance Or Reflection.BindingFlags.NonPublic
     Private ReadOnly sim As New DeviceStandIn()
@@ -27,10 +27,11 @@ Public Class StandaloneSetupTests
         Assert.True(PumpUntil(Function() main.ListView1.Items.Count > 0))
     End Sub
 
-    Public Sub Dispose() Implements IDisposable.Dispose
+    Public Overrides Sub Dispose()
         closer.Dispose()
         main.Close()
         sim.Dispose()
+        MyBase.Dispose()
     End Sub
 
     ''' <summary>
