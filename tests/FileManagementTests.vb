@@ -92,27 +92,14 @@ Public Class FileManagementTests
         Dim offeredName As String = ""
         WithFileManagement(folder,
             Sub(f)
-                ' The save dialog is Mono's file dialog form: its file name box gets the full path.
-                Dim timer As New Timer With {.Interval = 100}
-                AddHandler timer.Tick,
-                    Sub()
-                        Dim dialog As Form = Application.OpenForms.Cast(Of Form)().FirstOrDefault(Function(d) d.Visible AndAlso d.GetType().Name = "DialogForm")
-                        If dialog Is Nothing Then Return
-                        timer.Stop()
-                        timer.Dispose()
-                        Dim box As ComboBox = Descendants(dialog).OfType(Of ComboBox)().First(Function(c) c.Text.EndsWith(".WHC"))
-                        offeredName = box.Text
-                        box.Text = Path.Combine(target, box.Text)
-                        Descendants(dialog).OfType(Of Button)().First(Function(b) b.Text.Replace("&", "") = "Save").PerformClick()
-                    End Sub
-                timer.Start()
+                AnswerFileDialog(
+                    Function(offered)
+                        offeredName = offered
+                        Return Path.Combine(target, offered)
+                    End Function)
                 f.btnRetrieve.PerformClick()
             End Sub)
         Assert.Equal("SAMPLE01.WHC", offeredName)
         Assert.Equal(File.ReadAllBytes(Path.Combine(folder, "SAMPLE01.WHC")), File.ReadAllBytes(Path.Combine(target, "SAMPLE01.WHC")))
     End Sub
-
-    Private Shared Function Descendants(parent As Control) As IEnumerable(Of Control)
-        Return parent.Controls.Cast(Of Control)().SelectMany(Function(c) {c}.Concat(Descendants(c)))
-    End Function
 End Class

@@ -248,33 +248,16 @@ Public Class StandaloneSetupTests
         Try
             InSetup(
                 Sub(f)
-                    FileDialogAnswer(f.SaveFileDialog1, file)
+                    AnswerFileDialog(Function(offered) file)
                     Handler("SaveReferenceToolStripMenuItem_Click").Invoke(f, {f, EventArgs.Empty})
                     Assert.Contains("<SampleInterval>0.01</SampleInterval>", IO.File.ReadAllText(file))
                     f.txtSampleRate.Text = "50"
-                    FileDialogAnswer(f.OpenFileDialog1, file)
+                    AnswerFileDialog(Function(offered) file)
                     Handler("OpenReferenceFileToolStripMenuItem_Click").Invoke(f, {f, EventArgs.Empty})
                     Assert.Equal("10", f.txtSampleRate.Text)
                 End Sub)
         Finally
             IO.File.Delete(file)
         End Try
-    End Sub
-
-    ''' <summary>
-    ''' Once the file dialog is up, types the path into its name box and clicks Save/Open.
-    ''' </summary>
-    Private Sub FileDialogAnswer(dialog As FileDialog, file As String)
-        Dim timer As New Timer With {.Interval = 100}
-        AddHandler timer.Tick,
-            Sub()
-                Dim form As Form = CType(GetType(CommonDialog).GetField("form", Flags).GetValue(dialog), Form)
-                If form IsNot Nothing AndAlso form.Visible Then
-                    timer.Dispose()
-                    CType(GetType(FileDialog).GetField("fileNameComboBox", Flags).GetValue(dialog), ComboBox).Text = file
-                    CType(GetType(FileDialog).GetField("openSaveButton", Flags).GetValue(dialog), Button).PerformClick()
-                End If
-            End Sub
-        timer.Start()
     End Sub
 End Class
