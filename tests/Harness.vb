@@ -101,25 +101,25 @@ Public Module Ui
     End Sub
 
     ''' <summary>
-    ''' Answers the next file dialog shown (Mono's dialog form): its file name box gets answer(the
-    ''' name it offered), and its Save/Open button is clicked, again on each tick until it has closed.
+    ''' Answers the next file dialog shown (Mono's dialog form), once it has stood a tick: its file
+    ''' name box gets answer(the name it offered), and its Save/Open button is clicked.
     ''' </summary>
     Public Sub AnswerFileDialog(answer As Func(Of String, String))
         Dim flags = Reflection.BindingFlags.Instance Or Reflection.BindingFlags.NonPublic
-        Dim answered As Boolean = False
+        Dim seen As Form = Nothing
         Dim timer As New Timer With {.Interval = 100}
         AddHandler timer.Tick,
             Sub()
                 Dim form As Form = Application.OpenForms.Cast(Of Form)().FirstOrDefault(Function(d) d.Visible AndAlso d.GetType().Name = "DialogForm")
-                If form IsNot Nothing Then
-                    Dim dialog As Object = form.GetType().GetField("owner", flags).GetValue(form)
-                    Dim name As ComboBox = CType(GetType(FileDialog).GetField("fileNameComboBox", flags).GetValue(dialog), ComboBox)
-                    If Not answered Then name.Text = answer(name.Text)
-                    answered = True
-                    CType(GetType(FileDialog).GetField("openSaveButton", flags).GetValue(dialog), Button).PerformClick()
-                ElseIf answered Then
-                    timer.Dispose()
+                If form Is Nothing OrElse form IsNot seen Then
+                    seen = form
+                    Return
                 End If
+                timer.Dispose()
+                Dim dialog As Object = form.GetType().GetField("owner", flags).GetValue(form)
+                Dim name As ComboBox = CType(GetType(FileDialog).GetField("fileNameComboBox", flags).GetValue(dialog), ComboBox)
+                name.Text = answer(name.Text)
+                CType(GetType(FileDialog).GetField("openSaveButton", flags).GetValue(dialog), Button).PerformClick()
             End Sub
         timer.Start()
     End Sub
