@@ -245,6 +245,10 @@ Public Class StandaloneSetupTests
         ' Locked, the File menu items are disabled (and the menu hidden); their handlers are run
         ' as a click would run them, and the file dialogs answered with a path.
         Dim file As String = Path.Combine(Path.GetTempPath(), "welrovan-ref-" & Guid.NewGuid().ToString("N") & ".xml")
+        ' The dialogs start in the device's folder beside the program's, which the acquisition
+        ' software's install holds; Mono's Save does nothing while it is missing.
+        Dim models As String = Path.Combine(Path.GetDirectoryName(WindowsApplication1.My.MyProject.Application.Info.DirectoryPath), "4x08E")
+        Directory.CreateDirectory(Path.Combine(models, "0000A001"))
         Try
             InSetup(
                 Sub(f)
@@ -258,6 +262,7 @@ Public Class StandaloneSetupTests
                 End Sub)
         Finally
             IO.File.Delete(file)
+            Directory.Delete(models, True)
         End Try
     End Sub
 End Class
