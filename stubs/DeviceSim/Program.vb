@@ -14,7 +14,7 @@
 '       writes three small recordings SAMPLE01.WHC .. SAMPLE03.WHC into the folder and exits.
 '
 ' Ports: UDP 1235 takes "probe47219053disc,<port>" and answers one line to the prober's port.
-' UDP 51235 takes commands; "port N" records the port (answered with nothing), every other command
+' UDP 51235 takes commands; "port N" is answered with nothing, every other command
 ' gets one datagram "<command> <value>" + CR sent from 51235 to the sender's address and port: the
 ' program reconnects from a new local port without a "port" command (Form1.12:55,
 ' frmStandaloneSetup.3:86, frmSetClock:46) and reads the replies there.
@@ -35,7 +35,6 @@ Module Program
     Private zoneMinutes As String = "0"
     Private clockOffset As TimeSpan = TimeSpan.Zero
     Private recording As Boolean = False
-    Private replyPort As Integer = 0
 
     Private commandSocket As UdpClient
     Private ReadOnly Invariant As CultureInfo = CultureInfo.InvariantCulture
@@ -157,7 +156,6 @@ Module Program
         Console.WriteLine("<- " & echo)
         Select Case parts(0)
             Case "port"
-                replyPort = CInt(Val(arg))
                 Return
             Case "info"
                 value = Info(parts, arg)
