@@ -204,6 +204,13 @@ Public Class EthernetTests
         Using sim As New DeviceStandIn()
             Dim main As Form1 = ListedAndChecked("0000A001")
             Try
+                ' The passes the timer queued before the click are run first (each restarts the
+                ' timer), so none runs inside the menu's own pass.
+                Dim timer1 As Timers.Timer = Field(Of Timers.Timer)(main, "Timer1")
+                Do
+                    timer1.Stop()
+                    PumpUntil(Function() False, 600)
+                Loop While timer1.Enabled
                 main.CreateLogFileToolStripMenuItem.PerformClick()
                 Dim log As String = File.ReadAllText("Dashboard.log")
                 Assert.Contains("Version: ", log)
