@@ -64,6 +64,8 @@ Public MustInherit Class ProgramTest
         Next
         GC.Collect()
         GC.WaitForPendingFinalizers()
+        ' A tick of a closed window's timer may have set the flag without running its pass.
+        inTimer = 0
     End Sub
 End Class
 
@@ -140,6 +142,9 @@ Public Module Ui
         Dim flags = Reflection.BindingFlags.Instance Or Reflection.BindingFlags.NonPublic
         app.GetType().GetMethod("OnCreateMainForm", flags).Invoke(app, Nothing)
         Dim main As Form1 = CType(GetType(Microsoft.VisualBasic.ApplicationServices.WindowsFormsApplicationBase).GetProperty("MainForm", flags).GetValue(app), Form1)
+        ' The program ends with its window; here the next test's window follows, so the closed
+        ' window's discovery timer is stopped with it.
+        AddHandler main.FormClosed, Sub() Field(Of Timers.Timer)(main, "Timer1").Dispose()
         main.Show()
         Return main
     End Function
