@@ -7,7 +7,7 @@
 #   SIM_ARGS="4208 0000B002" ./start.sh     the stand-in's own arguments: [model] [serial]
 set -eu
 cd "$(dirname "$0")"
-export MONO_IOMAP=all
+export MONO_IOMAP=all MONO_HELP_VIEWER=xdg-open
 bin=$PWD/src/bin/Debug/net48
 for p in src/WindowsApplication1 stubs/DeviceSim/DeviceSim stubs/LiveViewer/LiveViewer; do
     dotnet build -v q -nologo "$p.vbproj" >/dev/null
@@ -22,4 +22,4 @@ sim=$!
 trap 'kill $sim 2>/dev/null' EXIT
 x=""; [ -n "${DISPLAY:-}" ] || x="xvfb-run -a"
 cd "$bin"
-../../../../netns.sh app $x mono --debug WindowsApplication1.exe "$@"
+../../../../netns.sh app $x mono --debug "Welrovan Dashboard.exe" "$@"

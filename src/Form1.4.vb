@@ -152,6 +152,8 @@ Partial Public Class Form1
                     strDeviceName = "2108PE"
                 Case "DI-4008E"
                     strDeviceName = "4x08E"
+                Case "DI-4108E"
+                    strDeviceName = "4x08E"
                 Case "DI-1210E"
                     strDeviceName = "1210E"
                 Case "DI-4785E"
@@ -170,8 +172,7 @@ Partial Public Class Form1
                     strDeviceName = "4x08E"
                 Case Else
                     ' Unlisted models use the text after the first "-", so "DI-9999" gives "9999".
-                    ' With no "-", IndexOf returns -1 and the whole name is kept. In this overload
-                    ' "DI-4108E" also lands here and gives "4108E".
+                    ' With no "-", IndexOf returns -1 and the whole name is kept.
                     strDeviceName = modelName.Substring(modelName.IndexOf("-") + 1)
             End Select
             ' The source is fixed before "\drivers" is removed, so only the destination loses that
@@ -205,7 +206,7 @@ Partial Public Class Form1
         End Try
     End Function
     ''' <summary>
-    ''' Same mapping as the two-argument overload, except that "DI-4108E" maps to "4x08E" here.
+    ''' Same mapping as the two-argument overload.
     ''' </summary>
     Private Function CopyCodasparToFolderOld(ByVal modelName As String, ByVal SerialNumer As String, ByVal CommPort As Byte) As String
         'Some device folders in Codasparf do not conform to the model names,

@@ -319,10 +319,11 @@ Partial Public Class Form1
 
             myProcess = Process.Start(NewProcessInfo)
 
-            ' Every serial in the group is logged against the one process started above, since a
+            ' Every serial in the group is recorded against the one process started above, since a
             ' single instance handles all of them.
             For Each itm In mySerialNumbers
                 Try
+                    WelrovanProcesses.Add(itm, myProcess.Id)
                     logText = "WelrovanProcess.Add( " & itm & " , " & myProcess.Id.ToString & ") " & vbNewLine
                     SaveToLogFile(logFileName, logText)
                 Catch ex As Exception

@@ -76,6 +76,10 @@ Public Class frmConfigAnalogChannel
                 CType(currentChannel, Pribero.Channels.ISensor).m = CDbl(txtM.Text)
                 CType(currentChannel, Pribero.Channels.ISensor).b = CDbl(txtB.Text)
                 CType(currentChannel, Pribero.Channels.ISensor).SensorUnits = txtUnits.Text
+                ' Configure Device writes the scaling from the sensor range: the values m * count + b
+                ' at both ends of the channel's data range.
+                CType(currentChannel, Pribero.Channels.ISensor).SensorInputRange.Maximum = CDbl(txtM.Text) * (currentChannel.DataRange.Maximum + 1) + CDbl(txtB.Text)
+                CType(currentChannel, Pribero.Channels.ISensor).SensorInputRange.Minimum = CDbl(txtM.Text) * currentChannel.DataRange.Minimum + CDbl(txtB.Text)
             End If
 
             Me.DialogResult = Windows.Forms.DialogResult.OK

@@ -52,7 +52,6 @@ Public Class frmNetworkConfiguration
             configvalue = configvalue.Trim(arrTrimChars)
             index = configvalue.Length
 
-            ' Trimmed like the address: a CR left on them fails the TryParse checks in OK.
             command = "netmask"
             Dim netmask As String = currentDevice.SendCommandWithEcho(command, 7, 200).Trim(arrTrimChars)
 

@@ -351,8 +351,7 @@ Partial Public Class frmStandaloneSetup
 
         If TypeOf currentDevice Is IStorage Then
 
-            ' This runs both for user clicks and when triggered mode unchecks the box. The flag is
-            ' stored as 1, since MyDeviceHeaderToArray shifts it into bit 5 of header byte 109.
+            ' This runs both for user clicks and when triggered mode unchecks the box.
             If chkRemoteStorage.Checked Then
                 CType(currentDevice, IStorage).RemoteStorageEnabled = 1
             Else

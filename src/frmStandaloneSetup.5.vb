@@ -26,7 +26,7 @@ Partial Public Class frmStandaloneSetup
         Dim digitalChannels As Integer = 0
         Dim sampleRateChange As Boolean
         Dim sampleInterval As Double
-        Dim sampleRange As Pribero.Range(Of Double)
+        Dim sampleRange As SampleIntervalRange
         Dim sampleAsString As String
         Dim triggerChanFound As Boolean = False
         Dim channelIndex As Integer = 0

@@ -1,4 +1,4 @@
-' The main window's own jobs (issue 7): launching, live view, data folder, expert mode, unlock,
+' The main window's own jobs: launching, live view, data folder, expert mode, unlock,
 ' about, the list's check rules, the switches and closing, each through Form1's handlers.
 
 Public Class MainWindowTests
@@ -30,6 +30,7 @@ Public Class MainWindowTests
 
     <Fact>
     Public Sub LaunchFolderAndCommandLinesComeFromTheCheckedRows()
+        Dim models As String = Path.Combine(Path.GetDirectoryName(WindowsApplication1.My.MyProject.Application.Info.DirectoryPath), "4x08E")
         Using a As New DeviceStandIn(), b As New DeviceStandIn("4208", "0000B002", address:="10.77.0.3")
             Dim main As Form1 = StartMainWindow()
             Try
@@ -58,8 +59,15 @@ Public Class MainWindowTests
                 Assert.Equal("0", Run(main, "CreateCommandLineOld", line))
                 Assert.EndsWith("\4x08E\LITE316ANT.EXE", CStr(line(3)))
                 Assert.Equal("-DDI370NT.DLL -N10.77.0.2,3", line(4))
+                ' The model's configuration is copied into a folder of the group's name.
+                Directory.CreateDirectory(models)
+                File.WriteAllText(Path.Combine(models, "codaspar.bin"), "")
+                Dim copy As Reflection.MethodInfo = GetType(Form1).GetMethod("CopyCodasparToFolderOld", Reflection.BindingFlags.Instance Or Reflection.BindingFlags.NonPublic, Nothing, {GetType(String), GetType(String)}, Nothing)
+                Assert.EndsWith("\4x08E\0000A001210d5be0", CStr(copy.Invoke(main, {"DI-4108E", "0000A001210d5be0"})))
+                Assert.True(File.Exists(Path.Combine(models, "0000A001210d5be0", "codaspar.bin")))
             Finally
                 main.Close()
+                If Directory.Exists(models) Then Directory.Delete(models, True)
             End Try
         End Using
     End Sub
@@ -158,6 +166,32 @@ Public Class MainWindowTests
                 Assert.True(about)
             Finally
                 main.Close()
+            End Try
+        End Using
+    End Sub
+
+    ''' <summary>
+    ''' Help > View Help hands the help address to the viewer named in MONO_HELP_VIEWER, here a
+    ''' script that writes down what it is given.
+    ''' </summary>
+    <Fact>
+    Public Sub ViewHelpHandsTheHelpAddressToTheHelpViewer()
+        Dim viewer As String = Path.GetTempFileName(), given As String = viewer & ".url"
+        File.WriteAllText(viewer, "#!/bin/sh" & vbLf & "echo ""$1"" > """ & given & """" & vbLf)
+        Process.Start("chmod", "+x " & viewer).WaitForExit()
+        Environment.SetEnvironmentVariable("MONO_HELP_VIEWER", viewer)
+        Using shown As New Messages()
+            Dim main As Form1 = StartMainWindow()
+            Try
+                main.HelpToolStripMenuItem.ShowDropDown()
+                main.ViewStripMenuItem.PerformClick()
+                main.HelpToolStripMenuItem.HideDropDown()
+                Assert.True(PumpUntil(Function() File.Exists(given) AndAlso File.ReadAllText(given).Trim() = "https://www.devicehelp.example/helpfiles/WelrovanDashboard.html"), String.Join(" / ", shown.Texts))
+            Finally
+                main.Close()
+                Environment.SetEnvironmentVariable("MONO_HELP_VIEWER", Nothing)
+                File.Delete(viewer)
+                File.Delete(given)
             End Try
         End Using
     End Sub

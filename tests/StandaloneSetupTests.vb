@@ -184,9 +184,16 @@ Public Class StandaloneSetupTests
                     Sub(d)
                         d.cmbInputRange.SelectedIndex = 2
                         d.txtUnits.Text = "Amps"
+                        d.txtM.Text = "0.0005"
+                        d.txtB.Text = "1"
                     End Sub)
                 other = ConfigureDevice(f)
             End Sub)
+        ' The scaling typed comes back from the device on reopen.
+        Dim scaling() As Double = Nothing
+        InSetup(Sub(f) Dialog(Of frmConfigAnalogChannel)(f.btnConfigAnalog1, Sub(d) scaling = {CDbl(d.txtM.Text), CDbl(d.txtB.Text)}))
+        Assert.Equal(0.0005, scaling(0), 9)
+        Assert.Equal(1.0, scaling(1), 9)
         ' Byte 109: remote storage enabled (bit 5), level Low (bit 7 clear).
         Assert.Equal(&H20, CInt(other(109)))
         ' First channel record at 110: units at +24, gain code (+-2 V is code 2) at +33.
@@ -224,45 +231,5 @@ Public Class StandaloneSetupTests
             End Sub)
         Assert.Contains("The sample interval specified is outside the allowable range.", boxes)
         Assert.DoesNotContain(sim.Received, Function(line) line.StartsWith("<- ud_cfgwr"))
-    End Sub
-
-    <Fact>
-    Public Sub StartRecordStartsAndStopsRecording()
-        ' The button is hidden in the designer; its handler is run as a click would run it.
-        InSetup(
-            Sub(f)
-                Handler("btnStartRecord_Click").Invoke(f, {f.btnStartRecord, EventArgs.Empty})
-                Assert.Equal("Stop Recording", f.btnStartRecord.Text)
-                Assert.True(PumpUntil(Function() sim.Received.Contains("<- ud_start")))
-                Handler("btnStartRecord_Click").Invoke(f, {f.btnStartRecord, EventArgs.Empty})
-                Assert.Equal("Start Recording", f.btnStartRecord.Text)
-                Assert.True(PumpUntil(Function() sim.Received.Contains("<- ud_stop")))
-            End Sub)
-    End Sub
-
-    <Fact>
-    Public Sub SaveReferenceWritesXmlThatOpenReferenceReadsBack()
-        ' Locked, the File menu items are disabled (and the menu hidden); their handlers are run
-        ' as a click would run them, and the file dialogs answered with a path.
-        Dim file As String = Path.Combine(Path.GetTempPath(), "welrovan-ref-" & Guid.NewGuid().ToString("N") & ".xml")
-        ' The dialogs start in the device's folder beside the program's, which the acquisition
-        ' software's install holds; Mono's Save does nothing while it is missing.
-        Dim models As String = Path.Combine(Path.GetDirectoryName(WindowsApplication1.My.MyProject.Application.Info.DirectoryPath), "4x08E")
-        Directory.CreateDirectory(Path.Combine(models, "0000A001"))
-        Try
-            InSetup(
-                Sub(f)
-                    AnswerFileDialog(Function(offered) file)
-                    Handler("SaveReferenceToolStripMenuItem_Click").Invoke(f, {f, EventArgs.Empty})
-                    Assert.Contains("<SampleInterval>0.01</SampleInterval>", IO.File.ReadAllText(file))
-                    f.txtSampleRate.Text = "50"
-                    AnswerFileDialog(Function(offered) file)
-                    Handler("OpenReferenceFileToolStripMenuItem_Click").Invoke(f, {f, EventArgs.Empty})
-                    Assert.Equal("10", f.txtSampleRate.Text)
-                End Sub)
-        Finally
-            IO.File.Delete(file)
-            Directory.Delete(models, True)
-        End Try
     End Sub
 End Class

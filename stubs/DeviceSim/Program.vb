@@ -1,6 +1,6 @@
 ' DeviceSim: a stand-in for one Ethernet data-acquisition instrument. A real device can't be had,
 ' so this small console program answers the program's discovery probe and its text commands the
-' way the callers in src/ expect (see /work/shared/ETHERNET.md). It references nothing of the
+' way the callers in src/ expect. It references nothing of the
 ' program. Run it only inside the private network namespace (netns.sh dev ...).
 '
 ' Usage:

@@ -73,7 +73,7 @@ Partial Public NotInheritable Class Discovery
             ' Available bytes, and the last element stays zero.
             Dim bytesA0Reply(testCon.Available) As Byte
             Dim bytesRead As Integer = testCon.Read(bytesA0Reply, 0, testCon.Available)
-            Dim A0Reply() As Byte = GetBytesAfterSignature(bytesA0Reply, Encoding.ASCII.GetBytes("A0"), 0, 7)   'the 7 letters of "pribero"
+            Dim A0Reply() As Byte = GetBytesAfterSignature(bytesA0Reply, Encoding.ASCII.GetBytes("A0"), 0, 7)
             Dim A0Reply1 As String = Encoding.ASCII.GetString(A0Reply)
 
             ' LCase makes the maker check ignore case.
@@ -142,7 +142,7 @@ Partial Public NotInheritable Class Discovery
                 A0Reply = GetBytesAfterSignature(bytesA0Reply, Encoding.ASCII.GetBytes("NZ"), 0, 8)
                 A0Reply1 = Encoding.ASCII.GetString(A0Reply)
 
-                testDI710.SerialNumber(0) = A0Reply1   'SerialNumber is a List(Of String)
+                testDI710.SerialNumber(0) = A0Reply1
                 ' Only the probe connection is closed. The device keeps newTestCon.
                 testCon.Disconnect()
                 If logFileDiscoverCount = 0 Then

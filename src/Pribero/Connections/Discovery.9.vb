@@ -78,7 +78,7 @@ Partial Public NotInheritable Class Discovery
             Dim myerr As String = ex.Message
         End Try
 
-        'Code that discover DI-710 and DI-718 unit that are sending broadcast UDP packets. Covered by ListenerFTDI.
+        'Code that discover DI-710 and DI-718 unit that are sending broadcast UDP packets. Covered by ListenUDP.
 
     End Sub
 
