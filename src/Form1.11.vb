@@ -175,6 +175,11 @@ Partial Public Class Form1
             root = Directory.GetParent(My.Application.Info.DirectoryPath)
             combinedPath = root.FullName & "\" & ListView1.CheckedItems(0).SubItems(3).Text.Substring(0, matchIndex)
 
+            If Not Directory.Exists(combinedPath) Then
+                MsgBox("Cannot find Hardware manual in " & combinedPath)
+                Exit Sub
+            End If
+
             ' Get a list of all files in folder that end with "manual.pdf"
             files = Directory.GetFiles(combinedPath, "*manual.pdf", SearchOption.TopDirectoryOnly)
 
@@ -277,6 +282,7 @@ Partial Public Class Form1
 
             ElseIf ListView1.CheckedItems.Count = 1 Then
                 ' One device selected
+                myDevice = Nothing
                 For Each de As KeyValuePair(Of String, Pribero.Devices.IDevice) In myDevices
                     Dim dev As Pribero.Devices.IDevice = de.Value
                     ' Column 1 is matched against the device's first serial number, and the match
@@ -303,45 +309,52 @@ Partial Public Class Form1
 
                 If IsNothing(myDevice) Then
                     MsgBox("no device selected")
-                End If
-                ' Clock, channel and file setup need standalone support and exactly one serial
-                ' number. A device that reports several serial numbers is not configured from
-                ' here.
-                If myDevice.StandaloneSupported And (myDevice.SerialNumber.Count = 1) Then
-                    SetClockToolStripMenuItem.Enabled = True    ' allow set clock if stand alone supported
-                    ConfigureChannelsToolStripMenuItem.Enabled = True
-                    FileManagementToolStripMenuItem.Enabled = True
-                    logText = "Standalone supported."
-                    SaveToLogFile(logFileName, logText)
-                Else
                     SetClockToolStripMenuItem.Enabled = False
                     ConfigureChannelsToolStripMenuItem.Enabled = False
-                    FileManagementToolStripMenuItem.Enabled = False
-                    logText = "Standalone not supported."
-                    SaveToLogFile(logFileName, logText)
-
-                End If
-
-                ' File management is enabled only in the standalone branch above. This ethernet
-                ' test and the UDP test below can only turn it off, so it ends up enabled only for
-                ' a standalone, ethernet device on a UDP connection.
-                If myDevice.EthernetSupported = True Then
-                    ConfigureEthernetToolStripMenuItem.Enabled = True
-                    logText = "Ethernet supported."
-                    SaveToLogFile(logFileName, logText)
-                Else
                     ConfigureEthernetToolStripMenuItem.Enabled = False
+                    DigitalIODirectionToolStripMenuItem.Enabled = False
+                    DeviceInfoToolStripMenuItem.Enabled = False
                     FileManagementToolStripMenuItem.Enabled = False
-                    logText = "Ethernet not supported."
-                    SaveToLogFile(logFileName, logText)
-                End If
+                ElseIf ListView1.CheckedItems.Count = 1 Then
+                    ' Clock, channel and file setup need standalone support and exactly one serial
+                    ' number. A device that reports several serial numbers is not configured from
+                    ' here.
+                    If myDevice.StandaloneSupported And (myDevice.SerialNumber.Count = 1) Then
+                        SetClockToolStripMenuItem.Enabled = True    ' allow set clock if stand alone supported
+                        ConfigureChannelsToolStripMenuItem.Enabled = True
+                        FileManagementToolStripMenuItem.Enabled = True
+                        logText = "Standalone supported."
+                        SaveToLogFile(logFileName, logText)
+                    Else
+                        SetClockToolStripMenuItem.Enabled = False
+                        ConfigureChannelsToolStripMenuItem.Enabled = False
+                        FileManagementToolStripMenuItem.Enabled = False
+                        logText = "Standalone not supported."
+                        SaveToLogFile(logFileName, logText)
 
-                If TypeOf (myDevice.Connection) Is Pribero.Connections.UDPConnection Then
-                Else
-                    FileManagementToolStripMenuItem.Enabled = False
-                End If
+                    End If
 
-                DigitalIODirectionToolStripMenuItem.Enabled = True
+                    ' File management is enabled only in the standalone branch above. This ethernet
+                    ' test and the UDP test below can only turn it off, so it ends up enabled only
+                    ' for a standalone, ethernet device on a UDP connection.
+                    If myDevice.EthernetSupported = True Then
+                        ConfigureEthernetToolStripMenuItem.Enabled = True
+                        logText = "Ethernet supported."
+                        SaveToLogFile(logFileName, logText)
+                    Else
+                        ConfigureEthernetToolStripMenuItem.Enabled = False
+                        FileManagementToolStripMenuItem.Enabled = False
+                        logText = "Ethernet not supported."
+                        SaveToLogFile(logFileName, logText)
+                    End If
+
+                    If TypeOf (myDevice.Connection) Is Pribero.Connections.UDPConnection Then
+                    Else
+                        FileManagementToolStripMenuItem.Enabled = False
+                    End If
+
+                    DigitalIODirectionToolStripMenuItem.Enabled = True
+                End If
             Else
                 ' More than one selected
                 SetClockToolStripMenuItem.Enabled = False
@@ -443,13 +456,13 @@ Partial Public Class Form1
             ElseIf ListView1.CheckedItems.Count = 0 Then
                 Exit Sub
             Else
-                ' The polling timer stays stopped for the whole modal dialog. It is restarted only
-                ' after the dialog closes, and only if bDiscoverDevicesButton is False.
-                Timer1.Stop()
-
                 If IsNothing(myDevice) Then
                     Exit Sub
                 End If
+
+                ' The polling timer stays stopped for the whole modal dialog. It is restarted only
+                ' after the dialog closes, and only if bDiscoverDevicesButton is False.
+                Timer1.Stop()
 
 
                 ' DI-2160 units get the event recorder form, and every other model gets the
@@ -611,6 +624,9 @@ Partial Public Class Form1
             ElseIf ListView1.CheckedItems.Count = 0 Then
                 Exit Sub
             Else
+                If IsNothing(myDevice) Then
+                    Exit Sub
+                End If
                 If TypeOf (myDevice.Connection) Is Pribero.Connections.LibUSBConnection Then
                     If Not DirectCast(myDevice.Connection, Pribero.Connections.LibUSBConnection).IsConnected Then
                         DirectCast(myDevice.Connection, Pribero.Connections.LibUSBConnection).Connect()
@@ -645,7 +661,8 @@ Partial Public Class Form1
 
 
                 ' The first 8 characters of the reply are compared with the serial number. A reply
-                ' shorter than 8 characters throws, and the Catch only logs it.
+                ' shorter than 8 characters throws, and the Catch logs it, closes a connection
+                ' opened here and restarts polling.
                 If result.Substring(0, 8) = myDevice.SerialNumber.Item(0) Then
                     MsgBox("Device description changed to: " & result)
                 Else
@@ -671,6 +688,15 @@ Partial Public Class Form1
         Catch ex As Exception
             logText = "Error in " & ex.TargetSite.Name & vbNewLine & ex.Message & vbNewLine & ex.StackTrace
             SaveToLogFile(logFileName, logText)
+            If Not connectFlag AndAlso Not IsNothing(myDevice) Then
+                Try
+                    myDevice.Connection.Disconnect()
+                Catch ex2 As Exception
+                    logText = "Error: " & ex2.Message
+                    SaveToLogFile(logFileName, logText)
+                End Try
+            End If
+            If bDiscoverDevicesButton = False Then Timer1.Start()
 
         End Try
 
@@ -725,6 +751,7 @@ Partial Public Class Form1
             myDevice.Connection.Connect()
             If myDevice.Connection.IsConnected = False Then
                 MsgBox("WelroVan Dashboard is not able to communicate with the selected device.  Confirm device is not being used by another application.")
+                Exit Try
             End If
 
             response = myDevice.SendCommandWithEcho(cmd, 1, 200)

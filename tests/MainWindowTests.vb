@@ -119,6 +119,14 @@ Public Class MainWindowTests
                 rows("0000A001").Checked = True
                 Assert.Equal("Stop Stand Alone Recording", main.btnStartRecording.Text)
                 Assert.False(main.btnStartWelroVan.Enabled)
+                ' A recording device is not configured: the Configure menu unchecks it and keeps
+                ' its items off.
+                main.ConfigureToolStripMenuItem.ShowDropDown()
+                Assert.False(main.SetClockToolStripMenuItem.Enabled)
+                Assert.False(main.ConfigureChannelsToolStripMenuItem.Enabled)
+                Assert.False(main.FileManagementToolStripMenuItem.Enabled)
+                main.ConfigureToolStripMenuItem.HideDropDown()
+                rows("0000A001").Checked = True
                 Environment.CurrentDirectory = beside
                 main.btnViewLiveData.PerformClick()
                 Environment.CurrentDirectory = here
