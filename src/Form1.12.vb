@@ -80,9 +80,11 @@ Partial Public Class Form1
                 MsgBox("Please select a device and try again.")
             End If
         Catch ex As Exception
-            ' Errors here are only written to the log file. The user sees no message.
+            ' Errors here are written to the log file and shown to the user.
             logText = "Error in " & ex.TargetSite.Name & vbCrLf & ex.Message & vbCrLf & ex.StackTrace
             SaveToLogFile(logFileName, logText)
+            If bfound AndAlso myDevice.Connection.IsConnected Then myDevice.Connection.Disconnect()
+            MsgBox(ex.Message)
         End Try
 
     End Sub
@@ -185,9 +187,9 @@ Partial Public Class Form1
                 'Continue…
             End If
 
-            Timer1.Stop()
             If IsNothing(myDevice) Then
             Else
+                Timer1.Stop()
                 With frmDeviceInfo
                     .Device = myDevice                      '<- here is what we pass to the form. calling form according to name          
                     .ShowDialog()
@@ -223,9 +225,9 @@ Partial Public Class Form1
             End If
 
 
-            Timer1.Stop()
             If IsNothing(myDevice) Then
             Else
+                Timer1.Stop()
                 With frmDeviceInfo
                     .Device = myDevice                      '<- here is what we pass to the form. calling form according to name          
                     .ShowDialog()
@@ -257,9 +259,9 @@ Partial Public Class Form1
                 'Continue…
             End If
 
-            Timer1.Stop()
             If IsNothing(myDevice) Then
             Else
+                Timer1.Stop()
                 ' As with the other dialogs, the form is disposed after closing, so each unlock
                 ' attempt starts from a new form.
                 With frmUnlockCode
