@@ -336,7 +336,7 @@ Partial Public Class Form1
         If m_usbDevice IsNot Nothing Then Return
 
         Dim regDevice As UsbRegistry
-        regDevice = UsbDevice.AllDevices(1)
+        regDevice = UsbDevice.AllDevices(0)
 
         m_usbFinder.Vid = &H683
         m_usbFinder.Pid = &H2008
