@@ -233,11 +233,12 @@ Partial Public Class Form1
     ''' </summary>
     Function UpdateConfigFile(ByRef DeviceList As List(Of ListViewItem), ByVal CodasParDirectory As String, Optional ByVal sync As Boolean = False) As String
         Dim retval As String
+        Dim _writer As System.Xml.XmlTextWriter = Nothing
 
         Try
             Dim sConfigFile As String = CodasParDirectory
             sConfigFile = sConfigFile & "\session.xml"
-            Dim _writer As New System.Xml.XmlTextWriter(sConfigFile, Encoding.ASCII)
+            _writer = New System.Xml.XmlTextWriter(sConfigFile, Encoding.ASCII)
             Dim device As ListViewItem
             _writer.Formatting = Xml.Formatting.Indented
 
@@ -263,6 +264,7 @@ Partial Public Class Form1
                     logText = "Error in " & ex.TargetSite.Name & vbNewLine & ex.Message & vbNewLine & ex.StackTrace
                     SaveToLogFile(logFileName, logText)
 
+                    _writer.Close()
                     retval = -2
                     Return retval
                 End Try
@@ -276,6 +278,7 @@ Partial Public Class Form1
         Catch ex As Exception
             logText = "Error in " & ex.TargetSite.Name & vbNewLine & ex.Message & vbNewLine & ex.StackTrace
             SaveToLogFile(logFileName, logText)
+            If _writer IsNot Nothing Then _writer.Close()
             retval = -1
         End Try
         Return retval
