@@ -231,7 +231,7 @@ Partial Public Class Form1
                                             If strSubnet = GetSubnet(ip) Then
                                                 SerialNumber = ""
                                                 For i As Integer = 0 To 2
-                                                    If n = i Then
+                                                    If n <= i Then
                                                         SerialNumber &= parts(i) & "."
                                                     End If
                                                 Next
@@ -298,7 +298,7 @@ Partial Public Class Form1
             Dim Folder As String = ""
 
             'sort the list by serial number
-            DeviceList.Sort()
+            DeviceList.Sort(Function(x, y) String.Compare(x.Name, y.Name))
             For Each lvi As ListViewItem In DeviceList
                 If lvi.Group.Name = lGroup.Name Then
                     list.Add(lvi.Name.ToString)
