@@ -209,9 +209,9 @@ Partial Public Class Form1
                         If (ListView1.CheckedItems.Count = 1) Then
                             If (ListView1.CheckedItems.Item(0).SubItems(1).Text = dev.SerialNumber(0)) Then
                                 ' Val reads only the leading number of FirmwareRev, so "130" gives
-                                ' 130 and text with no leading digits gives 0. And evaluates both
-                                ' sides, so the cast always runs.
-                                If (CType(dev.Connection, Pribero.Connections.UDPConnection).UDPKey <> 0) And (Val(dev.FirmwareRev) > 127) Then
+                                ' 130 and text with no leading digits gives 0. AndAlso skips the
+                                ' cast when the connection is not a UDP one.
+                                If (TypeOf dev.Connection Is Pribero.Connections.UDPConnection) AndAlso (CType(dev.Connection, Pribero.Connections.UDPConnection).UDPKey <> 0) AndAlso (Val(dev.FirmwareRev) > 127) Then
                                     btnViewLiveData.Enabled = False
                                 Else
                                     btnViewLiveData.Enabled = True
