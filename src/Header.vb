@@ -108,11 +108,11 @@ Module Header
             Dim tempShort1 As Int16
             ' The readers decode word 102 as bits 15-14 window type, bit 13 FFT type and bits 12-0
             ' frequency (0-8191).
-            tempShort1 = myWDHHeader.FFTWindowType << 14 Or myWDHHeader.FFTType << 13 Or myWDHHeader.FFTFrequency
+            tempShort = CUShort(myWDHHeader.FFTWindowType) << 14 Or CUShort(myWDHHeader.FFTType) << 13 Or myWDHHeader.FFTFrequency
             ' From here on myRegisterArray is the 2-byte result of GetBytes. Later single-byte
             ' fields reuse index 0 and the storage-mode word uses indices 0 and 1, so it must keep
             ' at least two elements.
-            myRegisterArray = BitConverter.GetBytes(tempShort1)
+            myRegisterArray = BitConverter.GetBytes(tempShort)
             Array.Copy(myRegisterArray, 0, myByteArray, 102, 2)
 
             ' Byte 104 holds the moving-average factor in bits 5-4 and magnification in bits 3-0.
@@ -128,7 +128,7 @@ Module Header
             ' Word 106 shares the trigger level with the mode flag in bit 0, and And binds tighter
             ' than Or here. Readers keep bits 15-2 as the level and bit 0 as the mode: a stored
             ' 0x0105 reads back as level 0x0104 (260) and mode 1.
-            tempShort1 = myWDHHeader.TriggerLevel And &HFFFEUS Or myWDHHeader.triggerMode
+            tempShort1 = myWDHHeader.TriggerLevel And &HFFFES Or myWDHHeader.triggerMode
             myRegisterArray = BitConverter.GetBytes(tempShort1)
             Array.Copy(myRegisterArray, 0, myByteArray, 106, 2)
 
@@ -186,11 +186,10 @@ Module Header
             Next
             myRegisterArray(0) = myWDHHeader.FileStorageMode
             myRegisterArray(1) = 128
-            ' The mode byte and a fixed 0x80 byte go straight after the last table slot. Every
-            ' reader takes the mode from HeaderSize - 2, so the two agree only when the slots end
-            ' two bytes before the end of the header. With a 1156-byte header that holds: 110 + 29
-            ' * 36 = 1154.
-            Array.Copy(myRegisterArray, 0, myByteArray, iChannelTableIndex + (iChannelTableCount * iChannelInfoSize), 2)
+            ' The mode byte and a fixed 0x80 byte go at HeaderSize - 2, where every reader takes
+            ' the mode. With a 1156-byte header this is also straight after the last table slot:
+            ' 110 + 29 * 36 = 1154.
+            Array.Copy(myRegisterArray, 0, myByteArray, iHeaderSize - 2, 2)
 
             Return myByteArray
 
@@ -293,8 +292,8 @@ Module Header
 
 
             Dim tempShort1 As Int16
-            tempShort1 = myWDHHeader.FFTWindowType << 14 Or myWDHHeader.FFTType << 13 Or myWDHHeader.FFTFrequency
-            myRegisterArray = BitConverter.GetBytes(tempShort1)
+            tempShort = CUShort(myWDHHeader.FFTWindowType) << 14 Or CUShort(myWDHHeader.FFTType) << 13 Or myWDHHeader.FFTFrequency
+            myRegisterArray = BitConverter.GetBytes(tempShort)
             Array.Copy(myRegisterArray, 0, myByteArray, 102, 2)
 
             myRegisterArray(0) = myWDHHeader.FFTMovingAverageFactor << 4 Or myWDHHeader.FFTMagnification
@@ -305,7 +304,7 @@ Module Header
 
             ' This encoder clears bits 1-0 of the level before the mode is Or-ed in. The WDHHeader
             ' overload clears only bit 0. Readers keep bits 15-2 as the level either way.
-            tempShort1 = myWDHHeader.TriggerLevel And &HFFFCUS Or myWDHHeader.triggerMode
+            tempShort1 = myWDHHeader.TriggerLevel And &HFFFCS Or myWDHHeader.triggerMode
             myRegisterArray = BitConverter.GetBytes(tempShort1)
             Array.Copy(myRegisterArray, 0, myByteArray, 106, 2)
 
@@ -347,9 +346,9 @@ Module Header
             Next
             myRegisterArray(0) = myWDHHeader.FileStorageMode
             myRegisterArray(1) = 128
-            ' With a 1156-byte header this is 110 + 29 * 36 = 1154. After the two-byte word
-            ' iArrayIndex is 1156, so the data block starts exactly at HeaderSize.
-            iArrayIndex = iChannelTableIndex + (iChannelTableCount * iChannelInfoSize)
+            ' The word goes at HeaderSize - 2, where every reader takes the mode. After it
+            ' iArrayIndex is HeaderSize, so the data block starts exactly there.
+            iArrayIndex = iHeaderSize - 2
             Array.Copy(myRegisterArray, 0, myByteArray, iArrayIndex, 2)
             iArrayIndex = iArrayIndex + 2
             ' The data block is written as zeros, and only its length matters here.
@@ -477,8 +476,8 @@ Module Header
 
 
             Dim tempShort1 As Int16
-            tempShort1 = myWDHHeader.FFTWindowType << 14 Or myWDHHeader.FFTType << 13 Or myWDHHeader.FFTFrequency
-            myRegisterArray = BitConverter.GetBytes(tempShort1)
+            tempInt = CInt(myWDHHeader.FFTWindowType) << 14 Or CInt(myWDHHeader.FFTType) << 13 Or myWDHHeader.FFTFrequency
+            myRegisterArray = BitConverter.GetBytes(CUShort(tempInt))
             Array.Copy(myRegisterArray, 0, myByteArray, 102, 2)
 
             myRegisterArray(0) = myWDHHeader.FFTMovingAverageFactor << 4 Or myWDHHeader.FFTMagnification
@@ -487,7 +486,7 @@ Module Header
             myRegisterArray(0) = myWDHHeader.TriggerSlope << 7 Or myWDHHeader.DisplayMode << 5 Or myWDHHeader.EraseBarFlag << 4 Or myWDHHeader.TriggerChannelSource
             Array.Copy(myRegisterArray, 0, myByteArray, 105, 1)
 
-            tempShort1 = myWDHHeader.TriggerLevel And &HFFFCUS Or myWDHHeader.triggerMode
+            tempShort1 = myWDHHeader.TriggerLevel And &HFFFCS Or myWDHHeader.triggerMode
             myRegisterArray = BitConverter.GetBytes(tempShort1)
             Array.Copy(myRegisterArray, 0, myByteArray, 106, 2)
 
@@ -533,9 +532,8 @@ Module Header
             Next
             myRegisterArray(0) = myWDHHeader.FileStorageMode
             myRegisterArray(1) = 128
-            ' After the For loop iIndex equals iChannelTableCount, so this is the first byte past
-            ' the table: 1154 for a 1156-byte header.
-            Array.Copy(myRegisterArray, 0, myByteArray, iChannelTableIndex + (iIndex * iChannelInfoSize), 2)
+            ' The word goes at HeaderSize - 2, where every reader takes the mode.
+            Array.Copy(myRegisterArray, 0, myByteArray, iHeaderSize - 2, 2)
 
             ' In a 1536-byte header, offsets 1520-1535 hold two 32-bit trigger counts, a 32-bit
             ' event index, then a fixed word of mode 1 and 0x80 at HeaderSize - 2.
@@ -638,8 +636,8 @@ Module Header
 
 
             Dim tempShort1 As Int16
-            tempShort1 = (myWDHHeader.FFTWindowType << 14) Or (myWDHHeader.FFTType << 13) Or myWDHHeader.FFTFrequency
-            myRegisterArray = BitConverter.GetBytes(tempShort1)
+            tempInt = (CInt(myWDHHeader.FFTWindowType) << 14) Or (CInt(myWDHHeader.FFTType) << 13) Or myWDHHeader.FFTFrequency
+            myRegisterArray = BitConverter.GetBytes(CUShort(tempInt))
             Array.Copy(myRegisterArray, 0, myByteArray, 102, 2)
 
             myRegisterArray(0) = (myWDHHeader.FFTMovingAverageFactor << 4) Or myWDHHeader.FFTMagnification
@@ -648,7 +646,7 @@ Module Header
             myRegisterArray(0) = (myWDHHeader.TriggerSlope << 7) Or (myWDHHeader.DisplayMode << 5) Or (myWDHHeader.EraseBarFlag << 4) Or myWDHHeader.TriggerChannelSource
             Array.Copy(myRegisterArray, 0, myByteArray, 105, 1)
 
-            tempShort1 = (myWDHHeader.TriggerLevel And &HFFFCUS) Or (myWDHHeader.triggerMode)
+            tempShort1 = (myWDHHeader.TriggerLevel And &HFFFCS) Or (myWDHHeader.triggerMode)
             myRegisterArray = BitConverter.GetBytes(tempShort1)
             Array.Copy(myRegisterArray, 0, myByteArray, 106, 2)
 
@@ -699,12 +697,12 @@ Module Header
             Dim annotationsIndex As Integer 'index to the array containing the channel names
             ' The annotations are taken from Module1.myHeader.ChannelInfo, not from the parameter.
             ' Empty ones are replaced in that list by a single space, so every channel adds at
-            ' least one character and the list itself is changed by this call.
+            ' least two characters (text and NUL) and the list itself is changed by this call.
             For Each chInfo In Module1.myHeader.ChannelInfo
                 If (chInfo.UserAnnotation = "") Then chInfo.UserAnnotation = " "
-                ' Annotations are joined with no separator between them. GetWHCHeader(Byte())
+                ' Each annotation is followed by a NUL character. GetWHCHeader(Byte())
                 ' splits its annotation block on NUL characters when decoding.
-                myAnnotations += chInfo.UserAnnotation
+                myAnnotations += chInfo.UserAnnotation & ControlChars.NullChar
             Next
             ' ASCII encoding turns any non-ASCII character into '?'. The byte count therefore
             ' always equals the character count.
@@ -756,7 +754,7 @@ Module Header
             ' records have been parsed with this wider value.
             myWDHHeader.ChannelCount = BitConverter.ToInt16(myReadBytes, 0) And &HFFF
             'Calculate the channelCount along with the oversample factor upper bits
-            myWDHHeader.OverSamplingFactor = BitConverter.ToInt16(myReadBytes, 2) Or (myReadBytes(0) << 8)
+            myWDHHeader.OverSamplingFactor = BitConverter.ToInt16(myReadBytes, 2) Or ((myReadBytes(1) And &HF0) << 4)
             myWDHHeader.ChannelTablePointer = myReadBytes(4)
             myWDHHeader.ChannelInfoSize = myReadBytes(5)
             myWDHHeader.HeaderSize = BitConverter.ToUInt16(myReadBytes, 6)
@@ -819,7 +817,6 @@ Module Header
             myWDHHeader.EventTriggerSlope = (myReadBytes(109) And &H40S) >> 6
             myWDHHeader.RemoteStorageEnabled = (myReadBytes(109) And &H20S) >> 5
             myWDHHeader.RemoteEventsEnabled = (myReadBytes(109) And &H10S) >> 4
-            myWDHHeader.RemoteEventsEnabled = (myReadBytes(109) And &H8S) >> 3
             myWDHHeader.HysteresisIndex = (myReadBytes(109) And &HFS)
             Dim iChannelTableCount As Integer = ((myWDHHeader.HeaderSize - myWDHHeader.ChannelTablePointer) >> 1) / myWDHHeader.ChannelInfoSize
             Dim iChannelInfoSize As Integer = myWDHHeader.ChannelInfoSize
@@ -834,7 +831,7 @@ Module Header
                 myRxChannelInfo.DisplayOffset = BitConverter.ToSingle(myReadBytes, iChannelInfoBaseIndex + (4 + iIndex * iChannelInfoSize))
                 myRxChannelInfo.DataScaling = BitConverter.ToDouble(myReadBytes, iChannelInfoBaseIndex + (8 + iIndex * iChannelInfoSize))
                 myRxChannelInfo.DataOffset = BitConverter.ToDouble(myReadBytes, iChannelInfoBaseIndex + (16 + iIndex * iChannelInfoSize))
-                Array.Copy(myReadBytes, iChannelInfoBaseIndex + (24 + iIndex * iChannelInfoSize), System.Text.Encoding.ASCII.GetBytes(myRxChannelInfo.EngineeringUnits), 0, 6)
+                myRxChannelInfo.EngineeringUnits = System.Text.Encoding.ASCII.GetString(myReadBytes, iChannelInfoBaseIndex + (24 + iIndex * iChannelInfoSize), 6)
                 myRxChannelInfo.Reserved2 = 0
                 myRxChannelInfo.ChannelSRDivisor = myReadBytes(iChannelInfoBaseIndex + (31 + iIndex * iChannelInfoSize))
                 myRxChannelInfo.ChannelNumber = myReadBytes(iChannelInfoBaseIndex + (32 + iIndex * iChannelInfoSize))
@@ -954,7 +951,6 @@ Module Header
             myWDHHeader.EventTriggerSlope = (myByteArray(109) And &H40S) >> 6
             myWDHHeader.RemoteStorageEnabled = (myByteArray(109) And &H20S) >> 5
             myWDHHeader.RemoteEventsEnabled = (myByteArray(109) And &H10S) >> 4
-            myWDHHeader.RemoteEventsEnabled = (myByteArray(109) And &H8S) >> 3
             myWDHHeader.HysteresisIndex = (myByteArray(109) And &HFS)
             Dim iChannelTableCount As Integer = ((myWDHHeader.HeaderSize - myWDHHeader.ChannelTablePointer) >> 1) / myWDHHeader.ChannelInfoSize
             Dim iChannelInfoSize As Integer = myWDHHeader.ChannelInfoSize
@@ -967,7 +963,7 @@ Module Header
                 myRxChannelInfo.DisplayOffset = BitConverter.ToSingle(myByteArray, iChannelInfoBaseIndex + (4 + iIndex * iChannelInfoSize))
                 myRxChannelInfo.DataScaling = BitConverter.ToDouble(myByteArray, iChannelInfoBaseIndex + (8 + iIndex * iChannelInfoSize))
                 myRxChannelInfo.DataOffset = BitConverter.ToDouble(myByteArray, iChannelInfoBaseIndex + (16 + iIndex * iChannelInfoSize))
-                Array.Copy(myByteArray, iChannelInfoBaseIndex + (24 + iIndex * iChannelInfoSize), System.Text.Encoding.ASCII.GetBytes(myRxChannelInfo.EngineeringUnits), 0, 6)
+                myRxChannelInfo.EngineeringUnits = System.Text.Encoding.ASCII.GetString(myByteArray, iChannelInfoBaseIndex + (24 + iIndex * iChannelInfoSize), 6)
                 myRxChannelInfo.Reserved2 = 0
                 myRxChannelInfo.ChannelSRDivisor = myByteArray(iChannelInfoBaseIndex + (31 + iIndex * iChannelInfoSize))
                 myRxChannelInfo.ChannelNumber = myByteArray(iChannelInfoBaseIndex + (32 + iIndex * iChannelInfoSize))
@@ -1028,7 +1024,7 @@ Module Header
             ' oversampling bits 16-23 in the high byte.
             myWDHHeader.ChannelCount = BitConverter.ToInt16(myReadBytes, 0) And &HFFS
             'Calculate the channelCount along with the oversample factor upper bits
-            myWDHHeader.OverSamplingFactor = BitConverter.ToInt16(myReadBytes, 2) Or (myReadBytes(0) << 8)
+            myWDHHeader.OverSamplingFactor = BitConverter.ToInt16(myReadBytes, 2) Or (myReadBytes(1) << 8)
             myWDHHeader.ChannelTablePointer = myReadBytes(4)
             myWDHHeader.ChannelInfoSize = myReadBytes(5)
             myWDHHeader.HeaderSize = BitConverter.ToUInt16(myReadBytes, 6)
@@ -1090,7 +1086,6 @@ Module Header
             myWDHHeader.EventTriggerSlope = (myReadBytes(109) And &H40S) >> 6
             myWDHHeader.RemoteStorageEnabled = (myReadBytes(109) And &H20S) >> 5
             myWDHHeader.RemoteEventsEnabled = (myReadBytes(109) And &H10S) >> 4
-            myWDHHeader.RemoteEventsEnabled = (myReadBytes(109) And &H8S) >> 3
             myWDHHeader.HysteresisIndex = (myReadBytes(109) And &HFS)
             Dim iChannelTableCount As Integer = ((myWDHHeader.HeaderSize - myWDHHeader.ChannelTablePointer) >> 1) / myWDHHeader.ChannelInfoSize
             Dim iChannelInfoSize As Integer = myWDHHeader.ChannelInfoSize
@@ -1103,8 +1098,7 @@ Module Header
                 myRxChannelInfo.DisplayOffset = BitConverter.ToSingle(myReadBytes, iChannelInfoBaseIndex + (4 + i * iChannelInfoSize))
                 myRxChannelInfo.DataScaling = BitConverter.ToDouble(myReadBytes, iChannelInfoBaseIndex + (8 + i * iChannelInfoSize))
                 myRxChannelInfo.DataOffset = BitConverter.ToDouble(myReadBytes, iChannelInfoBaseIndex + (16 + i * iChannelInfoSize))
-                Dim unitSrc As String = myRxChannelInfo.EngineeringUnits
-                Array.Copy(myReadBytes, iChannelInfoBaseIndex + (24 + i * iChannelInfoSize), System.Text.Encoding.ASCII.GetBytes(unitSrc), 0, 6)
+                myRxChannelInfo.EngineeringUnits = System.Text.Encoding.ASCII.GetString(myReadBytes, iChannelInfoBaseIndex + (24 + i * iChannelInfoSize), 6)
                 myRxChannelInfo.Reserved2 = 0
                 myRxChannelInfo.ChannelSRDivisor = myReadBytes(iChannelInfoBaseIndex + (31 + i * iChannelInfoSize))
                 myRxChannelInfo.ChannelNumber = myReadBytes(iChannelInfoBaseIndex + (32 + i * iChannelInfoSize))
@@ -1133,6 +1127,11 @@ Module Header
                 uAnnotation = System.Text.Encoding.ASCII.GetString(uAnnotationBytes)
                 Dim userAnnotationArray() As String
                 userAnnotationArray = uAnnotation.Split(ControlChars.NullChar)
+                For k As Integer = 0 To Math.Min(userAnnotationArray.Length, myWDHHeader.ChannelInfo.Count) - 1
+                    Dim chInfo As ChannelInfo = myWDHHeader.ChannelInfo(k)
+                    chInfo.UserAnnotation = userAnnotationArray(k)
+                    myWDHHeader.ChannelInfo(k) = chInfo
+                Next
 
             End If
             ' Only 1536-byte headers carry the 32-bit trigger counts at 1520 and 1524.
@@ -1241,7 +1240,6 @@ Module Header
             myWDHHeader.EventTriggerSlope = (myByteArray(109) And &H40S) >> 6
             myWDHHeader.RemoteStorageEnabled = (myByteArray(109) And &H20S) >> 5
             myWDHHeader.RemoteEventsEnabled = (myByteArray(109) And &H10S) >> 4
-            myWDHHeader.RemoteEventsEnabled = (myByteArray(109) And &H8S) >> 3
             myWDHHeader.HysteresisIndex = (myByteArray(109) And &HFS)
             ' Guards the division by ChannelInfoSize below. This path returns Nothing, while other
             ' failures return a new WHCHeader, so callers must check for both. MsgBox is modal, so
@@ -1345,7 +1343,7 @@ Module Header
                 myWDHHeader.ChannelCount = myWDHHeader.ChannelCount And &HFFS
 
             End If
-            x = myByteArray(myHeader.HeaderSize - 2)
+            x = myByteArray(myWDHHeader.HeaderSize - 2)
             Dim myConstants As New Constants        'makes visible the constant variables
         Catch ex As Exception
             Dim message As String = ex.Message
@@ -2196,7 +2194,7 @@ Module Header
             End Set
         End Property
 
-        <XmlElement("TriggerLevel")>
+        <XmlElement("TriggerMode")>
         Public Property triggerMode() As Byte
             Get
                 Return Me.triggerModeField
