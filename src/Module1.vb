@@ -730,8 +730,9 @@ Module Module1
         Try
             myStream = My.Computer.FileSystem.OpenTextFileReader(DeviceIDListFilename)
             temp = myStream.ReadLine()
-            If DeviceIDListRevision = "" Then
-                'should never reach this   
+            If temp = "" Then
+                ' An empty file or a blank first line gives an empty list.
+                myStream.Close()
                 Return myList
             Else
                 ' The file's first line replaces DeviceIDListRevision as read, without any check
@@ -812,10 +813,10 @@ Module Module1
         Catch ex As Exception
             logText = "Error in " & ex.TargetSite.Name & ControlChars.CrLf & ex.Message & ControlChars.CrLf & ex.StackTrace
             SaveToLogFile(logFileName, logText)
-            Return 0
+            Return errorReturn
 
         End Try
-        Return errorReturn
+        Return successReturn
     End Function
 
 
@@ -1027,7 +1028,8 @@ Module Module1
     ''' <summary>
     ''' Single-read variant: one Read, no polling, timeout is never used and no CR is added to
     ''' command. It returns "" when the read brings fewer than command.Length + returnLength
-    ''' characters, and Nothing after an exception, so callers must handle both.
+    ''' characters or holds no echo of the command, and Nothing after an exception, so callers
+    ''' must handle both.
     ''' </summary>
     Public Function SendCommandEcho1(ByVal myConnection As UDPConnection, ByVal command As String, _
                                     ByVal returnLength As Integer, ByVal timeout As Integer) As String
@@ -1057,12 +1059,13 @@ Module Module1
                 Dim Lens As Integer = byteString.Length
                 If Len(byteString) >= strLen Then
                     'Get start of command
-                    index = byteString.IndexOf(strToSend) + strToSend.Length + vbCr.Length
-                    If index > 0 Then
+                    index = byteString.IndexOf(strToSend)
+                    If index >= 0 Then
+                        index = index + strToSend.Length + vbCr.Length
                         'Get length of return-2 (removing CR's)
                         strLen = (byteString.Length - index)
+                        returnString = byteString.Substring(index, strLen)
                     End If
-                    returnString = byteString.Substring(index, strLen)
                 Else
                     returnString = ""
                 End If
@@ -1363,9 +1366,8 @@ Module Module1
                         For Each UniCastIp As NetworkInformation.UnicastIPAddressInformation In adapter.GetIPProperties.UnicastAddresses
                             If UniCastIp.Address.AddressFamily = System.Net.Sockets.AddressFamily.InterNetwork Then
                                 If hostAddress.Equals(UniCastIp.Address) Then
-                                    ' tmpMask is set before the same-subnet test, so Mask ends as
-                                    ' the mask of the last local address examined, whether or not
-                                    ' that address passed.
+                                    ' tmpMask is set before the same-subnet test; Mask takes it
+                                    ' from the address that passes, else from the last one examined.
                                     tmpMask = UniCastIp.IPv4Mask
                                     logText = "GetSubnet IP: " & hostAddress.ToString & "  Mask: " & tmpMask.ToString
                                     If logFileDiscoverCount = 0 Then
@@ -1382,6 +1384,8 @@ Module Module1
                                     For index2 = 0 To ipByte.Count - 1
                                         netNet(index2) = ipByte(index2) And maskByte(index2)
                                     Next
+                                    Mask = tmpMask.ToString
+                                    foundNet = True
                                 End If
                             End If
                         Next
@@ -1390,7 +1394,7 @@ Module Module1
             Next
             tmpIPAddress = New System.Net.IPAddress(netNet)
             subnet = tmpIPAddress.ToString
-            Mask = tmpMask.ToString
+            If Not foundNet Then Mask = tmpMask.ToString
         Catch ex As Exception
             logText = "Error in " & ex.TargetSite.Name & ControlChars.CrLf & ex.Message & ControlChars.CrLf & ex.StackTrace
             SaveToLogFile(logFileName, logText)
