@@ -131,7 +131,7 @@ Namespace Pribero.Amplifiers
                 ' 0.
                 _m = (_inputRange.Maximum - _inputRange.Minimum) / (my8BModuleList.Item(moduleIndex).DataRange.Maximum - my8BModuleList.Item(moduleIndex).DataRange.Minimum + 1)
                 _b = _inputRange.Maximum - (my8BModuleList.Item(moduleIndex).DataRange.Maximum + 1) * _m
-                _index = Index
+                _index = moduleIndex
 
             Catch ex As Exception
                 logText = "Error in " + ex.TargetSite.Name & vbCrLf & ex.Message & vbCrLf & ex.StackTrace
