@@ -11,31 +11,31 @@ Public NotInheritable Class Helpers
     ''' </summary>
     Function GetChannelTypeName(ByVal channel As Type) As String
         Dim name As String
-        ' IsAssignableFrom is true when the listed interface converts to channel, meaning channel
-        ' is that interface or one of its base types. The first match wins, so the order of checks
+        ' IsAssignableFrom is true when channel converts to the listed interface, meaning channel
+        ' is or implements that interface. The first match wins, so the order of checks
         ' decides the family.
-        If channel.IsAssignableFrom(GetType(IThermocouple)) Then
+        If GetType(IThermocouple).IsAssignableFrom(channel) Then
             name = "Thermocouple"
-        ElseIf channel.IsAssignableFrom(GetType(IAnalogVoltage)) Then
+        ElseIf GetType(IAnalogVoltage).IsAssignableFrom(channel) Then
             name = "Analog Voltage"
-        ElseIf channel.IsAssignableFrom(GetType(IAnalogCurrent)) Then
+        ElseIf GetType(IAnalogCurrent).IsAssignableFrom(channel) Then
             name = "Analog Current"
-        ElseIf channel.IsAssignableFrom(GetType(IDigital)) Then
+        ElseIf GetType(IDigital).IsAssignableFrom(channel) Then
             name = "Digital"
-        ElseIf channel.IsAssignableFrom(GetType(ICounter)) Then
+        ElseIf GetType(ICounter).IsAssignableFrom(channel) Then
             name = "Counter"
-        ElseIf channel.IsAssignableFrom(GetType(IFrequency)) Then
+        ElseIf GetType(IFrequency).IsAssignableFrom(channel) Then
             name = "Frequency"
-        ElseIf channel.IsAssignableFrom(GetType(I8BModule)) Then
+        ElseIf GetType(I8BModule).IsAssignableFrom(channel) Then
             name = "8B Module"
         Else
             ' "Unknown" still receives the In and Out suffixes.
             name = "Unknown"
         End If
-        If channel.IsAssignableFrom(GetType(IIn)) Then
+        If GetType(IIn).IsAssignableFrom(channel) Then
             name = name + " In"
         End If
-        If channel.IsAssignableFrom(GetType(IOut)) Then
+        If GetType(IOut).IsAssignableFrom(channel) Then
             name = name + " Out"
         End If
         Return name
