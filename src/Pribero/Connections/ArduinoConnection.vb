@@ -193,7 +193,11 @@ Public Class ArduinoConnection
             ' just as they index the buffer. Bytes above 127 become '?'.
             Dim strCommand As String = ASCIIEncoding.ASCII.GetString(buffer).Substring(offset, size)
             _SerialPort.Write(strCommand)
+            nWritten = size
         Catch ex As Exception
+            logText = "Error in " & ex.TargetSite.Name & vbCrLf & _
+                ex.Message & vbCrLf & ex.StackTrace
+            SaveToLogFile(logFileName, logText)
         End Try
         Return nWritten
     End Function
