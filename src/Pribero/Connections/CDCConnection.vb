@@ -12,7 +12,7 @@ Namespace Pribero.Connections
 ''' <summary>
 ''' Serial-port connection that implements IConnection and IConnectionIO. The port is built from the
 ''' COM port name alone, so it keeps SerialPort's own defaults for baud rate, handshaking and
-''' timeouts.
+''' timeouts until ReadTimeout or WriteTimeout is set.
 ''' </summary>
 Public Class CDCConnection
     Implements IConnection, IConnectionIO
@@ -85,6 +85,7 @@ Public Class CDCConnection
 
     Public Sub Disconnect() Implements IConnection.Disconnect
         _IsConnected = False
+        If _SerialPort IsNot Nothing Then _SerialPort.Close()
     End Sub
 
     Public Sub UsbReader_DataReceived(ByVal sender As Object, ByVal eventArgs As EndpointDataEventArgs)
@@ -122,7 +123,10 @@ Public Class CDCConnection
         Set(value As Integer)
             ' Zero and negative values are ignored and the previous value is kept. For example,
             ' setting 0 or -5 leaves the default of 10.
-            If value > 0 Then _ReadTimeout = value
+            If value > 0 Then
+                _ReadTimeout = value
+                If _SerialPort IsNot Nothing Then _SerialPort.ReadTimeout = value
+            End If
         End Set
     End Property
 
@@ -138,7 +142,10 @@ Public Class CDCConnection
         End Get
         Set(value As Integer)
             ' Zero and negative values are ignored, as with ReadTimeout.
-            If value > 0 Then _WriteTimeout = value
+            If value > 0 Then
+                _WriteTimeout = value
+                If _SerialPort IsNot Nothing Then _SerialPort.WriteTimeout = value
+            End If
         End Set
     End Property
 
@@ -222,7 +229,11 @@ Public Class CDCConnection
             ' same positions in the string as in the buffer. Bytes above 127 come out as '?'.
             Dim strCommand As String = ASCIIEncoding.ASCII.GetString(buffer).Substring(offset, size)
             _SerialPort.Write(strCommand)
+            nWritten = strCommand.Length
         Catch ex As Exception
+            logText = "Error in " & ex.TargetSite.Name & vbCrLf & _
+                ex.Message & vbCrLf & ex.StackTrace
+            SaveToLogFile(logFileName, logText)
         End Try
         Return nWritten
     End Function
