@@ -155,15 +155,17 @@ Partial Public NotInheritable Class Discovery
         ' The namespace comparison is ordinal, so case must match exactly.
         Dim query() As Type = (From t In System.Reflection.Assembly.GetExecutingAssembly().GetTypes() Where String.Equals(t.[Namespace], myNameSpace, StringComparison.Ordinal) Select t).ToArray()
 
-        For Each t As Type In query.ToList()
-            If TypeOf t Is WindowsApplication1.Pribero.Devices.IDevice Then
+        Dim deviceTypes As System.Collections.Generic.List(Of Type) = query.ToList()
+
+        For Each t As Type In query
+            If GetType(WindowsApplication1.Pribero.Devices.IDevice).IsAssignableFrom(t) Then
             Else
-                query.ToList().Remove(t)
+                deviceTypes.Remove(t)
             End If
 
         Next
 
-        Return query
+        Return deviceTypes.ToArray()
 
     End Function
 
