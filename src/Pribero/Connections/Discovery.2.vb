@@ -116,9 +116,9 @@ Namespace Pribero.Connections
                     Return localDevices
                 End If
                 usbRegDev = devlist(0)
-                ' Opens each matched device and reads its device descriptor (type Device, index 0,
-                ' language 1033) before the matching pass. desc and numDesc are overwritten on
-                ' every pass.
+                ' Opens each matched device, reads its device descriptor (type Device, index 0,
+                ' language 1033) and closes it again before the matching pass. A device that
+                ' cannot be opened is skipped here. desc and numDesc are overwritten on every pass.
                 For Each usbRegDev In devlist
 
                     Dim isLibusbDevice, openStatus As Boolean
@@ -127,7 +127,13 @@ Namespace Pribero.Connections
                     pID = usbRegDev.Pid
 
                     openStatus = usbRegDev.Open(libUsbDevice)
-                    replyString = CStr(libUsbDevice.GetDescriptor(CByte(LibUsbDotNet.Descriptors.DescriptorType.Device), 0, CShort(1033), desc, 10000, numDesc))
+                    If openStatus AndAlso Not (libUsbDevice Is Nothing) Then
+                        Try
+                            replyString = CStr(libUsbDevice.GetDescriptor(CByte(LibUsbDotNet.Descriptors.DescriptorType.Device), 0, CShort(1033), desc, 10000, numDesc))
+                        Finally
+                            libUsbDevice.Close()
+                        End Try
+                    End If
                 Next
 
                 '
@@ -430,7 +436,11 @@ Namespace Pribero.Connections
                                     regKeyComPort = regKeyInstalled.OpenSubKey(keyString + "\Device Parameters")
                                     ' Only the characters after the first three of PortName are
                                     ' kept, so "COM5" gives "COM5".
-                                    connection.Port = "COM" + CType(regKeyComPort.GetValue("PortName"), String).Substring(3)
+                                    Try
+                                        connection.Port = "COM" + CType(regKeyComPort.GetValue("PortName"), String).Substring(3)
+                                    Finally
+                                        If Not regKeyComPort Is Nothing Then regKeyComPort.Close()
+                                    End Try
                                     list.Add(connection)
                                 End If
                             End If
@@ -497,7 +507,7 @@ Namespace Pribero.Connections
                                 End Try
 
                                 fieldString = replyStringRemaining.Substring(0, nextPosition)
-                                replyStringRemaining = replyStringRemaining.Remove(0, nextPosition + 1)
+                                replyStringRemaining = replyStringRemaining.Remove(0, Math.Min(nextPosition + 1, replyStringRemaining.Length))
                                 returnList.Add(fieldString)
                                 paramIndex = paramIndex + 1
                             End If
