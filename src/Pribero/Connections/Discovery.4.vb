@@ -161,7 +161,7 @@ Partial Public NotInheritable Class Discovery
                                             CType(allDevices(thisSerialNumber).Connection, UDPConnection).IPAddress.Add(CType(kvp.Value.Connection, UDPConnection).IPAddress(0))
                                             ndxCount = ndxCount + 1
                                         Else
-                                            allDevices.Add(kvp.Key, kvp.Value)
+                                            allDevices(kvp.Key) = kvp.Value
                                             ndxCount = 1
                                             ndx = serialValue
                                         End If
@@ -326,6 +326,7 @@ Partial Public NotInheritable Class Discovery
                             If opStatus = OperationalStatus.Up Then
                                 Try
                                     localEndpoint.Address = addrInfo.Address
+                                    socket.Close()
                                     socket = New Socket(AddressFamily.InterNetwork, SocketType.Dgram, ProtocolType.Udp)
                                     socket.EnableBroadcast = True
                                     ' Receive blocks for at most 100 ms, longer than the 50 ms
@@ -381,17 +382,16 @@ Partial Public NotInheritable Class Discovery
                                             & vbCrLf & ex.StackTrace
                                             SaveToLogFile(logFileName, logText)
                                         End If
-                                        ' The first timeout or error ends the method, so
-                                        ' interfaces after this one are not probed. Devices found
-                                        ' so far are still returned.
+                                        ' The first timeout or error ends reading on this address,
+                                        ' and the remaining interfaces are still probed.
                                         socket.Close()
-                                        Return foundDevices
+                                        Exit While
                                     End Try
                                     ' Datagrams shorter than 3 bytes are ignored.
                                     If numReceived >= 3 Then
-                                        ' receiveBuffer holds 1025 bytes, since New Byte(1024)
-                                        ' sets the upper bound, and the whole buffer is decoded.
-                                        message = System.Text.Encoding.ASCII.GetString(receiveBuffer)
+                                        ' receiveBuffer holds 1025 bytes, since New Byte(1024) sets
+                                        ' the upper bound, and only the received bytes are decoded.
+                                        message = System.Text.Encoding.ASCII.GetString(receiveBuffer, 0, numReceived)
                                         If logFileDiscoverCount = 0 Then
                                             logText = "received: " & message
                                             SaveToLogFile(logFileName, logText)
