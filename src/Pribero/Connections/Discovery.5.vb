@@ -14,13 +14,15 @@ Partial Public NotInheritable Class Discovery
     ''' error.
     ''' </summary>
     Public Function DiscoverEthernet4() As List(Of IDevice)
+        Dim soDiscover As Socket = Nothing
+        Dim udpListener As UdpClient = Nothing
         Try
             Dim epDevice As IPEndPoint = New IPEndPoint(IPAddress.Any, 16241)
             Dim sEthernetCommand As String = "probe53678354scan," & epDevice.Port.ToString
             Dim iLengthData As Integer = Len("probe53678354scan")
             Dim bEthernetCommand As Byte() = Encoding.ASCII.GetBytes("probe53678354scan")
 
-            Dim soDiscover As New Socket(AddressFamily.InterNetwork, SocketType.Dgram, ProtocolType.Udp)
+            soDiscover = New Socket(AddressFamily.InterNetwork, SocketType.Dgram, ProtocolType.Udp)
             Dim epFrom As New IPEndPoint(IPAddress.Any, 0)
             Dim sRemoteAddress As String = "255.255.255.255"
             Dim epTo As New IPEndPoint(IPAddress.Parse(sRemoteAddress), 1235)
@@ -71,8 +73,6 @@ Partial Public NotInheritable Class Discovery
             End If
 
             Dim epUDPListener As IPEndPoint
-
-            Dim udpListener As UdpClient
 
             ' Port 16241 is tried first. If another process holds it, the listener falls back to a
             ' port the OS assigns, so the reply port is not fixed.
@@ -218,6 +218,8 @@ Partial Public NotInheritable Class Discovery
             logText = "Error in " & ex.TargetSite.Name & vbCrLf & ex.Message & vbCrLf & ex.StackTrace
             SaveToLogFile(logFileName, logText)
             Dim exMessage As String = ex.Message
+            If udpListener IsNot Nothing Then udpListener.Close()
+            If soDiscover IsNot Nothing Then soDiscover.Close()
             Return Nothing
         End Try
 
@@ -228,21 +230,21 @@ Partial Public NotInheritable Class Discovery
     ''' that endpoint with the sender, and the receive window is 100 ms.
     ''' </summary>
     Public Function DiscoverEthernet3() As List(Of IDevice)
+        Dim soDiscover As UdpClient = Nothing
+        Dim udpListener As UdpClient = Nothing
         Try
             Dim epDevice As IPEndPoint = New IPEndPoint(IPAddress.Any, 16241)
             Dim sEthernetCommand As String = "probe53678354scan," & epDevice.Port.ToString
             Dim iLengthData As Integer = Len("probe53678354scan")
             Dim bEthernetCommand As Byte() = Encoding.ASCII.GetBytes("probe53678354scan")
 
-            Dim soDiscover As UdpClient = New UdpClient
+            soDiscover = New UdpClient
             Dim epFrom As New IPEndPoint(IPAddress.Any, 0)
             Dim iPort As Integer = 1235
             Dim sRemoteAddress As String = "255.255.255.255"
 
             Dim DI188List As New List(Of IDevice)
             Dim DataFromDevice As New List(Of String)
-
-            Dim udpListener As UdpClient
 
             udpListener = New UdpClient
             ' ReuseAddress must be set on both sockets before they bind, otherwise the listener's
@@ -346,19 +348,22 @@ Partial Public NotInheritable Class Discovery
             logText = "Error in " & ex.TargetSite.Name & vbCrLf & ex.Message & vbCrLf & ex.StackTrace
             SaveToLogFile(logFileName, logText)
             Dim exMessage As String = ex.Message
+            If udpListener IsNot Nothing Then udpListener.Close()
+            If soDiscover IsNot Nothing Then soDiscover.Close()
             Return Nothing
         End Try
 
     End Function
 
     Public Function DiscoverEthernet2() As List(Of IDevice)
+        Dim soDiscover As UdpClient = Nothing
         Try
             Dim epDevice As IPEndPoint = New IPEndPoint(IPAddress.Any, 1234)
             Dim sEthernetCommand As String = "probe53678354scan," & epDevice.Port.ToString
             Dim iLengthData As Integer = Len("probe53678354scan")
             Dim bEthernetCommand As Byte() = Encoding.ASCII.GetBytes("probe53678354scan")
 
-            Dim soDiscover As UdpClient = New UdpClient
+            soDiscover = New UdpClient
             Dim epFrom As New IPEndPoint(IPAddress.Any, 0)
             Dim iPort As Integer = 1235
             Dim sRemoteAddress As String = "255.255.255.255"
@@ -385,11 +390,13 @@ Partial Public NotInheritable Class Discovery
                 Threading.Thread.Sleep(100)
             End While
 
+            soDiscover.Close()
             Return DI188List
         Catch ex As Exception
             logText = "Error in " & ex.TargetSite.Name & vbCrLf & ex.Message & vbCrLf & ex.StackTrace
             SaveToLogFile(logFileName, logText)
             Dim exMessage As String = ex.Message
+            If soDiscover IsNot Nothing Then soDiscover.Close()
             Return Nothing
         End Try
 
@@ -719,7 +726,9 @@ Partial Public NotInheritable Class Discovery
         End Try
 
         Try
-            xportList.Add(newdevice)
+            SyncLock xportList
+                xportList.Add(newdevice)
+            End SyncLock
         Catch ex As Exception
             logText = "Error in " & ex.TargetSite.Name & vbCrLf & ex.Message & vbCrLf & ex.StackTrace
             SaveToLogFile(logFileName, logText)
