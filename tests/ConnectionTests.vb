@@ -148,6 +148,31 @@ Public Class ConnectionTests
             Assert.Equal("DI-710", found.Connection.Model)
             Assert.Equal("127.0.0.1", CType(found.Connection, Pribero.Connections.TCPConnection).IPAddress)
             Assert.Contains(found, xportList)
+            ' An adapter that answers A0 and then falls silent is given up on and disconnected.
+            Dim closed As Boolean = False
+            adapter = New Threading.Thread(
+                Sub()
+                    Try
+                        Using peer As Net.Sockets.TcpClient = listener.AcceptTcpClient()
+                            Dim stream = peer.GetStream()
+                            stream.ReadTimeout = 5000
+                            Dim command(2) As Byte
+                            stream.Read(command, 0, 3)
+                            stream.Write(Text.Encoding.ASCII.GetBytes("A0PRIBERO"), 0, 9)
+                            closed = stream.Read(command, 0, 3) = 3 AndAlso stream.Read(command, 0, 3) = 0
+                        End Using
+                    Catch ex As Exception
+                    End Try
+                End Sub)
+            adapter.IsBackground = True
+            adapter.Start()
+            Dim silent As Pribero.Devices.IDevice = found
+            Dim probe As New Threading.Thread(Sub() silent = New Pribero.Connections.Discovery().UpdateXPORT(New Net.IPEndPoint(Net.IPAddress.Loopback, 30718)))
+            probe.IsBackground = True
+            probe.Start()
+            Assert.True(probe.Join(3000))
+            Assert.Null(silent)
+            Assert.True(adapter.Join(3000) AndAlso closed)
         Finally
             xportList.Clear()
             listener.Stop()

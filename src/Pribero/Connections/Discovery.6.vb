@@ -26,6 +26,7 @@ Partial Public NotInheritable Class Discovery
         Dim testDI710 As Object
         Dim strCommand As String
         Dim swt As New Stopwatch
+        Dim testCon As TCPConnection = Nothing
 
         Try
 
@@ -38,7 +39,7 @@ Partial Public NotInheritable Class Discovery
 
             ' The probe connection is typed DI710 whatever model answers. The real model type is
             ' chosen only after A1.
-            Dim testCon As New TCPConnection(GetType(Devices.DI710))
+            testCon = New TCPConnection(GetType(Devices.DI710))
             testCon.IPAddress = epXPORT.Address.ToString        'Force connection to connection to xport endpoint.
             testCon.Port = 10001                                'xport listens on 10001 for A0 and A1 commands
             swt.Restart()
@@ -86,9 +87,10 @@ Partial Public NotInheritable Class Discovery
 
                 testCon.Write(Encoding.ASCII.GetBytes(strCommand), 0, strCommand.Length)
                 swt.Restart()
-                Do While testCon.Available < 6
+                Do While testCon.Available < 6 And swt.ElapsedMilliseconds < 50
                     Thread.Sleep(10)
                 Loop
+                If testCon.Available < 6 Then Exit Function
 
                 bytesToRead = testCon.Available
                 ReDim bytesA0Reply(testCon.Available)
@@ -132,9 +134,10 @@ Partial Public NotInheritable Class Discovery
 
                 testCon.Write(Encoding.ASCII.GetBytes(strCommand), 0, strCommand.Length)
                 swt.Restart()
-                Do While testCon.Available < 8
+                Do While testCon.Available < 10 And swt.ElapsedMilliseconds < 50
                     Thread.Sleep(10)
                 Loop
+                If testCon.Available < 10 Then Exit Function
 
                 bytesToRead = testCon.Available
                 ReDim bytesA0Reply(testCon.Available)
@@ -161,11 +164,15 @@ Partial Public NotInheritable Class Discovery
             ' This runs on both branches. A responder that is not a PRIBERO device still adds an
             ' entry, with xport Nothing, and counts toward the total DiscoverXPORT waits for. The
             ' early Return and Exit Function paths add nothing.
-            xportList.Add(xport)
+            SyncLock xportList
+                xportList.Add(xport)
+            End SyncLock
 
         Catch ex As Exception
             logText = "Error in " & ex.TargetSite.Name & vbCrLf & ex.Message & vbCrLf & ex.StackTrace
             SaveToLogFile(logFileName, logText)
+        Finally
+            If testCon IsNot Nothing AndAlso testCon.IsConnected Then testCon.Disconnect()
         End Try
 
         Return xport
@@ -557,8 +564,9 @@ Partial Public NotInheritable Class Discovery
             For Each ep As IPEndPoint In xportList
                 'Call test write to each xport socket. 
 
+                Dim testCon As TCPConnection = Nothing
                 Try
-                    Dim testCon As New TCPConnection(GetType(Devices.DI710))
+                    testCon = New TCPConnection(GetType(Devices.DI710))
                     testCon.IPAddress = ep.Address.ToString        'Force connection to connection to xport endpoint.
                     ' MACaddress is always an empty string here.
                     testCon.MACAddress = MACaddress
@@ -590,7 +598,7 @@ Partial Public NotInheritable Class Discovery
                         swt.Restart()
                         Dim bytesA0Reply(testCon.Available) As Byte
                         Dim bytesRead As Integer = testCon.Read(bytesA0Reply, 0, testCon.Available)
-                        Dim A0Reply() As Byte = GetBytesAfterSignature(bytesA0Reply, Encoding.ASCII.GetBytes("A0"), 0, 5)
+                        Dim A0Reply() As Byte = GetBytesAfterSignature(bytesA0Reply, Encoding.ASCII.GetBytes("A0"), 0, 7)
                         Dim A0Reply1 As String = Encoding.ASCII.GetString(A0Reply)
 
                         If LCase(A0Reply1) = "pribero" Then                               'Instrument is a PRIBERO instrument!
@@ -602,9 +610,10 @@ Partial Public NotInheritable Class Discovery
 
                             testCon.Write(Encoding.ASCII.GetBytes(strCommand), 0, strCommand.Length)
                             swt.Restart()
-                            Do While testCon.Available < 6
+                            Do While testCon.Available < 6 And swt.ElapsedMilliseconds < 50
                                 Thread.Sleep(10)
                             Loop
+                            If testCon.Available < 6 Then Continue For
 
                             bytesToRead = testCon.Available
                             ReDim bytesA0Reply(testCon.Available)
@@ -623,6 +632,7 @@ Partial Public NotInheritable Class Discovery
                             Dim A0ReplyEdit As String = "WindowsApplication1.Pribero.Devices.DI" & A0Reply1.Substring(1, 3)
 
                             Dim DItest() As Object = {newTestCon}
+                            testDI710 = Nothing
                             Try
                                 testDI710 = Activator.CreateInstance(System.Type.GetType(A0ReplyEdit), DItest)
                             Catch
@@ -639,9 +649,10 @@ Partial Public NotInheritable Class Discovery
 
                             testCon.Write(Encoding.ASCII.GetBytes(strCommand), 0, strCommand.Length)
                             swt.Restart()
-                            Do While testCon.Available < 8
+                            Do While testCon.Available < 10 And swt.ElapsedMilliseconds < 50
                                 Thread.Sleep(10)
                             Loop
+                            If testCon.Available < 10 Then Continue For
 
                             bytesToRead = testCon.Available
                             ReDim bytesA0Reply(testCon.Available)
@@ -672,6 +683,8 @@ Partial Public NotInheritable Class Discovery
                     ' An error on one endpoint is logged and the loop goes on with the next.
                     logText = "Error in " & ex.TargetSite.Name & vbCrLf & ex.Message & vbCrLf & ex.StackTrace
                     SaveToLogFile(logFileName, logText)
+                Finally
+                    If testCon IsNot Nothing AndAlso testCon.IsConnected Then testCon.Disconnect()
                 End Try
 
             Next
