@@ -102,8 +102,9 @@ Partial Public NotInheritable Class Discovery
 
             ' Check the IPAddress of xport device, if in use use a TCPConnection object
             For Each SockAddr As IPEndPoint In DevIPAddrFound
+                Dim XportConn As TCPConnection = Nothing
                 Try
-                    Dim XportConn As New TCPConnection(GetType(Pribero.Devices.DI710)) 'TCPConnection to this IP.
+                    XportConn = New TCPConnection(GetType(Pribero.Devices.DI710)) 'TCPConnection to this IP.
                     XportConn.IPAddress = SockAddr.Address.ToString
                     XportConn.MACAddress = XPORTAddr
                     XportConn.Port = 10001
@@ -123,14 +124,17 @@ Partial Public NotInheritable Class Discovery
                     Loop
                     mysw.Stop()
                     Available = XportConn.Available
-                    If Available < 7 Then Continue For    'A0xx signature not found , Search the next xport
+                    If Available < 7 Then    'A0xx signature not found , Search the next xport
+                        XportConn.Disconnect()
+                        Continue For
+                    End If
 
                     mysw.Restart()
 
                     ReDim RcvBuffer(XportConn.Available)
                     Cnt = XportConn.Read(RcvBuffer, 0, XportConn.Available)
                     ' Only the bytes after the "A0" echo are kept.
-                    Dim DQBytes() As Byte = GetBytesAfterSignature(RcvBuffer, Encoding.ASCII.GetBytes("A0"), 0, 5)
+                    Dim DQBytes() As Byte = GetBytesAfterSignature(RcvBuffer, Encoding.ASCII.GetBytes("A0"), 0, 7)
                     Dim Firmware As String = Encoding.ASCII.GetString(DQBytes)
 
                     If LCase(Firmware) = "pribero" Then
@@ -143,11 +147,15 @@ Partial Public NotInheritable Class Discovery
                         Sig2Send = Chr(0) & "A1"
                         XportConn.Write(Encoding.ASCII.GetBytes(Sig2Send), 0, Sig2Send.Length)
                         mysw.Restart()
-                        Do Until XportConn.Available >= 6
+                        Do Until XportConn.Available >= 6 Or mysw.ElapsedMilliseconds >= 50
                             Thread.Sleep(10)
                         Loop
 
                         Available = XportConn.Available
+                        If Available < 6 Then
+                            XportConn.Disconnect()
+                            Continue For
+                        End If
                         ReDim RcvBuffer(XportConn.Available)
                         Cnt = XportConn.Read(RcvBuffer, 0, XportConn.Available)
                         DQBytes = GetBytesAfterSignature(RcvBuffer, Encoding.ASCII.GetBytes("A1"), 0, 4)
@@ -178,11 +186,15 @@ Partial Public NotInheritable Class Discovery
                         XportConn.Write(Encoding.ASCII.GetBytes(Sig2Send), 0, Sig2Send.Length)
                         mysw.Restart()
 
-                        Do Until XportConn.Available >= 8
+                        Do Until XportConn.Available >= 10 Or mysw.ElapsedMilliseconds >= 50
                             Thread.Sleep(10)
                         Loop
 
                         Available = XportConn.Available
+                        If Available < 10 Then
+                            XportConn.Disconnect()
+                            Continue For
+                        End If
                         ReDim RcvBuffer(XportConn.Available)
                         Cnt = XportConn.Read(RcvBuffer, 0, XportConn.Available)
 
@@ -202,6 +214,7 @@ Partial Public NotInheritable Class Discovery
                         MyBroadcastDevices.Add(mydevx)
                         XportConn = Nothing
                     Else
+                        XportConn.Disconnect()
                         If Module1.logFileDiscoverCount = 0 Then
                             Module1.logText = "Device at " & XportConn.IPAddress & " is not a PRIBERO device."
                             Call Module1.SaveToLogFile(Module1.logFileName, Module1.logText)
@@ -212,6 +225,7 @@ Partial Public NotInheritable Class Discovery
                 Catch ex As Exception
                     Module1.logText = "Error in " & ex.TargetSite.Name & vbCrLf & ex.Message & vbCrLf & ex.StackTrace
                     Call Module1.SaveToLogFile(Module1.logFileName, Module1.logText)
+                    If XportConn IsNot Nothing AndAlso XportConn.IsConnected Then XportConn.Disconnect()
                 End Try
             Next
             ' The UDP socket is closed on both the normal and the error return.
@@ -236,13 +250,14 @@ Partial Public NotInheritable Class Discovery
     ''' </summary>
     Public Function DiscoverXPORT1() As List(Of IDevice)
         ' Search for XPORT devices
+        Dim SendSock As Socket = Nothing
         Try
             Dim ListenEP As New IPEndPoint(IPAddress.Any, 16242)
             Dim Sig2Send As String = Chr(0) & Chr(0) & Chr(0) & Chr(0) & "," & ListenEP.Port.ToString
             Dim Len2Send As Integer = Len(Chr(0) & Chr(0) & Chr(0) & Chr(0))
             Dim Bytes2Send() As Byte = Encoding.ASCII.GetBytes(Chr(0) & Chr(0) & Chr(0) & Chr(0))
             Bytes2Send(3) = 246
-            Dim SendSock As New Socket(AddressFamily.InterNetwork, SocketType.Dgram, ProtocolType.Udp)
+            SendSock = New Socket(AddressFamily.InterNetwork, SocketType.Dgram, ProtocolType.Udp)
 
             Dim MySendEP As New IPEndPoint(IPAddress.Any, 0)
             Dim SendtoIPstr As String = "255.255.255.255"
@@ -310,6 +325,7 @@ Partial Public NotInheritable Class Discovery
             Module1.logText = "Error in " & ex.TargetSite.Name & vbCrLf & ex.Message & vbCrLf & ex.StackTrace
             Call Module1.SaveToLogFile(Module1.logFileName, Module1.logText)
             Dim msg As String = ex.Message
+            If SendSock IsNot Nothing Then SendSock.Close()
             Return Nothing
 
         End Try
@@ -322,8 +338,9 @@ Partial Public NotInheritable Class Discovery
     ''' </summary>
     Private Sub Listener(ep As IPEndPoint, DeviceList As List(Of IDevice))
 
+        Dim udpClient As UdpClient = Nothing
         Try
-            Dim udpClient As UdpClient = New UdpClient()
+            udpClient = New UdpClient()
             udpClient.EnableBroadcast = True
             ' ReuseAddress has to be set before Bind to take effect, so another socket may also
             ' bind this port.
@@ -370,6 +387,7 @@ Partial Public NotInheritable Class Discovery
             Module1.logText = "Error in " & ex.TargetSite.Name & vbCrLf & ex.Message & vbCrLf & ex.StackTrace
             Call Module1.SaveToLogFile(Module1.logFileName, Module1.logText)
             Dim meggase As String = ex.Message
+            If udpClient IsNot Nothing Then udpClient.Close()
         End Try
 
     End Sub
@@ -380,8 +398,9 @@ Partial Public NotInheritable Class Discovery
     ''' </summary>
     Private Function Listener2(ep As IPEndPoint) As List(Of IDevice)
 
+        Dim udpClient As UdpClient = Nothing
         Try
-            Dim udpClient As UdpClient = New UdpClient()
+            udpClient = New UdpClient()
             udpClient.EnableBroadcast = True
             udpClient.Client.SetSocketOption(SocketOptionLevel.Socket, SocketOptionName.ReuseAddress, True)
 
@@ -413,6 +432,7 @@ Partial Public NotInheritable Class Discovery
             Module1.logText = "Error in " & ex.TargetSite.Name & vbCrLf & ex.Message & vbCrLf & ex.StackTrace
             Call Module1.SaveToLogFile(Module1.logFileName, Module1.logText)
             Dim meggase As String = ex.Message
+            If udpClient IsNot Nothing Then udpClient.Close()
         End Try
 
     End Function
