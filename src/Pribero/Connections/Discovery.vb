@@ -151,8 +151,10 @@ Namespace Pribero.Connections
                     ' comes from the returned list. xportList is cleared so the next call does not
                     ' add the same devices again.
                     If xportList IsNot Nothing Then
-                        discoveredDevices.AddRange(xportList)
-                        xportList.Clear()
+                        SyncLock xportList
+                            discoveredDevices.AddRange(xportList)
+                            xportList.Clear()
+                        End SyncLock
                     End If
                 End If
 
@@ -322,6 +324,10 @@ Namespace Pribero.Connections
                     Catch ex As Exception
                         ' A failure on one device leaves it out of the list, and the loop goes on
                         ' with the next connection.
+                        Try
+                            If newDevice.Connection.IsConnected Then newDevice.Connection.Disconnect()
+                        Catch
+                        End Try
                         result = StartResultCode.GeneralFailure
                     End Try
 
