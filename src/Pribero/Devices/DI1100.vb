@@ -262,7 +262,7 @@ Public Class DI1100
         Catch ex As Exception
             Dim msg = ex.Message
         End Try
-        Return interval
+        Return actualInterval
     End Function
 
     Public Function SetSampleInterval(ByVal Interval As Double) As Double Implements IDevice.SetSampleInterval
@@ -288,8 +288,11 @@ Public Class DI1100
             rtnstring = rtnstring.Replace(Chr(0), "")
             rtnstring = rtnstring.Replace(Chr(13), "")
             ' The reply is read as hex hundredths. For example, "6E" is 110, which gives "1.10".
-            ' Val stops at the first non-hex character, and an empty reply gives "0.00".
-            rtnstring = (Val("&H" & rtnstring) / 100).ToString("F2")
+            ' Val stops at the first non-hex character. An empty or timed-out reply is kept as
+            ' it is.
+            If rtnstring <> "" AndAlso rtnstring <> "timeout" Then
+                rtnstring = (Val("&H" & rtnstring) / 100).ToString("F2")
+            End If
             If Not connectionFlag Then
                 _Connection.Disconnect()
             End If
