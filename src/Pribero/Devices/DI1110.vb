@@ -157,7 +157,7 @@ Public Class DI1110
         End Get
         Set(value As Integer)
             'see comments above about setting to value for all modules before softwre can be used to change averagingcounter
-            If value <= _averagingCounter Then
+            If value <= _maxAveragingCounter Then
                 _averagingCounter = value
             Else
                 _averagingCounter = _averagingCounter
