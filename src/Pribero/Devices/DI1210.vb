@@ -410,10 +410,10 @@ Public Class DI1210
             Return _averagingCounter
         End Get
         Set(value As Integer)
-            If value <= _averagingCounter Then
+            If value <= _maxAveragingCounter Then
                 _averagingCounter = value
             Else
-                _averagingCounter = _averagingCounter
+                _averagingCounter = _maxAveragingCounter
             End If
         End Set
     End Property
@@ -876,7 +876,7 @@ Public Class DI1210
         Get
             ' FirmwareRev is text produced by GetFirmwareRev, and VB converts it to a number for
             ' this comparison. 1.39 corresponds to a raw hex reply of 8B (139 / 100).
-            If FirmwareRev >= FIRMWARE_REV_UTC_SUPPORTED Then
+            If FirmwareRev <> "" AndAlso FirmwareRev >= FIRMWARE_REV_UTC_SUPPORTED Then
                 _UTCSupportFlag = True
             Else
                 _UTCSupportFlag = False
@@ -907,12 +907,14 @@ Public Class DI1210
                 'send command
                 DirectCast(_Connection, UDPConnection).Write(reportRate, 0, Len(command))
                 Thread.Sleep(1000)
-                DirectCast(_Connection, UDPConnection).Read(reportRate, 0, 16)
+                Dim recBuffer(15) As Byte
+                Dim byteCount As Integer = DirectCast(_Connection, UDPConnection).Read(recBuffer, 0, 16)
+                command = System.Text.Encoding.ASCII.GetString(recBuffer, 0, byteCount)
 
                 If Len(command) >= 12 Then
                     Try
                         Dim index As Integer = command.IndexOf("info 6")
-                        command = command.Substring(index + 2, 8)
+                        command = command.Substring(index + 7, 8)
 
                     Catch ex As Exception
                         command = ""
@@ -995,7 +997,7 @@ Public Class DI1210
                     If index > 0 Then
                         requiredResponseLength = asciReadData.Length - index
                     End If
-                    returnString = asciReadData.Substring(index, requiredResponseLength)
+                    If asciReadData.IndexOf(command_String) >= 0 Then returnString = asciReadData.Substring(index, requiredResponseLength) Else returnString = ""
                 Else
                     returnString = ""
                 End If
@@ -1216,7 +1218,7 @@ Public Class DI1210
             logText = "Error in " & _
                 ex.TargetSite.Name & vbCrLf & ex.Message & vbCrLf & ex.StackTrace
             SaveToLogFile(logFileName, logText)
-            asciReadData = ex.Message
+            asciReadData = ""
         End Try
 
         Return asciReadData
@@ -1383,7 +1385,7 @@ Public Class DI1210
             returnString = returnString.Replace(vbCr, "")
             ' The hex reply is divided by 100 and formatted with two decimals. Example: "8B" gives
             ' 139, then "1.39".
-            returnString = (Val("&H" & returnString) / 100).ToString("F2")
+            If returnString <> "" AndAlso returnString <> "timeout" Then returnString = (Val("&H" & returnString) / 100).ToString("F2")
 
             'Disconnect from USB Device
             If Not alreadyConnectedFlag Then DirectCast(_Connection, LibUSBConnection).Disconnect()
@@ -2245,6 +2247,7 @@ Public Class DI1210
                 _oversamplingMethod = _possibleOversamplingModes.ElementAt(1)
                 _changedFlag = True
                 _inputRange = New Range(Of Double)(-10, 10)
+                _inputRangeIndex = 0
                 _windowSlope = 1.0
                 _windowOffset = 0.0
                 _euSlope = (_inputRange.Maximum - _inputRange.Minimum) / 16384
@@ -2484,6 +2487,7 @@ Public Class DI1210
                 Next
 
                 'set sensorInputRange to that value
+                If temp >= _possibleGainIndexes.Count Then temp = 0
                 _inputRangeIndex = temp
                 _inputRange.Minimum = PossibleInputRanges(_inputRangeIndex).Minimum
                 _inputRange.Maximum = PossibleInputRanges(_inputRangeIndex).Maximum
