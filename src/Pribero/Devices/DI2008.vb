@@ -207,8 +207,7 @@ Namespace Pribero.Devices
 
         ''' <summary>
         ''' Chooses the overload from the runtime connection type. Any other connection type, or a
-        ''' USB query that fails, leaves the field empty, so the next read asks again. The UDP
-        ''' overload can return an error message, and that message is cached.
+        ''' USB or UDP query that fails, leaves the field empty, so the next read asks again.
         ''' </summary>
         ReadOnly Property HardwareRev As String Implements IDevice.HardwareRev
             Get
@@ -280,12 +279,14 @@ Namespace Pribero.Devices
                     ' Gives the device a fixed one second to answer before a single read of up to
                     ' 16 bytes.
                     Thread.Sleep(1000)
-                    DirectCast(Me._Connection, UDPConnection).Read(writeBuffer, 0, 16)
+                    Dim recBuffer(15) As Byte
+                    Dim byteCount As Integer = DirectCast(Me._Connection, UDPConnection).Read(recBuffer, 0, 16)
+                    response = System.Text.Encoding.ASCII.GetString(recBuffer, 0, byteCount)
 
                     If (Len(response) >= 12) Then
                         Try
                             Dim pos As Integer = response.IndexOf("info 6")
-                            response = response.Substring(pos + 2, 8)
+                            response = response.Substring(pos + 7, 8)
                         Catch ex As Exception
                             response = ""
                         End Try
@@ -355,12 +356,11 @@ Namespace Pribero.Devices
                     If (Len(rspRaw) >= echoReturnLength) Then
                         ' The reply starts one character past the echoed command, which skips the
                         ' separator. For "info 3 0A", IndexOf is 0 and pos is 7, which leaves 2
-                        ' characters. If the echo is absent, IndexOf gives -1 and pos equals
-                        ' command.Length.
+                        ' characters. If the echo is absent, the result is "".
                         pos = rspRaw.IndexOf(response) + response.Length + 1
                         If pos > 0 Then echoReturnLength = rspRaw.Length - pos
 
-                        returnString = rspRaw.Substring(pos, echoReturnLength)
+                        If rspRaw.IndexOf(response) >= 0 Then returnString = rspRaw.Substring(pos, echoReturnLength) Else returnString = ""
                     Else
                         returnString = ""
                     End If
@@ -546,9 +546,8 @@ Namespace Pribero.Devices
             Catch ex As Exception
                 logText = "Error in " & ex.TargetSite.Name & vbCrLf & ex.Message & vbCrLf & ex.StackTrace
                 SaveToLogFile(Module1.logFileName, Module1.logText)
-                ' This path returns the exception message rather than an empty string. HardwareRev
-                ' caches any non-empty result, so the message is kept as the revision.
-                response = ex.Message
+                ' This path returns an empty string, so HardwareRev asks again on the next read.
+                response = ""
             End Try
             Return response
         End Function
@@ -702,8 +701,8 @@ Namespace Pribero.Devices
             Return response
         End Function
         ''' <summary>
-        ''' Assumes a LibUSBConnection. With any other connection the cast throws, the error is
-        ''' logged and the result is "".
+        ''' Opens and closes the connection only when it is a closed LibUSBConnection. Any other
+        ''' connection is used as it is through SendCommandWithEcho.
         ''' </summary>
         Private Function GetFirmwareRev() As String
             Dim buffer(512) As Byte
@@ -713,7 +712,7 @@ Namespace Pribero.Devices
             Dim alreadyConnected As Boolean = False
             Dim firwareRev2 As Double
             Try
-                If (DirectCast(Me._Connection, LibUSBConnection).IsConnected = False) Then
+                If (TypeOf (Me._Connection) Is LibUSBConnection) AndAlso (DirectCast(Me._Connection, LibUSBConnection).IsConnected = False) Then
                     DirectCast(Me._Connection, LibUSBConnection).Connect()
                 Else
                     alreadyConnected = True
@@ -722,11 +721,15 @@ Namespace Pribero.Devices
                 response = response.Trim()
                 response = response.Replace(vbNullChar, "")
                 response = response.Replace(vbCr, "")
-                ' The reply is hex hundredths: "6E" is 110, which gives 1.10. An empty reply gives
-                ' Val("&H") = 0 and "0.00". FirmwareRev caches that because it is non-empty.
-                firwareRev2 = Val("&H" & response) / 100
-                ' "F2" formats with the current culture, so the decimal separator may be a comma.
-                response = firwareRev2.ToString("F2")
+                ' The reply is hex hundredths: "6E" is 110, which gives 1.10. An empty or timed-out
+                ' reply becomes empty, so FirmwareRev asks again on the next read.
+                If response = "timeout" Then response = ""
+                If response <> "" Then
+                    firwareRev2 = Val("&H" & response) / 100
+                    ' "F2" formats with the current culture, so the decimal separator may be a
+                    ' comma.
+                    response = firwareRev2.ToString("F2")
+                End If
 
                 If (alreadyConnected = False) Then
                     DirectCast(Me._Connection, LibUSBConnection).Disconnect()
