@@ -242,12 +242,14 @@ Public Class DI2104
                 DirectCast(_Connection, UDPConnection).Connect()
                 DirectCast(_Connection, UDPConnection).Write(myByteString1, 0, Len(myString1))
                 System.Threading.Thread.Sleep(1000)
-                DirectCast(_Connection, UDPConnection).Read(myByteString1, 0, 16)
+                Dim myReadBuffer(512) As Byte
+                Dim transferred As Integer = DirectCast(_Connection, UDPConnection).Read(myReadBuffer, 0, 16)
+                myString1 = System.Text.Encoding.ASCII.GetString(myReadBuffer, 0, transferred)
                 If Len(myString1) >= 12 Then
                     Try
                         Dim index1 As Integer
                         index1 = myString1.IndexOf("info 6")
-                        myString1 = myString1.Substring(index1 + 2, 8) ' gets the serial number
+                        myString1 = myString1.Substring(index1 + 7, 8) ' gets the serial number
                     Catch ex As System.Exception
                         myString1 = ""
                     End Try
@@ -333,9 +335,8 @@ Public Class DI2104
         Return myReturn
     End Function
     ''' <summary>
-    ''' Single-exchange form: one write and one read, with no timeout loop. If the echo is missing,
-    ''' IndexOf gives -1 and the reply starts at the command length; for "info 3" that is -1 + 6 + 1
-    ''' = 6.
+    ''' Single-exchange form: one write and one read, with no timeout loop. The reply starts one
+    ''' character past the echoed command; a missing echo or a short read returns "".
     ''' </summary>
     Private Function SendCommandWithEcho1(ByVal myConnection As LibUSBConnection, ByVal command As String, ByVal returnLength As Integer, ByVal timeout As Integer) As String
         Dim myReturn As String = ""
@@ -356,7 +357,7 @@ Public Class DI2104
                     If chunkStart > 0 Then
                         minReturnLength = myString.Length - chunkStart
                     End If
-                    myReturn = myString.Substring(chunkStart, minReturnLength)
+                    If myString.IndexOf(commandString) >= 0 Then myReturn = myString.Substring(chunkStart, minReturnLength) Else myReturn = ""
                 Else
                     myReturn = ""
                 End If
@@ -540,12 +541,14 @@ Public Class DI2104
             Else
                 rString = ""
             End If
+            If initialState = False Then
+                myConnection.Disconnect()
+            End If
         Catch ex As System.Exception
             logText = "Error in " & ex.TargetSite.Name & vbCrLf & ex.Message & vbCrLf & ex.StackTrace
             SaveToLogFile(logFileName, logText)
-            ' On an exception this returns the message text, not an empty string. HardwareRev
-            ' keeps any non-empty result other than "timeout".
-            rString = ex.Message
+            ' On an exception this returns an empty string, which HardwareRev does not keep.
+            rString = ""
         End Try
         Return rString
     End Function
@@ -593,6 +596,7 @@ Public Class DI2104
             rString = "info 3"
             myCommandString = System.Text.Encoding.ASCII.GetBytes(rString)
             myConnection.Write(myCommandString, 0, Len(rString))
+            timeout = 200 ' ms
             waitTime.Restart()
             Do Until waitTime.ElapsedMilliseconds >= timeout
                 'timeout monitor
@@ -1386,10 +1390,10 @@ Public Class DI2104
     Public ReadOnly Property EthernetSupported As Boolean Implements IDevice.EthernetSupported
         Get
             Dim initialState As Boolean = False
-            ' Ethernet needs revision &H100 (256) or higher. A UDP connection counts as supported
-            ' without asking. Over USB the device is asked with "info E", and any "1" in the reply
-            ' counts as supported.
-            If Val("&H" & Me.HardwareRev) >= DI2104.HARDWARE_REV_ETHERNET_SUPPORTED Then
+            ' Over USB, Ethernet needs revision &H100 (256) or higher. A UDP connection counts as
+            ' supported without asking. Over USB the device is asked with "info E", and any "1" in
+            ' the reply counts as supported.
+            If _Connection.GetType() Is GetType(UDPConnection) OrElse Val("&H" & Me.HardwareRev) >= DI2104.HARDWARE_REV_ETHERNET_SUPPORTED Then
                 If _Connection.GetType() Is GetType(UDPConnection) Then
                     _ethernetSupportedFlag = True
                 Else
@@ -1747,10 +1751,10 @@ Public Class DI2104
 
     Public ReadOnly Property LocaltimeSupported As Boolean Implements Pribero.Storage.IStorage.LocaltimeSupported
         Get
-            ' FirmwareRev must hold a number in the current culture's format; an empty string
-            ' makes CDbl throw. As a Single, 1.39 widens to about 1.3899999857, so firmware "1.39"
+            ' FirmwareRev must hold a number in the current culture's format; an empty string counts
+            ' as not supported. As a Single, 1.39 widens to about 1.3899999857, so firmware "1.39"
             ' qualifies.
-            If CDbl(FirmwareRev) >= FIRMWARE_REV_UTC_SUPPORTED Then
+            If FirmwareRev <> "" AndAlso CDbl(FirmwareRev) >= FIRMWARE_REV_UTC_SUPPORTED Then
                 _UTCSupportFlag = True
             Else
                 _UTCSupportFlag = False
@@ -2089,7 +2093,11 @@ Public Class DI2104
                         Exit For
                     End If
                 Next
-                _inputRangeIndex = i
+                If i < _possibleGainIndexes.Count Then
+                    _inputRangeIndex = i
+                Else
+                    _inputRangeIndex = 0
+                End If
                 _inputRange.Minimum = Me.PossibleInputRanges(_inputRangeIndex).Minimum ' Use new property to set appropriate values
                 _inputRange.Maximum = Me.PossibleInputRanges(_inputRangeIndex).Maximum
             End Set
