@@ -688,8 +688,8 @@ Public Class DI2108
     Public ReadOnly Property LocaltimeSupported As Boolean Implements WindowsApplication1.Pribero.Storage.IStorage.LocaltimeSupported
         Get
             ' FirmwareRev text is compared as a number. Both it and CDbl use the current culture,
-            ' so the decimal separator matches. An empty revision makes CDbl throw.
-            If CDbl(FirmwareRev) >= FIRMWARE_REV_UTC_SUPPORTED Then
+            ' so the decimal separator matches. An empty revision counts as not supported.
+            If FirmwareRev <> "" AndAlso CDbl(FirmwareRev) >= FIRMWARE_REV_UTC_SUPPORTED Then
                 _UTCSupportFlag = True
             Else
                 _UTCSupportFlag = False
@@ -1022,7 +1022,8 @@ Public Class DI2108
                     End If
                 Next
                 ' When no entry matches, the loop leaves index equal to Count, one past the last
-                ' range. With only gain 0 listed, 0 is the only value that finds a range.
+                ' range, so it falls back to 0. With only gain 0 listed, any gain selects range 0.
+                If index >= Me._possibleGainIndexes.Count Then index = 0
                 _inputRangeIndex = index
                 Me.InputRange.Minimum = Me.PossibleInputRanges(_inputRangeIndex).Minimum
                 Me.InputRange.Maximum = Me.PossibleInputRanges(_inputRangeIndex).Maximum
@@ -2178,13 +2179,15 @@ Public Class DI2108
                 CType(_Connection, UDPConnection).Write(commandBytes, 0, Len(command))
                 ' Blocks the calling thread for a full second before reading.
                 Thread.Sleep(1000)
-                CType(_Connection, UDPConnection).Read(commandBytes, 0, 16)
+                Dim recBuffer(15) As Byte
+                Dim byteCount As Integer = CType(_Connection, UDPConnection).Read(recBuffer, 0, 16)
+                command = System.Text.Encoding.ASCII.GetString(recBuffer, 0, byteCount)
                 If Len(command) < 12 Then
                     command = ""
                 Else
                     Try
                         Dim index As Integer = command.IndexOf("info 6")
-                        command = command.Substring(index + 2, 8)
+                        command = command.Substring(index + 7, 8)
                     Catch ex As Exception
                         command = ""
                     End Try
@@ -2226,7 +2229,7 @@ Public Class DI2108
                 Else
                     Dim startIndex As Integer = response.IndexOf(commandText) + commandText.Length + 1
                     If startIndex > 0 Then expectedLength = response.Length - startIndex
-                    result = response.Substring(startIndex, expectedLength)
+                    If response.IndexOf(commandText) >= 0 Then result = response.Substring(startIndex, expectedLength) Else result = ""
                 End If
             End If
         Catch ex As Exception
@@ -2395,7 +2398,7 @@ Public Class DI2108
         Catch ex As Exception
             logText = "Error in " & ex.TargetSite.Name & vbCrLf & ex.Message & vbCrLf & ex.StackTrace
             SaveToLogFile(logFileName, logText)
-            command = ex.Message
+            command = ""
         End Try
         Return command
     End Function
@@ -2504,7 +2507,7 @@ Public Class DI2108
             command = command.Trim()
             command = command.Replace(vbNullChar, "")
             command = command.Replace(vbCr, "")
-            command = (Val("&H" & command) / 100).ToString("F2")
+            If command <> "" AndAlso command <> "timeout" Then command = (Val("&H" & command) / 100).ToString("F2")
             If Not wasConnected Then
                 CType(_Connection, LibUSBConnection).Disconnect()
             End If
@@ -3114,11 +3117,11 @@ NEXTb:
                 ' they were.
                 dataThroughput = BASE_CLOCK_FREQUENCY * enabledChanCntr / (burstRate * deca * decimation)
             Else
-                ' With no channels enabled, dataThroughput stays 0, so the branch below still
-                ' stores the new counters after this message.
+                ' With no channels enabled dataThroughput stays 0, so the branch below still
+                ' stores the counters found; only a failed search keeps the old ones.
                 MsgBox("no channels enabled")
             End If
-            If dataThroughput <= MAX_THROUGHPUT Then
+            If dataThroughput <= MAX_THROUGHPUT AndAlso actualInterval > 0 Then
                 ' These fields are written directly, so the range check in BurstRateDivider and
                 ' the clamps in DecimationFactor and AveragingCounter are skipped. The averaging
                 ' counter can reach 40000 here, above the 32767 setter limit.
