@@ -515,8 +515,8 @@ Public Class DI2108P
                         _HardwareRev = ""
                     End If
                 ElseIf TypeOf _Connection Is UDPConnection Then
-                    ' The network result is kept as returned. GetHardwareRev returns the exception
-                    ' message text when the query throws.
+                    ' The network result is kept as returned. GetHardwareRev returns an empty
+                    ' string when the query throws, so the next read tries again.
                     _HardwareRev = GetHardwareRev(CType(_Connection, UDPConnection))
                 End If
             End If
@@ -778,10 +778,11 @@ Public Class DI2108P
     End Property
     ReadOnly Property LocaltimeSupported As Boolean Implements IStorage.LocaltimeSupported
         Get
-            ' FirmwareRev must convert to a number, and the default empty string makes this
-            ' conversion throw InvalidCastException. The conversion follows the current culture's
-            ' number format.
-            If CType(FirmwareRev, Double) >= FIRMWARE_REV_UTC_SUPPORTED Then
+            ' FirmwareRev is read with the current culture's number format, the one it was
+            ' written with. Text that does not convert to a number, such as the default empty
+            ' string, counts as not supported.
+            Dim firmware As Double
+            If Double.TryParse(FirmwareRev, firmware) AndAlso firmware >= FIRMWARE_REV_UTC_SUPPORTED Then
                 ' This getter is what sets the flag that UTCSupportFlag returns.
                 _UTCSupportFlag = True
             Else
@@ -815,13 +816,15 @@ Public Class DI2108P
                 ' blocked.
                 System.Threading.Thread.Sleep(1000)
 
-                CType(_Connection, UDPConnection).Read(sendBytes, 0, 16)
+                Dim replyBytes(512) As Byte
+                Dim replyLen As Integer = CType(_Connection, UDPConnection).Read(replyBytes, 0, 16)
+                myString = Encoding.ASCII.GetString(replyBytes, 0, replyLen)
 
                 If Len(myString) >= 12 Then
                     'serial number is stored as info 65151546 (18 bytes) (16+2 as echo is on)
                     Try
                         Dim position As Integer = myString.IndexOf("info 6")
-                        myString = myString.Substring(position + 2, 8)
+                        myString = myString.Substring(position + 7, 8)
                     Catch ex As Exception
                         myString = ""
                     End Try
@@ -912,7 +915,7 @@ Public Class DI2108P
                     If index > 0 Then
                         expectedLength = myTransaction.Length - index
                     End If
-                    outputData = myTransaction.Substring(index, expectedLength)
+                    If myTransaction.IndexOf(sendingString) >= 0 Then outputData = myTransaction.Substring(index, expectedLength) Else outputData = ""
 
                 Else
                     outputData = ""
@@ -964,7 +967,7 @@ Public Class DI2108P
     ''' <summary>
     ''' Network version of the revision query. It returns the two characters after "info 3" and a
     ''' separator. It returns an empty string when no reply of at least 9 characters arrives, and
-    ''' the exception message on failure.
+    ''' also on failure.
     ''' </summary>
     Private Function GetHardwareRev(myConnection As UDPConnection) As String
         Dim myReply(512) As Byte
@@ -1051,9 +1054,8 @@ Public Class DI2108P
         Catch ex As Exception
             logText = "Error in " & ex.TargetSite.Name & vbNewLine & ex.Message & vbNewLine & ex.StackTrace
             SaveToLogFile(logFileName, logText)
-            ' Returns the exception message, not an empty string. HardwareRev keeps whatever comes
-            ' back.
-            myString = ex.Message
+            ' Returns an empty string, so HardwareRev queries again on the next read.
+            myString = ""
         End Try
 
 
@@ -1101,7 +1103,7 @@ Public Class DI2108P
             CType(_Connection, UDPConnection).Write(sendingBytes, 0, Len(myString))
             Dim value As Integer
             While aSW.ElapsedMilliseconds < delay
-                value = _UDPListener.Available
+                value = CType(_Connection, UDPConnection).Available
                 If value >= 9 Then
                     myLen = CType(_Connection, UDPConnection).Read(socketData, 0, value)
                     myString = Encoding.ASCII.GetString(socketData)
@@ -1112,6 +1114,7 @@ Public Class DI2108P
             myString = "info 3"
             sendingBytes = Encoding.ASCII.GetBytes(myString)
             myConnection.Write(sendingBytes, 0, Len(myString))
+            delay = 200
             aSW.Restart()
             While aSW.ElapsedMilliseconds < delay
                 value = CType(_Connection, UDPConnection).Available
@@ -1472,6 +1475,7 @@ Public Class DI2108P
                 mySrate = BASE_CLOCK_FREQUENCY * counter / (myByte * dec * deca)
             Else
                 MsgBox("no channels enabled")
+                Return myInterval
             End If
             'mySrate used to find max throughtput. Then max throughput is compared against apssed sample interval.
             If mySrate <= MAX_THROUGHPUT Then
@@ -1642,14 +1646,15 @@ Public Class DI2108P
         End Sub
 
         ''' <summary>
-        ''' Restores the ±10 V defaults and copies that range into the sensor input and output
-        ''' ranges. _inputRangeIndex and _unipolarFlag are not reset.
+        ''' Restores the ±10 V defaults, resets _inputRangeIndex to 0 and copies that range into
+        ''' the sensor input and output ranges. _unipolarFlag is not reset.
         ''' </summary>
         Public Function Initialize() As Integer Implements IChannel.Initialize
             Dim result As Integer = 0
             Try
                 _oversamplingMethod = _possibleOversamplingModes.ElementAt(1)
                 _changedFlag = True
+                _inputRangeIndex = 0
                 _inputRange = New Range(Of Double)(-10, 10)
                 _windowSlope = 1
                 _windowOffset = 0
@@ -1890,10 +1895,10 @@ Public Class DI2108P
                 ' the gain maps to. In unipolar mode gain 0 selects 0 to 10 V (index 3) and gain 1
                 ' selects 0 to 5 V (index 4).
                 If _unipolarFlag Then
-                    _inputRangeIndex = index + 3
+                    If index + 3 < _possibleGainIndexes.Count Then _inputRangeIndex = index + 3
                 Else
-                    ' For a gain not in the list, the bipolar branch keeps the previous range
-                    ' index.
+                    ' A gain not in the list, or one with no unipolar range, keeps the previous
+                    ' range index in either branch.
                     If index < _possibleGainIndexes.Count Then _inputRangeIndex = index
                 End If
                 _inputRange.Minimum = PossibleInputRanges(_inputRangeIndex).Minimum
