@@ -437,8 +437,9 @@ Namespace Pribero.Devices
         Public ReadOnly Property EthernetSupported() As Boolean Implements IDevice.EthernetSupported
             Get
                 Dim previouslyConnectedFlag As Boolean = False
-                ' The threshold 256 is &H100, so a revision must read at least "100" in hex.
-                If Val("&H" & HardwareRev) >= HARDWARE_REV_ETHERNET_SUPPORTED Then
+                ' Over USB the threshold 256 is &H100, so a revision must read at least "100" in
+                ' hex.
+                If _Connection.GetType Is GetType(UDPConnection) OrElse Val("&H" & HardwareRev) >= HARDWARE_REV_ETHERNET_SUPPORTED Then
                     ' A UDP connection counts as supported without sending a query.
                     If _Connection.GetType Is GetType(UDPConnection) Then
                         _ethernetSupportedFlag = True
@@ -956,11 +957,12 @@ Namespace Pribero.Devices
 
         Public ReadOnly Property LocaltimeSupported() As Boolean Implements IStorage.LocaltimeSupported
             Get
-                ' CDbl parses with the current culture, and GetFirmwareRev formats with
+                ' Double.TryParse parses with the current culture, and GetFirmwareRev formats with
                 ' ToString("F2") in the current culture, so the decimal separators match. The
                 ' Single 1.39 widens to about 1.3899999857, so firmware "1.39" passes. An empty
-                ' FirmwareRev makes CDbl throw InvalidCastException.
-                If CDbl(Me.FirmwareRev) >= FIRMWARE_REV_UTC_SUPPORTED Then
+                ' FirmwareRev does not parse and reads as unsupported.
+                Dim fwRev As Double
+                If Double.TryParse(Me.FirmwareRev, fwRev) AndAlso fwRev >= FIRMWARE_REV_UTC_SUPPORTED Then
                     _UTCSupportFlag = True
                 Else
                     _UTCSupportFlag = False
@@ -989,13 +991,15 @@ Namespace Pribero.Devices
                     CType(_Connection, UDPConnection).Connect()
                     CType(_Connection, UDPConnection).Write(send_buf, 0, Len(SerialNumber))
                     Sleep(1000)
-                    CType(_Connection, UDPConnection).Read(send_buf, 0, 16)
+                    Dim recBuffer(15) As Byte
+                    Dim byteCount As Integer = CType(_Connection, UDPConnection).Read(recBuffer, 0, 16)
+                    SerialNumber = System.Text.Encoding.ASCII.GetString(recBuffer, 0, byteCount)
 
                     'filter for serial number
                     If Not Len(SerialNumber) < 12 Then
                         Try
                             startindex = SerialNumber.IndexOf("info 6")
-                            SerialNumber = SerialNumber.Substring(startindex + 2, 8)
+                            SerialNumber = SerialNumber.Substring(startindex + 7, 8)
                         Catch ex As System.Exception
                             SerialNumber = ""
                         End Try
@@ -1055,7 +1059,7 @@ Namespace Pribero.Devices
                     If Not Len(responseString) < exp_return_length Then
                         Dim returnStart As Integer = responseString.IndexOf(send_string) + send_string.Length + 1
                         If returnStart > 0 Then exp_return_length = responseString.Length - returnStart
-                        response = responseString.Substring(returnStart, exp_return_length)
+                        If responseString.IndexOf(send_string) >= 0 Then response = responseString.Substring(returnStart, exp_return_length) Else response = ""
                     Else
                         response = ""
                     End If
@@ -1194,7 +1198,7 @@ Namespace Pribero.Devices
             Catch ex As System.Exception
                 logText = "Error in " & ex.TargetSite.Name & vbCrLf & ex.Message & vbCrLf & ex.StackTrace
                 SaveToLogFile(logFileName, logText)
-                HardwareRev = ex.Message
+                HardwareRev = ""
             End Try
             Return HardwareRev
         End Function
@@ -1300,9 +1304,10 @@ Namespace Pribero.Devices
                 FirmwareRev = FirmwareRev.Replace(vbNullChar, "")
                 FirmwareRev = FirmwareRev.Replace(vbCr, "")
                 ' The reply is read as hex and divided by 100. Example: "8B" is 139, giving
-                ' "1.39". An empty reply gives Val("&H") = 0 and thus "0.00", which is not empty
-                ' and so gets cached by FirmwareRev.
-                FirmwareRev = (Val("&H" & FirmwareRev) / 100.0).ToString("F2")
+                ' "1.39". An empty or timed-out reply becomes empty, so FirmwareRev asks again on
+                ' the next read.
+                If FirmwareRev = "timeout" Then FirmwareRev = ""
+                If FirmwareRev <> "" Then FirmwareRev = (Val("&H" & FirmwareRev) / 100.0).ToString("F2")
 
                 If Not checked Then CType(_Connection, UDPConnection).Disconnect()
             Catch ex As System.Exception
@@ -1340,7 +1345,8 @@ Namespace Pribero.Devices
                 FirmwareRev = FirmwareRev.Replace(vbCr, "")
                 ' Same conversion as the UDP overload: hex reply / 100, formatted with two
                 ' decimals.
-                FirmwareRev = (Val("&H" & FirmwareRev) / 100.0).ToString("F2")
+                If FirmwareRev = "timeout" Then FirmwareRev = ""
+                If FirmwareRev <> "" Then FirmwareRev = (Val("&H" & FirmwareRev) / 100.0).ToString("F2")
 
                 If Not checked Then CType(_Connection, LibUSBConnection).Disconnect()
             Catch ex As System.Exception
@@ -1748,6 +1754,7 @@ Namespace Pribero.Devices
                     desiredThroughput = BASE_CLOCK_FREQUENCY * nEnabledChannels / (burstCount * decVal * decaCount)
                 Else
                     MsgBox("no channels enabled")
+                    Return 0
                 End If
 
                 If desiredThroughput <= MAX_THROUGHPUT Then
@@ -1887,14 +1894,16 @@ Namespace Pribero.Devices
             End Sub
 
             ''' <summary>
-            ''' Resets the scaling and acquisition settings, but keeps _inputRangeIndex, _enabled,
-            ''' the annotation and the range lists. It returns -1 only if an exception was caught.
+            ''' Resets the scaling and acquisition settings and _inputRangeIndex (to 0), but keeps
+            ''' _enabled, the annotation and the range lists. It returns -1 only if an exception was
+            ''' caught.
             ''' </summary>
             Public Function Initialize() As Integer Implements Channels.IChannel.Initialize
                 Dim returnvalue As Integer = 0
                 Try
                     _oversamplingMethod = _possibleOversamplingModes.ElementAt(1)
                     _changedFlag = True
+                    _inputRangeIndex = 0
                     _inputRange = New Range(Of Double)(-10, 10.0)
                     _windowSlope = 1.0
                     _windowOffset = 0.0
@@ -2157,6 +2166,7 @@ Namespace Pribero.Devices
                             Exit For
                         End If
                     Next
+                    If i >= _possibleGainIndexes.Count Then i = 0
                     _inputRangeIndex = i
                     _inputRange.Minimum = PossibleInputRanges(_inputRangeIndex).Minimum
                     _inputRange.Maximum = PossibleInputRanges(_inputRangeIndex).Maximum
