@@ -1112,8 +1112,9 @@ NextSamplesPCycle:  samplesPCycle = samplesPCycle + 1
         End Property
 
         ''' <summary>
-        ''' Cached once read. A USB reply of "timeout" is cleared so the next read retries. A
-        ''' connection of any other type leaves it empty. The setter ignores its value.
+        ''' Cached once read. A USB reply of "timeout" or a zero revision is cleared so the next
+        ''' read retries. A connection of any other type leaves it empty. The setter ignores its
+        ''' value.
         ''' </summary>
         Public Property FirmwareRev As String Implements IDevice.FirmwareRev
             Get
@@ -1123,7 +1124,7 @@ NextSamplesPCycle:  samplesPCycle = samplesPCycle + 1
                     If TypeOf (_Connection) Is LibUSBConnection Then
                         _firwareRev = GetFirmwareRev(DirectCast(_Connection, LibUSBConnection))
 
-                        If _firwareRev = "timeout" Then
+                        If _firwareRev = "timeout" OrElse Val(_firwareRev) = 0 Then
                             _firwareRev = ""
                         End If
                     ElseIf TypeOf (_Connection) Is UDPConnection Then
@@ -1358,7 +1359,7 @@ NextSamplesPCycle:  samplesPCycle = samplesPCycle + 1
 
         Public ReadOnly Property MaxThroughput() As Double Implements IStorage.MaxThroughput
             Get
-                If (Channels.Item(9).Enabled = True) Then
+                If _Channels.Exists(Function(c) c.Enabled AndAlso TypeOf c Is IFrequency) Then
                     Return MAX_THROUGHPUT_WITH_RATE
                 Else
                     Return MAX_THROUGHPUT
@@ -1434,7 +1435,7 @@ NextSamplesPCycle:  samplesPCycle = samplesPCycle + 1
                 ' FirmwareRev is text such as "1.39", converted to a number for this comparison,
                 ' so "1.39" and above qualify. The result also overwrites _UTCSupportFlag, so
                 ' UTCSupportFlag reports the last value computed here.
-                If FirmwareRev >= FIRMWARE_REV_UTC_SUPPORTED Then
+                If FirmwareRev <> "" AndAlso FirmwareRev >= FIRMWARE_REV_UTC_SUPPORTED Then
                     _UTCSupportFlag = True
                 Else
                     _UTCSupportFlag = False
@@ -1468,12 +1469,14 @@ NextSamplesPCycle:  samplesPCycle = samplesPCycle + 1
                     DirectCast(_Connection, UDPConnection).Connect()
                     DirectCast(_Connection, UDPConnection).Write(bView, 0, Len(serNumString))
                     Thread.Sleep(1000)
-                    DirectCast(_Connection, UDPConnection).Read(bView, 0, 16)
+                    Dim replyBytes(512) As Byte
+                    Dim numCharsRead As Integer = CInt(DirectCast(_Connection, UDPConnection).Read(replyBytes, 0, 16))
+                    serNumString = System.Text.ASCIIEncoding.ASCII.GetString(replyBytes, 0, numCharsRead)
 
                     If Len(serNumString) >= 12 Then
                         Try
                             Dim result As Integer = serNumString.IndexOf("info 6")
-                            serNumString = serNumString.Substring(result + 2, 8)
+                            serNumString = serNumString.Substring(result + 7, 8)
                         Catch ex As Exception
                             serNumString = ""
                         End Try
@@ -1537,7 +1540,7 @@ NextSamplesPCycle:  samplesPCycle = samplesPCycle + 1
                         If result > 0 Then
                             numCharsInDevice = inString.Length - result
                         End If
-                        returnString = inString.Substring(result, numCharsInDevice)
+                        If inString.IndexOf(commandString) >= 0 Then returnString = inString.Substring(result, numCharsInDevice) Else returnString = ""
                     Else
                         returnString = ""
                     End If
@@ -2482,6 +2485,7 @@ NextSamplesPCycle:  samplesPCycle = samplesPCycle + 1
                     For i = 0 To _possibleGainIndexes.Count - 1 Step 1
                         If (_gainIndex = _possibleGainIndexes.Item(i)) Then Exit For
                     Next
+                    If i >= _possibleGainIndexes.Count Then i = 0
                     _inputRangeIndex = i
                     _inputRange.Minimum = PossibleInputRanges(_inputRangeIndex).Minimum
                     _inputRange.Maximum = PossibleInputRanges(_inputRangeIndex).Maximum
