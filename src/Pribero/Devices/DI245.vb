@@ -22,7 +22,7 @@ Namespace Pribero.Devices
         Friend _status As Integer = 0
         Private _ModelNumber As String = ModelName
         Friend _key As String = ""
-        Private _Channels As List(Of IChannel)
+        Private _Channels As New List(Of IChannel)
         Private _HardwareRev As String = ""
         Private _StandAloneFlag As Boolean = False
         Private _ethernetSupportedFlag As Boolean = False
@@ -335,10 +335,10 @@ Namespace Pribero.Devices
 
             End Get
             Set(value As Integer)
-                If value <= _averagingCounter Then
+                If value <= _maxAveragingCounter Then
                     _averagingCounter = value
                 Else
-                    _averagingCounter = _averagingCounter
+                    _averagingCounter = _maxAveragingCounter
                 End If
 
             End Set
@@ -438,7 +438,7 @@ Namespace Pribero.Devices
                 If Len(cmd) >= 12 Then
                     Try
                         Dim pos As Integer = cmd.IndexOf("NZ")
-                        cmd = cmd.Substring(pos + 2, 8)
+                        If pos >= 0 Then cmd = cmd.Substring(pos + 2, 8) Else cmd = ""
                     Catch ex As Exception
                         cmd = ""
                     End Try
