@@ -432,8 +432,8 @@ Namespace Pribero.Devices
                 Return Me._averagingCounter
             End Get
             Set(ByVal value As Integer)
-                If (value > Me._averagingCounter) Then
-                    Me._averagingCounter = Me._averagingCounter
+                If (value > Me._maxAveragingCounter) Then
+                    Me._averagingCounter = Me._maxAveragingCounter
                 Else
                     Me._averagingCounter = value
                 End If
@@ -470,10 +470,10 @@ Namespace Pribero.Devices
         Public ReadOnly Property EthernetSupported() As Boolean Implements IDevice.EthernetSupported
             Get
                 Dim wasConnected As Boolean = False
-                ' Ethernet needs a hex revision of at least "100" (256). Over UDP that is enough
-                ' on its own. Over USB the device is also asked with "info E", and any "1" in the
+                ' Over UDP Ethernet is supported. Over USB it needs a hex revision of at least "100"
+                ' (256). Over USB the device is also asked with "info E", and any "1" in the
                 ' one-character reply counts as supported.
-                If (Val("&H" & Me.HardwareRev) >= DI4008.HARDWARE_REV_ETHERNET_SUPPORTED) Then
+                If Me._Connection.GetType() Is GetType(UDPConnection) OrElse (Val("&H" & Me.HardwareRev) >= DI4008.HARDWARE_REV_ETHERNET_SUPPORTED) Then
                     ' Any connection that is not exactly UDPConnection is cast to
                     ' LibUSBConnection. A connection of any other type makes that cast throw.
                     If Me._Connection.GetType() Is GetType(UDPConnection) Then
@@ -836,9 +836,11 @@ Namespace Pribero.Devices
         Public ReadOnly Property LocaltimeSupported() As Boolean Implements IStorage.LocaltimeSupported
             Get
                 ' The firmware string was built with ToString("F2") under the current culture, and
-                ' CDbl parses it under the same culture. This getter is also what refreshes
-                ' _UTCSupportFlag, so UTCSupportFlag is current only after it has been read.
-                If CDbl(Me.FirmwareRev) >= FIRMWARE_REV_UTC_SUPPORTED Then
+                ' Double.TryParse parses it under the same culture. This getter is also what
+                ' refreshes _UTCSupportFlag, so UTCSupportFlag is current only after it has been
+                ' read.
+                Dim firmwareValue As Double
+                If Double.TryParse(Me.FirmwareRev, firmwareValue) AndAlso firmwareValue >= FIRMWARE_REV_UTC_SUPPORTED Then
                     Me._UTCSupportFlag = True
 
                 Else
@@ -865,11 +867,13 @@ Namespace Pribero.Devices
                     CType(Me._Connection, UDPConnection).Connect()
                     CType(Me._Connection, UDPConnection).Write(infob, 0, Len(infoCommand))
                     Threading.Thread.Sleep(1000)
-                    CType(Me._Connection, UDPConnection).Read(infob, 0, 16)
+                    Dim recBuffer(15) As Byte
+                    Dim byteCount As Integer = CType(Me._Connection, UDPConnection).Read(recBuffer, 0, 16)
+                    infoCommand = System.Text.Encoding.ASCII.GetString(recBuffer, 0, byteCount)
                     If (Len(infoCommand) >= 12) Then
                         Try
                             Dim sno As Integer = infoCommand.IndexOf("info 6")
-                            infoCommand = infoCommand.Substring(sno + 2, 8)
+                            infoCommand = infoCommand.Substring(sno + 7, 8)
                         Catch ex As Exception
                             infoCommand = ""
                         End Try
@@ -938,7 +942,7 @@ Namespace Pribero.Devices
                         If (si > 0) Then
                             tlen = returnString.Length - si
                         End If
-                        out = returnString.Substring(si, tlen)
+                        If returnString.IndexOf(commandString) >= 0 Then out = returnString.Substring(si, tlen) Else out = ""
                     Else
                         out = ""
                     End If
@@ -1124,13 +1128,16 @@ Namespace Pribero.Devices
                     commandString = ""
                 End If
 
+                If (Not wasOpen) Then
+                    myConnection.Disconnect()
+                End If
             Catch ex As Exception
 
 
                 logText = "Error in " & ex.TargetSite.Name & vbNewLine & ex.Message & vbNewLine & ex.StackTrace
                 SaveToLogFile(logFileName, logText)
 
-                commandString = ex.Message
+                commandString = ""
             End Try
 
             GetHardwareRev = commandString
@@ -1259,8 +1266,9 @@ Namespace Pribero.Devices
             GetFirmwareRev = commandString
         End Function
         ''' <summary>
-        ''' USB form of the firmware query, with the same conversion and the same open/close rule.
-        ''' Returns "" on any exception.
+        ''' USB form of the firmware query, with the same conversion and the same open/close rule,
+        ''' except that an empty or "timeout" reply is returned unconverted. Returns "" on any
+        ''' exception.
         ''' </summary>
         Private Function GetFirmwareRev(ByVal myConnection As LibUSBConnection) As String
 
@@ -1279,7 +1287,9 @@ Namespace Pribero.Devices
                 commandString = commandString.Trim
                 commandString = commandString.Replace(vbNullChar, "")
                 commandString = commandString.Replace(vbCr, "")
-                commandString = (Val("&H" & commandString) / 100.0).ToString("F2")
+                If commandString <> "" AndAlso commandString <> "timeout" Then
+                    commandString = (Val("&H" & commandString) / 100.0).ToString("F2")
+                End If
 
                 If (Not wasOpen) Then
                     CType(Me._Connection, LibUSBConnection).Disconnect()
@@ -2354,7 +2364,7 @@ Namespace Pribero.Devices
             End Property
             Public Property gGainIndex() As Byte Implements IWelrovanChannel.gGainIndex
                 Get
-                    Return Me._possibleGainIndexes.Item(Me._inputRangeIndex)
+                    Return Me._gainIndex
                 End Get
                 Set(ByVal value As Byte)
                     Dim i As Integer = 0
@@ -3249,7 +3259,7 @@ Namespace Pribero.Devices
             ''' <summary>
             ''' A gain's position in this list is the input range index chosen by gGainIndex.
             ''' </summary>
-            Private _possibleGainIndexes As New List(Of Integer)({&H1, &H2, &H3, &H4, &H5, &H6, &H7, &H8, &H9, &HA, &HB, &HC})
+            Private _possibleGainIndexes As New List(Of Integer)({&H3, &H4, &H5, &H6, &H7, &H8, &H9, &HA, &HB, &HC})
 
             Public Sub New(ByVal number As Integer)
                 Me._number = number
@@ -3487,7 +3497,7 @@ Namespace Pribero.Devices
                         End If
                     Next
                     ' An unlisted gain falls back to range index 0 (0 to 10000 Hz). Example: gain
-                    ' 3 sits at position 2 and selects 0 to 2000 Hz.
+                    ' 3 sits at position 0 and selects 0 to 10000 Hz.
                     If validGainValue Then
                         Me._inputRangeIndex = i
                     Else
