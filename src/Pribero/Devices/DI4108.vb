@@ -421,9 +421,9 @@ Namespace Pribero.Devices
                 Try
                     _oversamplingMethod = _possibleOversamplingModes.ElementAt(1)
                     _changedFlag = True
-                    ' _inputRangeIndex is not reset here, and the InputRange getter overwrites
-                    ' _inputRange from that index. This ±10 V therefore shows only while the index
-                    ' is 0.
+                    ' _inputRangeIndex is reset here as well, because the InputRange getter
+                    ' overwrites _inputRange from that index.
+                    _inputRangeIndex = 0
                     _inputRange = New Range(Of Double)(-10, 10)
                     _windowSlope = 1
                     _windowOffset = 0
@@ -2167,8 +2167,8 @@ Namespace Pribero.Devices
         ReadOnly Property HardwareRev() As String Implements IDevice.HardwareRev
             Get
                 Dim i As Integer = 3
-                ' Cached after the first non-empty read. Over UDP a caught exception returns its
-                ' message text, which is cached as well.
+                ' Cached after the first non-empty read. Over UDP a caught exception returns "", so
+                ' the next read asks the device again.
                 If _HardwareRev = "" Then
                     If TypeOf _Connection Is LibUSBConnection Then
                         _HardwareRev = GetHardwareRev(CType(_Connection, LibUSBConnection))
@@ -2437,7 +2437,8 @@ Namespace Pribero.Devices
                 ' FirmwareRev is a string, and Visual Basic converts it to a number for this
                 ' comparison, so "1.39" and above qualify. Reading FirmwareRev may query the
                 ' device on first use.
-                If FirmwareRev >= FIRMWARE_REV_UTC_SUPPORTED Then
+                Dim rev As String = FirmwareRev
+                If rev <> "" AndAlso rev >= FIRMWARE_REV_UTC_SUPPORTED Then
                     _UTCSupportFlag = True
                 Else
                     _UTCSupportFlag = False
@@ -2460,14 +2461,16 @@ Namespace Pribero.Devices
                     CType(_Connection, UDPConnection).Connect()
                     CType(_Connection, UDPConnection).Write(commandBuffer, 0, Len(command))
                     System.Threading.Thread.Sleep(1000)
-                    CType(_Connection, UDPConnection).Read(commandBuffer, 0, 16)
+                    Dim recBuffer(15) As Byte
+                    Dim byteCount As Integer = CType(_Connection, UDPConnection).Read(recBuffer, 0, 16)
+                    command = System.Text.Encoding.ASCII.GetString(recBuffer, 0, byteCount)
 
 
                     If Len(command) >= 12 Then
                         Try
                             Dim idx As Integer = command.IndexOf("info 6")
 
-                            command = command.Substring(idx + 2, 8)
+                            command = command.Substring(idx + 7, 8)
                         Catch ex As Exception
                             command = ""
                         End Try
@@ -2527,7 +2530,7 @@ Namespace Pribero.Devices
                         Dim idx As Integer = resp.IndexOf(strCmd) + strCmd.Length + 1
 
                         If idx > 0 Then responseLength = resp.Length - idx
-                        tmpReturn = resp.Substring(idx, responseLength)
+                        If resp.IndexOf(strCmd) >= 0 Then tmpReturn = resp.Substring(idx, responseLength) Else tmpReturn = ""
                     Else
                         tmpReturn = ""
                     End If
@@ -2629,9 +2632,8 @@ Namespace Pribero.Devices
         End Function
         ''' <summary>
         ''' Reads the hardware revision over UDP by polling Available and reading raw datagrams
-        ''' itself. It leaves the connection open in every case. When an exception is caught it
-        ''' returns the exception message rather than "", and HardwareRev caches whatever comes
-        ''' back.
+        ''' itself. A connection opened here is closed again unless a step fails. When an
+        ''' exception is caught it returns "", which HardwareRev does not cache.
         ''' </summary>
         Private Function GetHardwareRev(ByVal myConnection As UDPConnection) As String
             Dim commandBuffer() As Byte
@@ -2727,13 +2729,14 @@ Namespace Pribero.Devices
                 Else
                     command = ""
                 End If
+                If Not isAlreadyConnected Then myConnection.Disconnect()
 
             Catch ex As Exception
                 logText = "Error in " & ex.TargetSite.Name & vbCrLf & ex.Message & vbCrLf & ex.StackTrace
                 SaveToLogFile(logFileName, logText)
 
-                ' The message text becomes the revision string that the caller sees.
-                command = ex.Message
+                ' An empty result lets HardwareRev ask the device again on its next read.
+                command = ""
             End Try
 
 
@@ -2870,8 +2873,9 @@ Namespace Pribero.Devices
             Return returnData
         End Function
         ''' <summary>
-        ''' Same conversion as the UDP overload, over a USB connection that is opened only if needed
-        ''' and closed only if opened here.
+        ''' Same hex conversion as the UDP overload, over a USB connection that is opened only if
+        ''' needed and closed only if opened here. Unlike the UDP overload, an empty or timed-out
+        ''' reply returns "timeout", which FirmwareRev does not cache.
         ''' </summary>
         Private Function GetFirmwareRev(ByVal myConnection As LibUSBConnection) As String
             Dim commandBuffer() As Byte
@@ -2895,7 +2899,11 @@ Namespace Pribero.Devices
                 returnData = returnData.Trim()
                 returnData = returnData.Replace(vbNullChar, "")
                 returnData = returnData.Replace(vbCr, "")
-                returnData = (Val("&H" & returnData) / 100).ToString("F2")
+                If returnData = "" OrElse returnData = "timeout" Then
+                    returnData = "timeout"
+                Else
+                    returnData = (Val("&H" & returnData) / 100).ToString("F2")
+                End If
                 If Not isAlreadyConnected Then
                     CType(_Connection, LibUSBConnection).Disconnect()
                 End If
@@ -3533,7 +3541,7 @@ Namespace Pribero.Devices
                     MsgBox("no channels enabled")
                 End If
 
-                If groupThroughput <= MAX_THROUGHPUT Then
+                If groupThroughput <= MAX_THROUGHPUT AndAlso closestInterval > 0 Then
                     ' The three fields are written together. GetSampleInterval recomputes the
                     ' interval from them, so SampleInterval then reads back closestInterval.
                     _burstrateDivider = burstCounter
