@@ -533,8 +533,8 @@ Namespace Pribero.Devices
 
         ''' <summary>
         ''' Cached once non-empty. A USB reply of "timeout" is cleared so the next read asks again.
-        ''' Any other reply stays cached, including the "0.00" that an empty device reply decodes
-        ''' to. Other connection types leave it empty.
+        ''' Any other reply stays cached, including the "0.00" that an empty UDP reply decodes to.
+        ''' Other connection types leave it empty.
         ''' </summary>
         Public Property FirmwareRev() As String Implements IDevice.FirmwareRev
             Get
@@ -558,8 +558,8 @@ Namespace Pribero.Devices
 
 
         ''' <summary>
-        ''' Cached once non-empty, like FirmwareRev. The UDP path returns the exception message on
-        ''' failure, and that message is cached as if it were a revision.
+        ''' Cached once non-empty, like FirmwareRev. The UDP path returns an empty string on
+        ''' failure, so the next read asks again.
         ''' </summary>
         Public ReadOnly Property HardwareRev() As String Implements IDevice.HardwareRev
             Get
@@ -847,10 +847,11 @@ Namespace Pribero.Devices
 
         Public ReadOnly Property LocaltimeSupported As Boolean Implements IStorage.LocaltimeSupported
             Get
-                ' CDbl parses with the current culture, the same culture ToString("F2") used to
+                ' TryParse parses with the current culture, the same culture ToString("F2") used to
                 ' build FirmwareRev. An empty FirmwareRev, which is what a failed read gives,
-                ' makes CDbl throw InvalidCastException.
-                If CDbl(FirmwareRev) >= FIRMWARE_REV_UTC_SUPPORTED Then
+                ' does not parse and reads as unsupported.
+                Dim firmware As Double
+                If Double.TryParse(FirmwareRev, firmware) AndAlso firmware >= FIRMWARE_REV_UTC_SUPPORTED Then
                     _UTCSupportFlag = True
                 Else
                     _UTCSupportFlag = False
@@ -880,12 +881,14 @@ Namespace Pribero.Devices
                     CType(_Connection, UDPConnection).Write(SendBuffer, 0, Len(result))
                     Sleep(1000)
 
-                    CType(_Connection, UDPConnection).Read(SendBuffer, 0, 16)
+                    Dim recBuffer(15) As Byte
+                    Dim byteCount As Integer = CType(_Connection, UDPConnection).Read(recBuffer, 0, 16)
+                    result = System.Text.Encoding.ASCII.GetString(recBuffer, 0, byteCount)
                     '  --- extract data from response to proper variable ---
                     If Len(result) >= 12 Then
                         Try
                             Dim tmpStartPosition As Integer = result.IndexOf("info 6")
-                            result = result.Substring(tmpStartPosition + 2, 8)
+                            result = result.Substring(tmpStartPosition + 7, 8)
                         Catch ex As Exception
                             result = ""
                         End Try
@@ -1147,8 +1150,12 @@ Namespace Pribero.Devices
             Catch ex As Exception
                 logText = "Error in " + ex.TargetSite.Name + vbCrLf + ex.Message + vbCrLf + ex.StackTrace
                 SaveToLogFile(logFileName, logText)
-                ' On failure this returns the exception text rather than an empty string.
-                result = ex.Message
+                ' On failure this returns an empty string.
+                result = ""
+            Finally
+                If serverFlag = False AndAlso myConnection.IsConnected Then
+                    myConnection.Disconnect()
+                End If
             End Try
 
             Return result
@@ -1280,7 +1287,8 @@ Namespace Pribero.Devices
         End Function
 
         ''' <summary>
-        ''' Same exchange and decoding as the UDP overload, over USB.
+        ''' Same exchange and decoding as the UDP overload, over USB, except that an empty or
+        ''' "timeout" reply is returned unconverted instead of as "0.00".
         ''' </summary>
         Private Function GetFirmwareRev(ByVal myConnection As LibUSBConnection) As String
             Dim result As String
@@ -1301,7 +1309,7 @@ Namespace Pribero.Devices
                 result = result.Trim
                 result = result.Replace(vbNullChar, "")
                 result = result.Replace(vbCr, "")
-                result = (Val("&H" + result) / 100).ToString("F2")
+                If result <> "" AndAlso result <> "timeout" Then result = (Val("&H" + result) / 100).ToString("F2")
                 If serverFlag Then
                 Else
                     CType(_Connection, LibUSBConnection).Disconnect()
@@ -1608,8 +1616,9 @@ Namespace Pribero.Devices
         ''' <summary>
         ''' Picks dividers for Interval (seconds) and applies them. Returns the achieved interval on
         ''' success. Returns -1 when the enabled channels would exceed 160000 samples/s at the
-        ''' requested interval, or on an exception. Returns 0 when the chosen dividers still exceed
-        ''' that limit, after a message box; in that case the dividers are left unchanged.
+        ''' requested interval, or on an exception. Returns 0, after a message box and with the
+        ''' dividers unchanged, when no dividers fit the interval or the chosen ones still exceed
+        ''' that limit.
         ''' </summary>
         Public Function SetSampleInterval(ByVal Interval As Double) As Double Implements IDevice.SetSampleInterval
             Dim SampleInterval As Double = 0.0
@@ -1641,12 +1650,15 @@ Namespace Pribero.Devices
 
                     '  --- find the closest sampling frequency to what was requested
                     quotient = FindClosestInterval(myInterval, sr, dec, deca)
+                    If quotient <= 0 Then
+                        MsgBox("Sampling interval is outside the range of the device")
+                        Return 0
+                    End If
                     '  --- get the enabled channels
                     If totalThroughput > 0 Then
                         ' Total samples/s for the chosen dividers. For example, one channel with
-                        ' 375 * 160 * 1 = 60000 ticks gives 60 MHz / 60000 = 1000. When the search
-                        ' found nothing, the product is 0 and the Double division gives Infinity,
-                        ' so the check below fails.
+                        ' 375 * 160 * 1 = 60000 ticks gives 60 MHz / 60000 = 1000. A search that
+                        ' found nothing has already returned above, so the product is never 0.
                         totalFrequency = BASE_CLOCK_FREQUENCY * totalThroughput / (sr * dec * deca)
                     Else
                         ' With no channels enabled totalFrequency stays 0, so after this message
@@ -1806,10 +1818,9 @@ Namespace Pribero.Devices
             End Sub
 
             ''' <summary>
-            ''' Restores the defaults and copies the ±100 range into both sensor ranges.
-            ''' _inputRangeIndex is left unchanged, and the InputRange getter rebuilds the range
-            ''' from that index, so a selected range still shows after this reset. Returns 0, or -1
-            ''' with a log entry on an exception.
+            ''' Restores the defaults, resets _inputRangeIndex to 0 and copies the ±100 range into
+            ''' both sensor ranges, so InputRange also reads ±100 afterwards. Returns 0, or -1 with
+            ''' a log entry on an exception.
             ''' </summary>
             Public Function Initialize() As Integer Implements IChannel.Initialize
                 ' initialize this channel back to default values
@@ -1817,6 +1828,7 @@ Namespace Pribero.Devices
                 Try
                     _oversamplingMethod = _possibleOversamplingModes.ElementAt(1)
                     _changedFlag = True
+                    _inputRangeIndex = 0
                     _inputRange = New Range(Of Double)(-100.0, 100.0)
                     _windowSlope = 1.0
                     _windowOffset = 0
@@ -2074,9 +2086,9 @@ Namespace Pribero.Devices
                             Exit For
                         End If
                     Next
-                    ' A code missing from the list leaves x at 6, one past the end. _gainIndex and
-                    ' _inputRangeIndex are already written when the lookup below throws
-                    ' ArgumentOutOfRangeException.
+                    ' A code missing from the list leaves x at 6, one past the end, and falls back
+                    ' to index 0, the ±100 range.
+                    If x >= _possibleGainIndexes.Count Then x = 0
                     _inputRangeIndex = x
                     _inputRange.Minimum = PossibleInputRanges.Item(_inputRangeIndex).Minimum
                     _inputRange.Maximum = PossibleInputRanges.Item(_inputRangeIndex).Maximum
@@ -3258,8 +3270,8 @@ Namespace Pribero.Devices
             End Property
 
             ''' <summary>
-            ''' Out-of-range values are ignored. A valid value changes what gGainIndex reports, but
-            ''' not the stored _inputRange that InputRange returns.
+            ''' Out-of-range values are ignored. A valid value changes what gGainIndex reports and
+            ''' the stored _inputRange that InputRange returns.
             ''' </summary>
             Public Property InputRangeIndex As Integer Implements IIn.InputRangeIndex
                 Get
@@ -3270,6 +3282,8 @@ Namespace Pribero.Devices
                     If value >= 0 And value < Me.PossibleInputRanges.Count Then
                         '  --- valid value passed in ---
                         _inputRangeIndex = value
+                        _inputRange.Minimum = PossibleInputRanges.Item(_inputRangeIndex).Minimum
+                        _inputRange.Maximum = PossibleInputRanges.Item(_inputRangeIndex).Maximum
 
                     End If
                 End Set
