@@ -482,8 +482,8 @@ Namespace Pribero.Devices
             End Set
         End Property
         ''' <summary>
-        ''' Same caching as FirmwareRev. The UDP path can return an exception message, which is then
-        ''' cached as the revision.
+        ''' Same caching as FirmwareRev. The UDP path returns "" on an exception, so the next read
+        ''' asks the device again.
         ''' </summary>
         ReadOnly Property HardwareRev() As String Implements IDevice.HardwareRev
             Get
@@ -761,7 +761,7 @@ Namespace Pribero.Devices
         ''' </summary>
         ReadOnly Property LocaltimeSupported() As Boolean Implements IStorage.LocaltimeSupported
             Get
-                If FirmwareRev >= FIRMWARE_REV_UTC_SUPPORTED Then
+                If FirmwareRev <> "" AndAlso FirmwareRev >= FIRMWARE_REV_UTC_SUPPORTED Then
                     _UTCSupportFlag = True
                 Else
                     _UTCSupportFlag = False
@@ -788,12 +788,14 @@ Namespace Pribero.Devices
                     CType(_Connection, UDPConnection).Write(cmdtosend, 0, Len(command))
                     Thread.Sleep(1000)
 
-                    CType(_Connection, UDPConnection).Read(cmdtosend, 0, 16)
+                    Dim recBuffer(15) As Byte
+                    Dim byteCount As Integer = CType(_Connection, UDPConnection).Read(recBuffer, 0, 16)
+                    command = System.Text.Encoding.ASCII.GetString(recBuffer, 0, byteCount)
 
                     If Not Len(command) < 12 Then
                         Try
                             Dim length = command.IndexOf("info 6")
-                            command = command.Substring(length + 2, 8)
+                            command = command.Substring(length + 7, 8)
                         Catch ex As Exception
                             command = ""
                         End Try
@@ -841,9 +843,8 @@ Namespace Pribero.Devices
 #Region "Private Methods"
         ''' <summary>
         ''' Reads up to the echo plus returnLength characters. The reply starts with the echoed
-        ''' command and one separator character, which are cut off. When the echo is not found,
-        ''' IndexOf gives -1 and the cut is just the command length. A short read returns "". The
-        ''' connection must already be open.
+        ''' command and one separator character, which are cut off. When the echo is not found, or
+        ''' the read is short, "" is returned. The connection must already be open.
         ''' </summary>
         Private Function SendCommandWithEcho1(ByVal myConnection As LibUSBConnection, ByVal command As String, ByVal returnLength As Int32, ByVal timeout As Int32) As String
             Dim serial As String = ""
@@ -865,7 +866,7 @@ Namespace Pribero.Devices
                         If responseLength > 0 Then
                             expectedReturnLength = rBuff.Length - responseLength
                         End If
-                        serial = rBuff.Substring(responseLength, expectedReturnLength)
+                        If rBuff.IndexOf(commandLine) >= 0 Then serial = rBuff.Substring(responseLength, expectedReturnLength) Else serial = ""
                     Else
                         serial = ""
                     End If
@@ -985,11 +986,12 @@ Namespace Pribero.Devices
                 Else
                     Label = ""
                 End If
+                If Not EthernetOpened Then myConnection.Disconnect()
 
             Catch ex As Exception
                 logText = "Error in " + ex.TargetSite.Name + vbCrLf + ex.Message + vbCrLf + ex.StackTrace
                 SaveToLogFile(logFileName, logText)
-                Label = ex.Message
+                Label = ""
             End Try
 
             Return Label
@@ -1034,7 +1036,8 @@ Namespace Pribero.Devices
 
         ''' <summary>
         ''' Same conversion as the UDP version: a hexadecimal count of hundredths, formatted with
-        ''' two decimals. The USB link is closed again only if this call opened it.
+        ''' two decimals; an empty or "timeout" reply is returned unconverted. The USB link is
+        ''' closed again only if this call opened it.
         ''' </summary>
         Private Function GetFirmwareRev(ByVal myConnection As LibUSBConnection) As String
             Dim buffer(512) As Byte
@@ -1053,7 +1056,7 @@ Namespace Pribero.Devices
                 Label = Label.Trim
                 Label = Label.Replace(vbNullChar, "")
                 Label = Label.Replace(vbCr, "")
-                Label = (Val("&H" + Label) / 100).ToString("F2")
+                If Label <> "" AndAlso Label <> "timeout" Then Label = (Val("&H" + Label) / 100).ToString("F2")
                 If Not EthernetOpened Then
                     CType(_Connection, LibUSBConnection).Disconnect()
                 End If
@@ -1460,7 +1463,7 @@ Namespace Pribero.Devices
                 _dataRange.Minimum = 6553.6 * (_outputRange.Minimum)
 
                 _number = number
-                _possibleInputRanges.Add(_inputRange)
+                _possibleInputRanges.Add(New Range(Of Double)(_inputRange.Minimum, _inputRange.Maximum))
                 _sensorInputRange.Maximum = _inputRange.Maximum
                 _sensorInputRange.Minimum = _inputRange.Minimum
                 _sensorOutputRange.Maximum = _inputRange.Maximum
@@ -1527,8 +1530,8 @@ Namespace Pribero.Devices
                     ' Input units per count across the module's data range, counting both ends: ±5
                     ' over -32768..32767 is 10 / 65536 = 0.000152587890625.
                     _m = (_inputRange.Maximum - _inputRange.Minimum) / (my8BModuleList(moduleIndex).DataRange.Maximum - my8BModuleList(moduleIndex).DataRange.Minimum + 1)
-                    _b = (_inputRange.Maximum - _inputRange.Maximum) / 2 'the data rang of the ad module is always "symetrical and offset
-                    _index = Index
+                    _b = (_inputRange.Maximum + _inputRange.Minimum) / 2 'the data rang of the ad module is always "symetrical and offset
+                    _index = moduleIndex
                     _changedFlag = True
                     _windowSlope = 1.0
                     _windowOffset = 0.0
@@ -1556,10 +1559,10 @@ Namespace Pribero.Devices
                     _possibleInputRanges.Add(New Range(Of Double)(-5, 5)) 'setting +/-5V
                     _supportedTypes.Add(GetType(DI4718AnalogIn))
                     _oversamplingMethod = _possibleOversamplingModes.ElementAt(1)
-                    _modelName = Name
+                    _modelName = my8BModule.Name
                     _inputRange.Maximum = CType(my8BModule, IIn).InputRange.Maximum
                     _inputRange.Minimum = CType(my8BModule, IIn).InputRange.Minimum
-                    _units = Units
+                    _units = my8BModule.Units
 
                     _annotation = ""
                     _enabled = False 'all channels disabled by default
@@ -1578,8 +1581,8 @@ Namespace Pribero.Devices
                     _sensorOutputUnits = Units
                     _sensorInputUnits = Units
                     _m = (_inputRange.Maximum - _inputRange.Minimum) / (my8BModule.DataRange.Maximum - my8BModule.DataRange.Minimum + 1)
-                    _b = (_inputRange.Maximum - _inputRange.Maximum) / 2 'the data rang of the ad module is always "symetrical and offset
-                    _index = Index
+                    _b = (_inputRange.Maximum + _inputRange.Minimum) / 2 'the data rang of the ad module is always "symetrical and offset
+                    _index = my8BModule.Index
                     _changedFlag = True
                     _windowSlope = 1.0
                     _windowOffset = 0.0
@@ -2044,7 +2047,7 @@ Namespace Pribero.Devices
                     ' The offset puts the top of the data range at the input maximum: ±5 over
                     ' -32768..32767 gives 5 - 32768 × 10 / 65536 = 0.
                     _b = (_inputRange.Maximum) - ((my8BModuleList(moduleIndex).DataRange.Maximum + 1) * _m)
-                    _index = Index
+                    _index = moduleIndex
                 Catch ex As Exception
                     logText = "Error in " + ex.TargetSite.Name + vbCrLf + ex.Message + vbCrLf + ex.StackTrace
                     SaveToLogFile(logFileName, logText)
@@ -2086,7 +2089,7 @@ Namespace Pribero.Devices
                     _sensorInputUnits = units
                     _m = (_inputRange.Maximum - _inputRange.Minimum) / (my8BModuleList(moduleIndex).DataRange.Maximum - my8BModuleList(moduleIndex).DataRange.Minimum + 1)
                     _b = (_inputRange.Maximum) - ((my8BModuleList(moduleIndex).DataRange.Maximum + 1) * _m)
-                    _index = Index
+                    _index = moduleIndex
                 Catch ex As Exception
                     logText = "Error in " + ex.TargetSite.Name + vbCrLf + ex.Message + vbCrLf + ex.StackTrace
                     SaveToLogFile(logFileName, logText)
