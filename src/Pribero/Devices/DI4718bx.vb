@@ -527,7 +527,7 @@ Namespace Pribero.Devices
                 Dim maxAttempts As Integer = 3
 
                 ' Cached like FirmwareRev. On USB a "timeout" answer is cleared, but any other
-                ' text, including an error message from the UDP overload, is kept.
+                ' non-empty text is kept.
                 If _HardwareRev = "" Then
                     If TypeOf _Connection Is Connections.LibUSBConnection Then
                         _HardwareRev = GetHardwareRev(DirectCast(_Connection, Connections.LibUSBConnection))
@@ -799,7 +799,8 @@ Namespace Pribero.Devices
 
                 ' Reading this property queries FirmwareRev on first use and updates
                 ' _UTCSupportFlag as a side effect.
-                If CDbl(FirmwareRev) >= FIRMWARE_REV_UTC_SUPPORTED Then
+                Dim rev As String = FirmwareRev
+                If rev <> "" AndAlso CDbl(rev) >= FIRMWARE_REV_UTC_SUPPORTED Then
                     _UTCSupportFlag = True
                 Else
                     _UTCSupportFlag = False
@@ -897,7 +898,7 @@ Namespace Pribero.Devices
                         If myIdx > 0 Then
                             totalReturnLength = asciReturn.Length - myIdx
                         End If
-                        result = asciReturn.Substring(myIdx, totalReturnLength)
+                        If asciReturn.IndexOf(asciCommand) >= 0 Then result = asciReturn.Substring(myIdx, totalReturnLength) Else result = ""
 
                     Else
                         result = ""
@@ -1090,13 +1091,14 @@ Namespace Pribero.Devices
                 Else
                     command = ""
                 End If
+                If Not wasConnectedFlag Then myConnection.Disconnect()
 
             Catch ex As Exception
                 logText = "Error in " + ex.TargetSite.Name + vbNewLine + ex.Message + vbNewLine + ex.StackTrace
                 SaveToLogFile(logFileName, logText)
-                ' On failure this overload returns the exception message instead of an empty
-                ' string.
-                command = ex.Message
+                ' On failure this overload returns an empty string, so the next read queries
+                ' the device again.
+                command = ""
             End Try
             Return command
         End Function
@@ -1224,7 +1226,7 @@ Namespace Pribero.Devices
         End Function
         ''' <summary>
         ''' This is the USB form of the UDP overload above, with the same request, timeout and
-        ''' conversion.
+        ''' conversion, except that an empty or "timeout" reply is returned unconverted.
         ''' </summary>
         Private Function GetFirmwareRev(ByVal myConnection As Connections.LibUSBConnection) As String
             Dim readBuff(512) As Byte
@@ -1245,8 +1247,10 @@ Namespace Pribero.Devices
                 command = command.Replace(vbNullChar, "")
                 command = command.Replace(vbCr, "")
                 ' Same conversion as the UDP overload: hexadecimal hundredths, so "8B" becomes
-                ' "1.39".
-                command = (Val("&H" + command) / 100).ToString("F2")
+                ' "1.39". An empty or "timeout" reply is passed on unconverted.
+                If command <> "" AndAlso command <> "timeout" Then
+                    command = (Val("&H" + command) / 100).ToString("F2")
+                End If
 
                 If Not wasConnectedFlag Then
                     DirectCast(_Connection, Connections.LibUSBConnection).Disconnect()
@@ -2103,6 +2107,7 @@ Namespace Pribero.Devices
 
                     _oversamplingMethod = _possibleOversamplingModes.ElementAt(1)
                     _changedFlag = True
+                    _inputRangeIndex = 0
                     _inputRange = New Range(Of Double)(-10.0, 10.0)
                     _windowSlope = 1.0
                     _windowOffset = 0.0
