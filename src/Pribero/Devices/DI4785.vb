@@ -587,8 +587,8 @@ Namespace Pribero.Devices
                             _HardwareRev = ""
                         End If
                     ElseIf TypeOf _Connection Is Connections.UDPConnection Then
-                        ' On an exception the UDP reader returns the exception message, and that
-                        ' text is cached here like a revision.
+                        ' On an exception the UDP reader returns an empty string, so the next read
+                        ' retries.
                         _HardwareRev = GetHardwareRev(CType(_Connection, Connections.UDPConnection))
 
                     End If
@@ -826,14 +826,14 @@ Namespace Pribero.Devices
             End Set
         End Property
         ''' <summary>
-        ''' FirmwareRev must hold a numeric string before this is read, because CDbl throws
-        ''' InvalidCastException on the empty default. The result is also stored in _UTCSupportFlag,
-        ''' so UTCSupportFlag reports what the last call here found, and False before the first
-        ''' call.
+        ''' An empty FirmwareRev, the default, counts as not supported; any other value must be
+        ''' numeric, because CDbl throws on other text. The result is also stored in
+        ''' _UTCSupportFlag, so UTCSupportFlag reports what the last call here found, and False
+        ''' before the first call.
         ''' </summary>
         Public ReadOnly Property LocaltimeSupported() As Boolean Implements Storage.IStorage.LocaltimeSupported
             Get
-                If CDbl(FirmwareRev) >= FIRMWARE_REV_UTC_SUPPORTED Then
+                If FirmwareRev <> "" AndAlso CDbl(FirmwareRev) >= FIRMWARE_REV_UTC_SUPPORTED Then
                     _UTCSupportFlag = True
                 Else
                     _UTCSupportFlag = False
@@ -922,7 +922,7 @@ Namespace Pribero.Devices
                         If start1 > 0 Then
                             nbytes = response.Length - start1
                         End If
-                        strippedResponse = response.Substring(start1, nbytes)
+                        If response.IndexOf(myCmd) >= 0 Then strippedResponse = response.Substring(start1, nbytes) Else strippedResponse = ""
                         returnValue = strippedResponse
                     Else
                         returnValue = ""
@@ -1035,7 +1035,7 @@ Namespace Pribero.Devices
         ''' UDP path. If the connection is closed, it connects to port 51235 and sends the local
         ''' port in a "port" command. It then sends a command and waits, sends "info 3" and waits
         ''' again. The second reply is cut to the two characters that follow the echoed command and
-        ''' one separator. The connection is left open afterwards.
+        ''' one separator. A connection opened here is closed again unless a step fails.
         ''' </summary>
         Private Function GetHardwareRev(ByVal myConnection As Connections.UDPConnection) As String
             Dim response As String
@@ -1132,13 +1132,14 @@ Namespace Pribero.Devices
                 Else
                     response = ""
                 End If
+                If Not previouslyConnectedFlag Then myConnection.Disconnect()
 
 
             Catch ex As Exception
                 logText = "Error in " + ex.TargetSite.Name + vbCrLf + ex.Message + vbCrLf + ex.StackTrace
                 SaveToLogFile(logFileName, logText)
-                ' Unlike the USB path, this returns the exception text instead of an empty string.
-                response = ex.Message
+                ' Like the USB path, this returns an empty string on an exception.
+                response = ""
             End Try
             Return response
         End Function
@@ -2327,6 +2328,7 @@ Namespace Pribero.Devices
 
                     _oversamplingMethod = _possibleOversamplingModes.ElementAt(1)
                     _changedFlag = True
+                    _inputRangeIndex = 0
                     _inputRange = New Range(Of Double)(-10, 10)
 
                     _windowSlope = 1
@@ -2548,15 +2550,16 @@ Namespace Pribero.Devices
                 Set(ByVal gain As Byte)
                     Dim i As Integer = 0
                     _gainIndex = gain And &HFFFF
-                    ' The gain must be one of the listed codes. If none matches, i ends at 6, and
-                    ' the range lookup below throws ArgumentOutOfRangeException after _gainIndex
-                    ' has already changed.
+                    ' The gain should be one of the listed codes. If none matches, i ends at 6 and
+                    ' the range index is left as it was.
                     For i = 0 To _possibleGainIndexes.Count - 1
                         If _gainIndex = _possibleGainIndexes(i) Then
                             Exit For
                         End If
                     Next
-                    _inputRangeIndex = i
+                    If i < _possibleGainIndexes.Count Then
+                        _inputRangeIndex = i
+                    End If
                     _inputRange.Minimum = PossibleInputRanges(_inputRangeIndex).Minimum
                     _inputRange.Maximum = PossibleInputRanges(_inputRangeIndex).Maximum
                 End Set
