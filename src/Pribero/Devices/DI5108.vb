@@ -310,8 +310,9 @@ Public Class DI5108
             Try
                 _oversamplingMethod = _possibleOversamplingModes.ElementAt(1)
                 _changedFlag = True
-                ' _inputRangeIndex is not reset here, and the InputRange getter copies from that
-                ' index, so this ±10 V range lasts only until the next read of InputRange.
+                ' _inputRangeIndex is reset here as well, because the InputRange getter copies
+                ' from that index.
+                _inputRangeIndex = 0
                 _inputRange = New Range(Of Double)(-10, 10)
                 _windowSlope = 1
                 _windowOffset = 0
@@ -545,7 +546,11 @@ Public Class DI5108
                         Exit For
                     End If
                 Next
-                _inputRangeIndex = i
+                If i < _possibleGainIndexes.Count Then
+                    _inputRangeIndex = i
+                Else
+                    _inputRangeIndex = 0
+                End If
                 _inputRange.Minimum = PossibleInputRanges(_inputRangeIndex).Minimum
                 _inputRange.Maximum = PossibleInputRanges(_inputRangeIndex).Maximum
             End Set
@@ -2274,9 +2279,9 @@ Public Class DI5108
     Public Property FirmwareRev() As String Implements IDevice.FirmwareRev
         Get
             Dim numberOfOctets As Integer = 3
-            ' The revision is read once and cached. Only an empty result, which GetFirmwareRev
-            ' returns after an exception, is queried again on the next read. A connection of any
-            ' other type leaves it empty.
+            ' The revision is read once and cached. An empty result (after an exception or an
+            ' empty USB reply) and a USB "timeout" are queried again on the next read. A
+            ' connection of any other type leaves it empty.
             If _firwareRev = "" Then
                 If TypeOf _Connection Is LibUSBConnection Then
                     _firwareRev = GetFirmwareRev(CType(_Connection, LibUSBConnection))
@@ -2438,11 +2443,12 @@ Public Class DI5108
     ''' </remarks>
     Public ReadOnly Property LocaltimeSupported As Boolean Implements IStorage.LocaltimeSupported
         Get
-            ' CDbl parses with the current culture, the same culture the "F2" formatting in
-            ' GetFirmwareRev used. An empty FirmwareRev makes CDbl throw. The constant is a Single
-            ' that widens to about 1.3899999857, so a revision string of "1.39" compares as
-            ' supported.
-            If (CDbl(Me.FirmwareRev) >= FIRMWARE_REV_UTC_SUPPORTED) Then
+            ' Double.TryParse uses the current culture, the same culture the "F2" formatting in
+            ' GetFirmwareRev used. An empty FirmwareRev does not parse and reads as unsupported. The
+            ' constant is a Single that widens to about 1.3899999857, so a revision string of "1.39"
+            ' compares as supported.
+            Dim firmwareRevValue As Double = 0
+            If Double.TryParse(Me.FirmwareRev, firmwareRevValue) AndAlso (firmwareRevValue >= FIRMWARE_REV_UTC_SUPPORTED) Then
                 _UTCSupportFlag = True
             Else
                 _UTCSupportFlag = False
@@ -2568,12 +2574,14 @@ Public Class DI5108
 
                 Thread.Sleep(1000) 'Wait for UDP device to respond
 
-                CType(_Connection, UDPConnection).Read(sendData, 0, 16)
+                Dim recBuffer(15) As Byte
+                Dim byteCount As Integer = CType(_Connection, UDPConnection).Read(recBuffer, 0, 16)
+                commandString = System.Text.Encoding.ASCII.GetString(recBuffer, 0, byteCount)
                 If Len(commandString) >= 12 Then
                     Try
                         'In the firmware the label is stored as 'DI5XXXX'
                         Dim index As Integer = commandString.IndexOf("info 6")
-                        commandString = commandString.Substring(index + 2, 8)
+                        commandString = commandString.Substring(index + 7, 8)
                     Catch
                         commandString = ""
                     End Try
@@ -2652,7 +2660,7 @@ Public Class DI5108
                 If Len(Information) >= stringLength Then
                     Dim index As Integer = Information.IndexOf(commandString) + commandString.Length + 1
                     If index > 0 Then stringLength = Information.Length - index
-                    Response = Information.Substring(index, stringLength)
+                    If Information.IndexOf(commandString) >= 0 Then Response = Information.Substring(index, stringLength) Else Response = ""
                 Else
                     Response = ""
                 End If
@@ -2750,8 +2758,8 @@ Public Class DI5108
     ''' When not yet connected, this opens port 51235, sends the local port number as a "port"
     ''' command and drains that reply before asking "info 3". Each wait polls for up to 200 ms and
     ''' stops after the first read of at least 9 bytes, because totalMilliseconds is set to 0. It
-    ''' returns "" for a short or missing reply and the exception message on failure. The connection
-    ''' is not closed here.
+    ''' returns "" for a short or missing reply and on failure. A connection opened here is
+    ''' closed again unless a step fails.
     ''' </summary>
     Private Function GetHardwareRev(ByVal myConnection As UDPConnection) As String
         Dim receiveData(512) As Byte
@@ -2829,6 +2837,7 @@ Public Class DI5108
             Else
                 commandString = ""
             End If
+            If Not wasConnected Then myConnection.Disconnect()
 
 
         Catch ex As Exception
@@ -2836,7 +2845,7 @@ Public Class DI5108
               ex.Message & vbCrLf & _
               ex.StackTrace
             SaveToLogFile(logFileName, logText)
-            commandString = ex.Message
+            commandString = ""
         End Try
         Return commandString
     End Function
@@ -2973,7 +2982,7 @@ Public Class DI5108
             commandString = commandString.Trim
             commandString = commandString.Replace(vbNullChar, "")
             commandString = commandString.Replace(vbCr, "")
-            commandString = (Val("&H" + commandString) / 100).ToString("F2")
+            If commandString <> "" AndAlso commandString <> "timeout" Then commandString = (Val("&H" + commandString) / 100).ToString("F2")
             If Not wasConnected Then
                 CType(_Connection, LibUSBConnection).Disconnect()
             End If
@@ -3609,7 +3618,7 @@ Public Class DI5108
             End If
             ' This test counts all enabled channels, while FindClosestInterval's own limit counts
             ' only analog ones. A setting has to get past both.
-            If throughput <= MAX_THROUGHPUT Then
+            If throughput <= MAX_THROUGHPUT AndAlso actualInterval > 0 Then
                 ' GetSampleInterval reads these three fields, so the SampleInterval getter reports
                 ' this result from now on.
                 _burstrateDivider = srCounter
