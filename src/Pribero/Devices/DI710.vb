@@ -34,7 +34,7 @@ Namespace Pribero.Devices
       Private _firwareRev As String = ""               ' Firmware revision of the connected unit
       Private _ethernetSupportedFlag As Boolean = False  'Flag from key to indicate Ethernet is supported
       Private _syncSupportedFlag As Boolean = False    ' Flag from key to indicate 'sync ' is supported
-      Private _Channels As List(Of IChannel)
+      Private _Channels As New List(Of IChannel)
       Private _baseClockFrequency As Double = 60000000.0  ' Base clock frequency of the unit
       Private _sampleInterval As Double = 0.001           ' Time between samples
       Private _decimationFactor As Integer = 1           ' Decimation factor on master sample rate
@@ -87,16 +87,16 @@ Namespace Pribero.Devices
          ' with codas710e.bin, and USB gives DI-710 with codas710.bin. Any other connection type
          ' keeps the empty defaults and ModelName.
          If TypeOf myConnection Is TCPConnection Then
-            _dllRange.Maximum = 640
-            _dllRange.Minimum = 669
+            _dllRange.Maximum = 669
+            _dllRange.Minimum = 640
             _welrovanAppName = "di100ant.exe"
             _appDirectory = "newsk710"
             _defaultCodasparFilename = "codas710e.bin"
             _codasparDirectory = "newsk710\drivers"
             _ModelNumber = "DI-710E"
          ElseIf TypeOf myConnection Is UsbConnection Then
-            _dllRange.Maximum = 1
-            _dllRange.Minimum = 255
+            _dllRange.Maximum = 255
+            _dllRange.Minimum = 1
             _welrovanAppName = "di100ant.exe"
             _appDirectory = "newsk710"
             _defaultCodasparFilename = "codas710.bin"
@@ -377,7 +377,7 @@ Namespace Pribero.Devices
                   ' 12 chars is ecccected length => get the next 8 digits
                   Try
                      Dim ind As Integer = response.IndexOf("NZ")
-                     response = response.Substring(ind + 2, 8)
+                     If ind >= 0 Then response = response.Substring(ind + 2, 8) Else response = ""
                   Catch exc As Exception
                      response = ""
                   End Try
