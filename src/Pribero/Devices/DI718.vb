@@ -28,7 +28,7 @@ Public Class DI718
     Private _firwareRev As String = ""
     Private _ethernetSupportedFlag As Boolean = False
     Private _syncSupportedFlag As Boolean = False 'if sync is supported
-    Private _Channels As List(Of IChannel)
+    Private _Channels As New List(Of IChannel)
 
     'Base clock frequency variables    
     Private _baseClockFrequency As Double = 60000000
@@ -93,16 +93,16 @@ Public Class DI718
         ' Only TCPConnection and UsbConnection fill in the driver files. For any other IConnection
         ' these stay empty and the model stays "DI-718".
         If TypeOf myConnection Is TCPConnection Then
-            _dllRange.Maximum = 640
-            _dllRange.Minimum = 669
+            _dllRange.Maximum = 669
+            _dllRange.Minimum = 640
             _welrovanAppName = "di100ant.exe"
             _appDirectory = "newsk710"
             _defaultCodasparFilename = "codas718e.bin"
             _codasparDirectory = "newsk710\drivers"
             _ModelNumber = "DI-718E"
         ElseIf TypeOf myConnection Is UsbConnection Then
-            _dllRange.Maximum = 1
-            _dllRange.Minimum = 255
+            _dllRange.Maximum = 255
+            _dllRange.Minimum = 1
             _welrovanAppName = "di100ant.exe"
             _appDirectory = "newsk710"
             _defaultCodasparFilename = "codas718.bin"
@@ -321,7 +321,7 @@ Public Class DI718
         End Get
         Set(value As Integer)
             'see comments above about setting to value for all modules before softwre can be used to change averagingcounter
-            If value <= _averagingCounter Then
+            If value <= _maxAveragingCounter Then
                 _averagingCounter = value
             Else
                 _averagingCounter = _averagingCounter
@@ -407,7 +407,7 @@ Public Class DI718
                 If Len(Command) >= 12 Then
                     Try
                         Dim p As Integer = Command.IndexOf("NZ")
-                        Command = Command.Substring(p + 2, 8)
+                        If p >= 0 Then Command = Command.Substring(p + 2, 8) Else Command = ""
                     Catch ex As Exception
                         Command = ""
                         
@@ -457,7 +457,7 @@ L0:     Return -1
             Dim dummy As String = ex.Message
         End Try
 
-        Return ActualInterval
+        Return _sampleIntervalDouble
     End Function
     Public Function SetSampleInterval(ByVal Interval As Double) As Double Implements IDevice.SetSampleInterval
         Dim ActualInterval As Double
