@@ -148,7 +148,10 @@ Public Class frmConfigureCircular
             lblPreSeconds.Text = preTimeSpan.Seconds.ToString
         End If
 
-        txtScanCount.Text = tempScanCount
+        ' Leave the text alone while the user is typing in it.
+        If focusLevel <> 3 Then
+            txtScanCount.Text = tempScanCount
+        End If
 
     End Function
 
