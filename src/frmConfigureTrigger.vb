@@ -220,12 +220,12 @@ Public Class frmConfigureTrigger
             myTrigger.ChannelNumber = cmbTriggerChannel.SelectedItem - 1
 
             triggerLevel = ((Val(txtTriggerLevel.Text) - b) / m)
-            If currentChannel.DataRange.ContainsValue(triggerLevel) Then
+            If currentDevice.Channels(Val(cmbTriggerChannel.Text) - 1).DataRange.ContainsValue(triggerLevel) Then
             Else
                 MsgBox("Trigger value is outside the input range of this channel.", vbOKOnly)
                 Exit Sub
             End If
-            myTrigger.Level = CInt(((Val(txtTriggerLevel.Text)) - b) / m) And (&HFFFC)
+            myTrigger.Level = CInt(((Val(txtTriggerLevel.Text)) - b) / m) And (&HFFFFFFFC)
             myTrigger.Enabled = 1
             ' FindStringExact gives -1 when the typed text matches no list entry.
             myTrigger.HysteresisValue = cmbHysteresis.FindStringExact(cmbHysteresis.Text)
@@ -293,7 +293,7 @@ Public Class frmConfigureTrigger
     Private Sub txtPostTriggerLength_Leave(sender As Object, e As EventArgs) Handles txtPostTriggerLength.Leave
         ' Runs whatever focusLevel is, so leaving the box always pushes its text into
         ' postTriggerLength and refreshes the other groups.
-        postTriggerLength = txtPostTriggerLength.Text
+        postTriggerLength = Val(txtPostTriggerLength.Text)
         UpdateTriggerGroups()
     End Sub
 
