@@ -33,8 +33,8 @@ Public Class frmDeviceInfo
 
         Try
             ' Connect can return without throwing yet leave the link closed, so IsConnected is
-            ' checked as well. The reads below run whether or not it connected; the message box
-            ' does not stop the load.
+            ' checked as well. When Connect returns, the reads below run whether or not it
+            ' connected; the message box does not stop the load. If Connect throws, the load stops.
             device.Connection.Connect()
             If device.Connection.IsConnected = False Then
                 MsgBox("WelroVan Dashboard is not able to communicate with the selected device.  " +
@@ -44,6 +44,9 @@ Public Class frmDeviceInfo
         Catch ex As Exception
             logText = "Error in " & ex.TargetSite.Name & vbCrLf & ex.Message & vbCrLf & ex.StackTrace
             SaveToLogFile(logFileName, logText)
+            MsgBox("WelroVan Dashboard is not able to communicate with the selected device.  " +
+                "Confirm device is not being used by another application.")
+            Exit Sub
         End Try
 
 
