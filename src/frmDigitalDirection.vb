@@ -39,6 +39,7 @@ Public Class frmDigitalDirection
 
             If iDigitalBitCount = 0 Then
                 Me.Close()
+                Exit Sub
             End If
 
             Dim response As String
@@ -78,6 +79,7 @@ Public Class frmDigitalDirection
                       ex.Message & vbCrLf & _
                       ex.StackTrace
             SaveToLogFile(logFileName, logText)
+            Me.Close()
         End Try
     End Sub
 
