@@ -84,7 +84,6 @@ Public Class frmFileManagement
                 Dim delayTimer As New Stopwatch
                 Dim available As Integer
                 delayTimer.Restart()
-                myUDPConnection.Write(myByteBuffer, 0, Len(myResponse))
                 Do While (delayTimer.ElapsedMilliseconds < timeoutPeriod And readingList)
                     available = myUDPConnection.Available
                     ' Only reads once at least 9 bytes are waiting; shorter datagrams stay queued
@@ -139,7 +138,7 @@ Public Class frmFileManagement
                         myListViewItem.SubItems.Item(1).Text = rowFields(2) & " " & rowFields(3)
                         ' Size is shown as bytes/1000 with three decimals, so no bytes are lost:
                         ' 12345 bytes becomes "12.345 KB".
-                        myListViewItem.SubItems.Item(2).Text = (Val(rowFields(4)) / 1000).ToString("F3") & " KB"
+                        myListViewItem.SubItems.Item(2).Text = (Val(rowFields(4)) / 1000).ToString("F3", System.Globalization.CultureInfo.InvariantCulture) & " KB"
                         ListView1.Items.Add(myListViewItem)
                     Next
                 End If
@@ -183,7 +182,7 @@ Public Class frmFileManagement
                 ' though MultiSelect is off.
                 myReponse = "ud_del " & Me.ListView1.CheckedItems.Item(0).Text
                 myReponse = currentDevice.SendCommandWithEcho(myReponse, 1, 200)
-                If myReponse.Length >= 0 Then
+                If myReponse.Length > 0 AndAlso myReponse <> "timeout" Then
                     Me.ListView1.CheckedItems.Item(0).Remove()
                 End If
             End If
@@ -202,7 +201,7 @@ Public Class frmFileManagement
             Dim mySaveFileDialog1 As SaveFileDialog = New SaveFileDialog()
             Dim saveFileName As String
 
-            mySaveFileDialog1.Filter = "Welrovan files (*.whc,*.wdh)|*.whc;*.wdc"
+            mySaveFileDialog1.Filter = "Welrovan files (*.whc,*.wdh)|*.whc;*.wdh"
             mySaveFileDialog1.FilterIndex = 2
             mySaveFileDialog1.RestoreDirectory = True
             ' With nothing checked, the first row is checked and retrieved; an empty list exits.
