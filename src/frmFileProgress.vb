@@ -98,26 +98,28 @@ Public Class frmFileProgress
 
             Do While transferDone = False
                 If Remaining < CDbl(ChunkSize) Then ChunkSize = CStr(Remaining)
+                ' A retry asks again from the first byte not yet written.
+                Index = CUInt(i)
                 cmd = "ud_read " & Filename & " " & Index.ToString & " " & FileSize.ToString
                 tx = New Byte(cmd.Length - 1) {}
                 ' Non-ASCII characters in Filename are sent as '?'.
                 tx = System.Text.Encoding.ASCII.GetBytes(cmd)
-                CType(myDevice.Connection, IConnectionIO).Write(tx, 0, tx.Count)
-                myTimer.Start()
+                CType(currentDevice.Connection, IConnectionIO).Write(tx, 0, tx.Count)
+                myTimer.Restart()
 
                 Do While transferDone = False
                     If myTimer.ElapsedMilliseconds > Timeout Then
-                        errCount = 0
+                        errCount = errCount + 1
                         Exit Do   'exit the wait loop
                     End If
 
-                    Avail = CType(myDevice.Connection, IConnectionIO).Available
+                    Avail = CType(currentDevice.Connection, IConnectionIO).Available
                     If Avail > 0 Then
                         ' Any arriving data restarts the timer, so the timeout measures silence
                         ' rather than total transfer time.
                         myTimer.Restart()
                         temp = New Byte(Avail - 1) {}
-                        CType(myDevice.Connection, IConnectionIO).Read(temp, 0, Avail)
+                        CType(currentDevice.Connection, IConnectionIO).Read(temp, 0, Avail)
 
                         ' A read shorter than four bytes cannot hold a header or marker, and
                         ' ToInt32 would throw on it.
@@ -150,7 +152,7 @@ Public Class frmFileProgress
                     'update the progress bar
                     currentPercent = CInt((CDbl(i) / CDbl(FileSize)) * 100)
                     ' The percentage is bytes written over FileSize, so 2500 of 10000 gives 25. A
-                    ' FileSize of zero makes CInt throw, and the catch logs it.
+                    ' FileSize of zero makes CInt throw; the Catch logs and rethrows it.
                     If currentPercent > lastpercent Then
                         bgWorker.ReportProgress(currentPercent)
                         lastpercent = currentPercent
@@ -158,13 +160,8 @@ Public Class frmFileProgress
 
                 Loop
 
-                ' This closes the stream the caller supplied through the Stream property.
-                myStream.Close()
-
-                If errCount < CDbl(ChunkSize) Then
-                    ErrLimit = ErrLimit + 1
-                Else
-                    ErrLimit = 0
+                If Not transferDone AndAlso errCount >= ErrLimit Then
+                    Throw New TimeoutException("No response from device after " & ErrLimit.ToString & " attempts.")
                 End If
 
                 'cancel the background thread (if selected by user)
@@ -177,6 +174,10 @@ Public Class frmFileProgress
         Catch ex As Exception
             logText = "Error in " & ex.TargetSite.Name & vbCrLf & ex.Message & vbCrLf & ex.StackTrace
             SaveToLogFile(logFileName, logText)
+            Throw
+        Finally
+            ' This closes the stream the caller supplied through the Stream property.
+            myStream.Close()
         End Try
     End Sub
 
@@ -190,8 +191,12 @@ Public Class frmFileProgress
     End Sub
 
     Private Sub bgWorker_RunWorkerCompleted(sender As Object, e As System.ComponentModel.RunWorkerCompletedEventArgs) Handles bgWorker.RunWorkerCompleted
-        ' This runs on the UI thread after DoWork returns, whether by end marker, cancel or a
-        ' logged error.
+        ' This runs on the UI thread after DoWork ends, by end marker, cancel or error. An error
+        ' is shown and DialogResult set to Abort before closing.
+        If e.Error IsNot Nothing Then
+            Me.DialogResult = DialogResult.Abort
+            MsgBox(e.Error.Message)
+        End If
         Me.Close()   'close the dialog when done
     End Sub
 
