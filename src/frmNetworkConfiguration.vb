@@ -113,6 +113,7 @@ Public Class frmNetworkConfiguration
            ex.StackTrace
             SaveToLogFile(logFileName, logText)
             Dim str As String = ex.Message
+            MsgBox("Unable to read the network settings from the device." & vbCrLf & str)
         End Try
     End Sub
 
@@ -215,9 +216,11 @@ Public Class frmNetworkConfiguration
            ex.Message & vbCrLf & _
            ex.StackTrace
             SaveToLogFile(logFileName, logText)
+            MsgBox("Unable to save the network settings to the device." & vbCrLf & ex.Message)
+            Return
         End Try
 
-        ' Reached after sending or after a logged error; closing raises FormClosing, which
+        ' Reached after sending; closing raises FormClosing, which
         ' disconnects.
         Me.Close()
 
