@@ -117,7 +117,8 @@ Public Class frmSetClock
             tmrUpdateTime.Enabled = True
 
         Catch ex As Exception
-
+            logText = "Error in " & ex.TargetSite.Name & ControlChars.CrLf & ex.Message & ControlChars.CrLf & ex.StackTrace
+            SaveToLogFile(logFileName, logText)
         End Try
     End Sub
 
@@ -177,7 +178,7 @@ Public Class frmSetClock
 
             btnSetClock.Enabled = False
             ' The timer is stopped so no tick queries the device between the set commands; if any
-            ' step throws, the button and timer stay disabled.
+            ' step throws, the button and timer are enabled again.
             tmrUpdateTime.Enabled = False
 
             If TypeOf currentDevice Is Pribero.Storage.ITimedStorage Then
@@ -191,12 +192,19 @@ Public Class frmSetClock
             End If
 
             ' The device clock is always set to UTC; the display converts it back to local time.
-            Me.SetTime(nowUTC)
+            If Me.SetTime(nowUTC) <> 0 Then
+                MsgBox("The device clock could not be set.")
+            End If
 
             tmrUpdateTime.Enabled = True
             btnSetClock.Enabled = True
 
         Catch ex As Exception
+            logText = "Error in " & ex.TargetSite.Name & ControlChars.CrLf & ex.Message & ControlChars.CrLf & ex.StackTrace
+            SaveToLogFile(logFileName, logText)
+            MsgBox("The device clock could not be set.")
+            tmrUpdateTime.Enabled = True
+            btnSetClock.Enabled = True
         End Try
 
     End Sub
@@ -247,10 +255,10 @@ Public Class frmSetClock
         Dim hmsSetString As String
 
         Try
-            ' In custom formats "/" and ":" become the current culture's date and time separators,
-            ' so the command text follows the PC's regional settings.
-            ySetString = currentTime.ToString("yyyy/MM/dd")
-            hmsSetString = currentTime.ToString("HH:mm:ss")
+            ' The invariant culture keeps "/" and ":" as the separators, so the command text does
+            ' not depend on the PC's regional settings.
+            ySetString = currentTime.ToString("yyyy/MM/dd", Globalization.CultureInfo.InvariantCulture)
+            hmsSetString = currentTime.ToString("HH:mm:ss", Globalization.CultureInfo.InvariantCulture)
 
         Catch exThis As Exception
             logText = "Error in " & exThis.TargetSite.Name & ControlChars.CrLf & exThis.Message & ControlChars.CrLf & exThis.StackTrace
