@@ -364,9 +364,8 @@ Partial Public Class frmStandaloneSetup
 
             myFileStoreMode = myHeader.FileStorageMode Or &H8000
 
-            ' &H5FE is HeaderSize - 2 only when HeaderSize is &H600, so for that size this repeats
-            ' the write above.
-            Array.Copy(System.BitConverter.GetBytes(myFileStoreMode), 0, byteArray, &H5FE, 2)
+            ' missingBytes is HeaderSize - 2, so this repeats the write above.
+            Array.Copy(System.BitConverter.GetBytes(myFileStoreMode), 0, byteArray, missingBytes, 2)
 
             ' The result is 0 on success and on failure alike. A failure is reported only through
             ' the message box and the log.
@@ -486,7 +485,7 @@ Partial Public Class frmStandaloneSetup
             myTrigger.HysteresisValue = myByteArray(&H6D) And &HF                                                                    '109 
             ' Level is taken from bits 2-15 and the enable flag from bit 0 of the same 16-bit
             ' word.
-            myTrigger.Level = (System.BitConverter.ToInt16(myByteArray, &H6A) And &HFFFC) >> 2                                       '106 107
+            myTrigger.Level = System.BitConverter.ToInt16(myByteArray, &H6A) And &HFFFCS                                              '106 107
             myTrigger.Enabled = (System.BitConverter.ToInt16(myByteArray, &H6A) And &H1)
             myTrigger.PossibleHysteresisValues.Clear()
             For Each pair As KeyValuePair(Of Integer, Integer) In myConstants.HYSTERESIS_VALUES
@@ -553,9 +552,9 @@ Partial Public Class frmStandaloneSetup
                                 DirectCast(currentDevice.Channels(CInt(c.Tag)), IWelrovanChannel).windowOFfset = 0.0
                                 ' Defaults for a freshly enabled channel. For example, an input of
                                 ' 0..10 gives euSlope = 10 / 16384 ≈ 0.00061 and euOffset = 10 /
-                                ' 32768 ≈ 0.00031.
+                                ' 2 = 5, the middle of the range.
                                 DirectCast(currentDevice.Channels(CInt(c.Tag)), IWelrovanChannel).euSlope = (DirectCast(currentDevice.Channels(CInt(c.Tag)), IIn).InputRange.Maximum - DirectCast(currentDevice.Channels(CInt(c.Tag)), IIn).InputRange.Minimum) / 16384
-                                DirectCast(currentDevice.Channels(CInt(c.Tag)), IWelrovanChannel).euOffset = (DirectCast(currentDevice.Channels(CInt(c.Tag)), IIn).InputRange.Maximum + DirectCast(currentDevice.Channels(CInt(c.Tag)), IIn).InputRange.Minimum) / 32768
+                                DirectCast(currentDevice.Channels(CInt(c.Tag)), IWelrovanChannel).euOffset = (DirectCast(currentDevice.Channels(CInt(c.Tag)), IIn).InputRange.Maximum + DirectCast(currentDevice.Channels(CInt(c.Tag)), IIn).InputRange.Minimum) / 2
                                 DirectCast(currentDevice.Channels(CInt(c.Tag)), IWelrovanChannel).engineeringUnits = "Hz"
                                 DirectCast(currentDevice.Channels(CInt(c.Tag)), IWelrovanChannel).physicalChannel = CType(c.Tag, Byte)
                                 DirectCast(currentDevice.Channels(CInt(c.Tag)), IWelrovanChannel).mvFullScale = 0
