@@ -165,7 +165,7 @@ Partial Public Class frmStandaloneSetup
 
     Private Sub rbTriggerMode_CheckedChanged_1(sender As Object, e As System.EventArgs) Handles rbTriggerMode.CheckedChanged
         Try
-            If formLoaded = True Then
+            If formLoaded = True And rbTriggerMode.Checked = True Then
                 If TypeOf (currentDevice) Is IStorage Then
                     ' Triggered recording and remote storage are exclusive here. Unchecking
                     ' chkRemoteStorage raises its CheckedChanged, which also clears
@@ -256,10 +256,10 @@ Partial Public Class frmStandaloneSetup
         Try
             'set the A: start time
             Try
-                ' The "/" in a custom date format becomes the current culture's date separator, so
-                ' the text sent depends on the machine's regional settings.
-                mydate = myStorage.StartDateTime.ToString("yyyy/MM/dd")
-                mytime = myStorage.StartDateTime.ToUniversalTime.ToString("HH:mm:ss")
+                ' The invariant culture keeps "/" and ":" as the separators, so the text sent does
+                ' not depend on the machine's regional settings.
+                mydate = myStorage.StartDateTime.ToString("yyyy/MM/dd", Globalization.CultureInfo.InvariantCulture)
+                mytime = myStorage.StartDateTime.ToString("HH:mm:ss", Globalization.CultureInfo.InvariantCulture)
             Catch ex As Exception
                 logText = "Error in " & ex.TargetSite.Name & vbCrLf & ex.Message & vbCrLf & ex.StackTrace
                 Call SaveToLogFile(logFileName, logText)
@@ -276,8 +276,8 @@ Partial Public Class frmStandaloneSetup
             j = currentDevice.SendCommandWithEcho(j, 8, 200)
             'set the A: end time
             Try
-                mydate = myStorage.endDateTime.ToString("yyyy/MM/dd")
-                mytime = myStorage.endDateTime.ToString("HH:mm:ss")
+                mydate = myStorage.endDateTime.ToString("yyyy/MM/dd", Globalization.CultureInfo.InvariantCulture)
+                mytime = myStorage.endDateTime.ToString("HH:mm:ss", Globalization.CultureInfo.InvariantCulture)
             Catch ex As Exception
                 logText = "Error in " & ex.TargetSite.Name & vbCrLf & ex.Message & vbCrLf & ex.StackTrace
                 Call SaveToLogFile(logFileName, logText)
