@@ -240,7 +240,7 @@ Partial Public Class frmStandaloneSetup
                     ' Activator.CreateInstance needs a public parameterless constructor on the
                     ' channel type. The instance is created only to test which interface it
                     ' implements.
-                    myAdditionChannel = Activator.CreateInstance(myChannel.SupportedTypes(0))
+                    myAdditionChannel = Activator.CreateInstance(myType)
 
                     If GetType(WindowsApplication1.Pribero.Channels.IAnalogVoltage).IsAssignableFrom(myAdditionChannel.GetType) Then
 
@@ -324,7 +324,7 @@ Partial Public Class frmStandaloneSetup
                                             CType(myChannel, WindowsApplication1.Pribero.Channels.IIn).InputRange.Minimum) / 16384.0
 
                                         CType(myChannel, WindowsApplication1.Pribero.IWelrovanChannel).euOffset = (CType(myChannel, WindowsApplication1.Pribero.Channels.IIn).InputRange.Maximum + _
-                                            CType(myChannel, WindowsApplication1.Pribero.Channels.IIn).InputRange.Minimum) / 32768.0
+                                            CType(myChannel, WindowsApplication1.Pribero.Channels.IIn).InputRange.Minimum) / 2.0
 
                                         CType(myChannel, WindowsApplication1.Pribero.IWelrovanChannel).gGainIndex = 0
                                     End If
@@ -631,7 +631,7 @@ Partial Public Class frmStandaloneSetup
                                 CType(currentDevice.Channels(iEnabledChannelCounter), WindowsApplication1.Pribero.Channels.ISensor).SensorUnits = myHeader.ChannelInfo(iCurrentChannel).EngineeringUnits
 
                                 CType(currentDevice.Channels(iEnabledChannelCounter), WindowsApplication1.Pribero.Channels.ISensor).m = myHeader.ChannelInfo(iCurrentChannel).DataScaling / 4
-                                CType(currentDevice.Channels(iEnabledChannelCounter), WindowsApplication1.Pribero.Channels.ISensor).b = myHeader.ChannelInfo(iCurrentChannel).DataOffset / 4
+                                CType(currentDevice.Channels(iEnabledChannelCounter), WindowsApplication1.Pribero.Channels.ISensor).b = myHeader.ChannelInfo(iCurrentChannel).DataOffset
 
 
                             ElseIf TypeOf currentDevice.Channels(iEnabledChannelCounter) Is WindowsApplication1.Pribero.Channels.ISensor Then
@@ -639,7 +639,7 @@ Partial Public Class frmStandaloneSetup
                                 CType(currentDevice.Channels(iEnabledChannelCounter), WindowsApplication1.Pribero.Channels.ISensor).SensorInputRange.Minimum = myHeader.ChannelInfo(iCurrentChannel).DataScaling * -8192 + myHeader.ChannelInfo(iCurrentChannel).DataOffset
                                 CType(currentDevice.Channels(iEnabledChannelCounter), WindowsApplication1.Pribero.Channels.ISensor).SensorUnits = myHeader.ChannelInfo(iCurrentChannel).EngineeringUnits
                                 CType(currentDevice.Channels(iEnabledChannelCounter), WindowsApplication1.Pribero.Channels.ISensor).m = myHeader.ChannelInfo(iCurrentChannel).DataScaling / 4
-                                CType(currentDevice.Channels(iEnabledChannelCounter), WindowsApplication1.Pribero.Channels.ISensor).b = myHeader.ChannelInfo(iCurrentChannel).DataOffset / 4
+                                CType(currentDevice.Channels(iEnabledChannelCounter), WindowsApplication1.Pribero.Channels.ISensor).b = myHeader.ChannelInfo(iCurrentChannel).DataOffset
 
                             End If
                             ' If trailing annotations were empty and trimmed away, myChar is
@@ -813,7 +813,7 @@ Partial Public Class frmStandaloneSetup
                 If currentDevice.SampleInterval < 0.001 Then
 
                     currentDevice.SampleInterval = 0.001
-                    txtSampleRate.Text = "5"
+                    txtSampleRate.Text = "1"
                     cmbIntervalUnits.SelectedIndex = 1
                     For iCurrentChannel = 0 To myHeader.ChannelCount - 1
                         iEnabledChannelCounter = myHeader.ChannelInfo(iCurrentChannel).ChannelNumber - 1
