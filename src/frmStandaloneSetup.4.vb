@@ -127,7 +127,7 @@ Partial Public Class frmStandaloneSetup
                     MsgBox("Device failed to load configuration.")
                     btnCancel.Enabled = True
                     btnConfigureDevice.Enabled = True
-                    Exit For
+                    Exit Sub
                 End If
             Next
 
@@ -190,9 +190,13 @@ Partial Public Class frmStandaloneSetup
             & ex.Message & ControlChars.NewLine _
             & ex.StackTrace()
             SaveToLogFile(logFileName, logText)
+            MsgBox("Device failed to load configuration.")
+            btnCancel.Enabled = True
+            btnConfigureDevice.Enabled = True
+            Exit Sub
         End Try
 
-        ' This runs after both success and a logged exception, so the form closes in either case.
+        ' This runs after success, so the form closes once the device is configured.
         btnCancel.Enabled = True
         btnConfigureDevice.Enabled = True
 
@@ -252,9 +256,9 @@ Partial Public Class frmStandaloneSetup
                     Return returnValue
                 End If
 
-                ' This test reads the storage mode already held in myHeader. The CSV/FL3 radio
-                ' buttons are applied to it further down, after the interval has been checked.
-                If myHeader.FileStorageMode = 0 Then
+                ' This test reads the CSV/FL3 radio buttons directly. They are applied to
+                ' myHeader further down, after the interval has been checked.
+                If rbCSVformat.Checked Then
                     If dblSampleInterval < 0.001 Or dblSampleInterval > currentDevice.SampleIntervalRange.Maximum Then
                         logChan0Text = "The sample interval specified is outside the allowable range. "
                         Dim msgOut As MsgBoxResult
@@ -410,7 +414,7 @@ Partial Public Class frmStandaloneSetup
                         MsgBox("The minimum number of Scans to record must be no less than " & Math.Ceiling(1024 / myHeader.ChannelCount) & " with " & myHeader.ChannelCount.ToString() & " channels enabled.")
                         returnValue = -1
                         Return returnValue
-                    ElseIf (myHeader.ChannelCount * (myHeader.PretriggerCount + myHeader.PostTriggerCount)) > (4L * 1024 * 1024 * 1024) Then
+                    ElseIf (CLng(myHeader.ChannelCount) * (CLng(myHeader.PretriggerCount) + CLng(myHeader.PostTriggerCount))) > 2147482880L Then
                         MsgBox("The maximum number of Scans to record must be no greater than " & Math.Floor(2147482880.0 / myHeader.ChannelCount) & " with " & myHeader.ChannelCount.ToString() & " channels enabled.")
                         returnValue = -1
                         Return returnValue
