@@ -160,8 +160,8 @@ Partial Public Class frmStandaloneSetup
 
     End Function
     ''' <summary>
-    ''' Always returns 0, even after an error. The error is shown and logged, then swallowed,
-    ''' leaving the form and device partly updated. The device must implement IStorage and ITrigger,
+    ''' Returns 0 on success and -1 after an error, which is shown and logged; the form and device
+    ''' may then be partly updated. The device must implement IStorage and ITrigger,
     ''' or the casts below throw.
     ''' </summary>
     Private Function UpdateForm(ByVal aHeader As WHCHeader) As Int32
@@ -188,10 +188,9 @@ Partial Public Class frmStandaloneSetup
                 'Check each available channel type for each channel that is enabled
                 For Each selectedType In aChannel.SupportedTypes
 
-                    ' Each pass creates an instance of the first supported type, not of
-                    ' selectedType. So a channel adds one to a count for every entry in
-                    ' SupportedTypes, and it is always classed by its first type. That type needs
-                    ' a public parameterless constructor.
+                    ' An instance of the first supported type is created, and the channel is
+                    ' classed by that type and counted once. That type needs a public
+                    ' parameterless constructor.
                     Dim testChannel As IChannel = Activator.CreateInstance(aChannel.SupportedTypes.Item(0))
                     'The the first type available that we can find
 
@@ -201,6 +200,7 @@ Partial Public Class frmStandaloneSetup
                         myDigitalChannelCount = myDigitalChannelCount + 1
                     End If
                     testChannel = Nothing
+                    Exit For
                 Next
             Next aChannel
 
@@ -260,12 +260,11 @@ Partial Public Class frmStandaloneSetup
             Next ' myThingee
 
             'First disable all of the existing channels
-            For myIndex As Int32 = 0 To aHeader.ChannelCount - 1
-                ' Channels are cleared by position, 0 to ChannelCount - 1, while the loops below
-                ' enable them by channel number. Device channels past ChannelCount keep their
-                ' state.
-                currentDevice.Channels(myIndex).Enabled = False
-            Next myIndex
+            For Each aDeviceChannel In currentDevice.Channels
+                ' Every device channel is cleared here, while the loops below enable them by
+                ' channel number.
+                aDeviceChannel.Enabled = False
+            Next aDeviceChannel
 
             ' Get the annotations
             For Each chanInfo As ChannelInfo In aHeader.ChannelInfo
@@ -509,7 +508,7 @@ Partial Public Class frmStandaloneSetup
             MsgBox("Error in " & ex.TargetSite.Name & vbCrLf & ex.Message & vbCrLf & ex.StackTrace)
             logText = "Error in " & ex.TargetSite.Name & vbCrLf & ex.Message & vbCrLf & ex.StackTrace
             SaveToLogFile(logFileName, logText)
-            Exit Function
+            Return -1
         End Try
 
     End Function
