@@ -30,7 +30,7 @@ Partial Public Class frmStandaloneSetup
 
                 For Each aType In aChannel.SupportedTypes
                     Dim myChannel As Pribero.Channels.IChannel
-                    myChannel = Activator.CreateInstance(aChannel.SupportedTypes.Item(0))
+                    myChannel = Activator.CreateInstance(aType)
                     If GetType(IAnalogVoltage).IsAssignableFrom(myChannel.GetType) Then
                         VChannels += 1
                     ElseIf GetType(IDigital).IsAssignableFrom(myChannel.GetType) Then
@@ -88,10 +88,10 @@ Partial Public Class frmStandaloneSetup
                 End If
             Next
 
-            ' This clears Enabled by position, for the first ChannelCount channels. Only channels
-            ' named in the header are switched back on below.
-            For X = 0 To aHeader.ChannelCount - 1
-                currentDevice.Channels(X).Enabled = False
+            ' This clears Enabled on every device channel. Only channels named in the header are
+            ' switched back on below.
+            For Each aChannel In currentDevice.Channels
+                aChannel.Enabled = False
             Next
 
             For Each aControl As Control In GroupBox1.Controls
@@ -122,20 +122,19 @@ Partial Public Class frmStandaloneSetup
                             ' The sensor range is DataScaling times plus or minus 2^13 (8192),
                             ' plus DataOffset. For example, scaling 0.001 with offset 0.5 gives
                             ' 8.692 to -7.692.
-                            DirectCast(currentDevice.Channels(anIndex), Pribero.Channels.ISensor).SensorInputRange.Maximum = aHeader.ChannelInfo(anIndex).DataScaling * (2 ^ 13) + aHeader.ChannelInfo(anIndex).DataOffset
-                            DirectCast(currentDevice.Channels(anIndex), Pribero.Channels.ISensor).SensorInputRange.Minimum = aHeader.ChannelInfo(anIndex).DataScaling * -(2 ^ 13) + aHeader.ChannelInfo(anIndex).DataOffset
+                            DirectCast(currentDevice.Channels(anIndex), Pribero.Channels.ISensor).SensorInputRange.Maximum = aHeader.ChannelInfo(cnt).DataScaling * (2 ^ 13) + aHeader.ChannelInfo(cnt).DataOffset
+                            DirectCast(currentDevice.Channels(anIndex), Pribero.Channels.ISensor).SensorInputRange.Minimum = aHeader.ChannelInfo(cnt).DataScaling * -(2 ^ 13) + aHeader.ChannelInfo(cnt).DataOffset
 
-                            DirectCast(currentDevice.Channels(anIndex), Pribero.Channels.ISensor).SensorUnits = aHeader.ChannelInfo(anIndex).EngineeringUnits
+                            DirectCast(currentDevice.Channels(anIndex), Pribero.Channels.ISensor).SensorUnits = aHeader.ChannelInfo(cnt).EngineeringUnits
 
-                            If anError <= channelComments.Count Then
-                                currentDevice.Channels(anIndex).Annotation = channelComments(anError)
+                            If cnt < channelComments.Count Then
+                                currentDevice.Channels(anIndex).Annotation = channelComments(cnt)
                             Else
                                 currentDevice.Channels(anIndex).Annotation = " "
                             End If
                             ' anError counts matched channels rather than errors. It is never
                             ' reset, so it keeps growing through the GroupBox2 loop, and the final
-                            ' count scales the interval floor. It also chooses which annotation
-                            ' each matched channel gets, in match order.
+                            ' count scales the interval floor.
                             anError += 1
                         Else
                         End If
@@ -357,7 +356,7 @@ Partial Public Class frmStandaloneSetup
                     ' CSV recording keeps the interval at 1 ms or longer.
                     If currentDevice.SampleInterval < 0.001 Then
                         currentDevice.SampleInterval = 0.001
-                        txtSampleRate.Text = "5"
+                        txtSampleRate.Text = "1"
                         cmbIntervalUnits.SelectedIndex = 1
                         Dim modIndex As Integer = 0
                         Dim anIndex As Integer = 0
@@ -480,8 +479,8 @@ Partial Public Class frmStandaloneSetup
                 myByteArray(6) = CByte(triggerControl2 And &HFF)
                 myByteArray(7) = CByte((triggerControl2 And &HFF00) >> 8)
 
-                ' The interval is validated and applied a second time, now without RoundValue.
-                tempSR = Val(txtSampleRate.Text) * 10 ^ (cmbIntervalUnits.SelectedIndex * -3)
+                ' The interval is validated and applied a second time, computed the same way.
+                tempSR = RoundValue(CDbl(txtSampleRate.Text) * 10 ^ (cmbIntervalUnits.SelectedIndex * -3), 16)
                 If (currentDevice.SampleIntervalRange.ContainsValue(tempSR)) Then
                     currentDevice.SetSampleInterval(tempSR)
                     tempSR = currentDevice.GetSampleInterval()
@@ -510,6 +509,10 @@ Partial Public Class frmStandaloneSetup
                         Exit For
                     End If
                 Next
+                If Result = -1 Then
+                    MsgBox("Header could not be written to the device")
+                    Exit Sub
+                End If
                 ' The commit write comes after the header bytes, so the device takes the header as
                 ' a whole.
                 WriteHeaderByte(currentDevice.Connection, myConstants.COMMIT_HEADER_INDEX, myByteArray(0))
