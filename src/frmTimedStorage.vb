@@ -139,8 +139,8 @@ Public Class frmTimedStorage
         Try
             ' The date and time are sent in UTC, in the same yyyy/MM/dd and HH:mm:ss forms the
             ' clock reads parse back.
-            ymd = currentTime.ToUniversalTime.ToString("yyyy/MM/dd")
-            hms = currentTime.ToUniversalTime.ToString("HH:mm:ss")
+            ymd = currentTime.ToUniversalTime.ToString("yyyy/MM/dd", Globalization.CultureInfo.InvariantCulture)
+            hms = currentTime.ToUniversalTime.ToString("HH:mm:ss", Globalization.CultureInfo.InvariantCulture)
         Catch ex As Exception
             logText = "Error in " & ex.TargetSite.Name & vbNewLine & ex.Message & vbNewLine & ex.StackTrace
             SaveToLogFile(logFileName, logText)
@@ -205,9 +205,9 @@ Public Class frmTimedStorage
                     Exit Sub
                 End If
             Else
-                ' An end equal to or before the start gives a difference below 1 and is rejected.
+                ' An end less than a minute after the start is rejected.
                 timeRange = DateDiff(DateInterval.Second, startDateTime, endDateTime)
-                If timeRange < 1 Then
+                If timeRange < 60 Then
                     MsgBox("End time must be at least 1 minute after Start time.")
                     Exit Sub
                 End If
