@@ -231,12 +231,12 @@ Partial Public Class Form1
                         myUpdateListViewItem.Checked = False
                         If ListView1.CheckedItems.Count = 1 Then
                             If ListView1.CheckedItems(0).SubItems(1).Text = deviceInfo.SerialNumber(0) Then
-                                Dim csUDP = CType(deviceInfo.Connection, Pribero.Connections.UDPConnection)
+                                Dim csUDP = TryCast(deviceInfo.Connection, Pribero.Connections.UDPConnection)
                                 ' Val reads the leading number of FirmwareRev, so "130a" counts as
                                 ' 130 and non-numeric text as 0. Live view is turned off only for
-                                ' a recording device that is the single checked row, has a nonzero
-                                ' UDPKey and firmware above 127.
-                                If csUDP.UDPKey <> 0 And Val(deviceInfo.FirmwareRev) > 127 Then
+                                ' a recording device that is the single checked row, has a UDP
+                                ' connection with a nonzero UDPKey and firmware above 127.
+                                If csUDP IsNot Nothing AndAlso csUDP.UDPKey <> 0 And Val(deviceInfo.FirmwareRev) > 127 Then
                                     btnViewLiveData.Enabled = False
                                 Else
                                     btnViewLiveData.Enabled = True
