@@ -356,16 +356,16 @@ Namespace Pribero.Connections
                         ' stays zero.
                         Dim buffer(b.Available) As Byte
                         Dim red As Integer = b.Read(buffer, 0, b.Available)
-                        Dim reply As Byte() = Discovery.GetBytesAfterSignature(buffer, System.Text.Encoding.ASCII.GetBytes("A0"), 0, 5)
+                        Dim reply As Byte() = Discovery.GetBytesAfterSignature(buffer, System.Text.Encoding.ASCII.GetBytes("A0"), 0, 7)
                         Dim model As String = System.Text.Encoding.ASCII.GetString(reply)
                         ' LCase makes the match ignore the reply's casing. Entries that do not
-                        ' match are skipped without being disconnected here.
+                        ' match are skipped and disconnected in the Finally below.
                         If LCase(model) = "pribero" Then
                             ''''now check for DI710 or DI718
                             message = Chr(0) + "A1"
                             b.Write(System.Text.Encoding.ASCII.GetBytes(message), 0, message.Length)
                             sw.Restart()
-                            While b.Available < 6
+                            While b.Available < 6 And sw.ElapsedMilliseconds < 50
                                 Thread.Sleep(10)
                             End While
                             avail = b.Available
@@ -396,11 +396,11 @@ Namespace Pribero.Connections
                             ' A newly found device starts with status 0.
                             mydev.Status = 0
                             ' The "NZ" request answers with the serial number. The code waits
-                            ' until 8 bytes are available before reading.
+                            ' up to 50 ms for its echo and 8 digits before reading.
                             message = Chr(0) + "NZ"
                             b.Write(System.Text.Encoding.ASCII.GetBytes(message), 0, message.Length)
                             sw.Restart()
-                            While b.Available < 8
+                            While b.Available < 10 And sw.ElapsedMilliseconds < 50
                                 Thread.Sleep(10)
                             End While
                             avail = b.Available
@@ -416,6 +416,8 @@ Namespace Pribero.Connections
                     Catch ex As Exception
                         logText = "Error in " + ex.TargetSite.Name + vbCrLf + ex.Message + vbCrLf + ex.StackTrace
                         SaveToLogFile(logFileName, logText)
+                    Finally
+                        b.Disconnect()
                     End Try
                 Next
 
