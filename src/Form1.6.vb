@@ -234,7 +234,6 @@ Partial Public Class Form1
     Private Function GetModelNumber(ByVal sPID As String) As String
         Dim groupName As String = ""
         Try
-            'solved issue 422 & 454.
             Select Case sPID
                 Case "710" '"DI-710"
                     groupName = "DI-710"
@@ -435,7 +434,7 @@ Partial Public Class Form1
         ' the two overloads never match.
         Dim groupName As String = ""
         Try
-            'Issue #483: now for usb device add S.No of the device:
+            'now for usb device add S.No of the device:
             'for TCP:: old one stays as it is
             'For USB: sPID & USBControllerID
             groupName = sPID & "\\" & ControllerID
