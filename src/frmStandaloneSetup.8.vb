@@ -286,25 +286,25 @@ Partial Public Class frmStandaloneSetup
                             currentDevice.Channels(myEnabledChannelNumber).Enabled = True
                             Dim tRange As New Pribero.Range(Of Double)
                             tRange = aHeader.GetWDHInputRange(myIndex)
-                            DirectCast(CType(currentDevice.Channels(myEnabledChannelNumber), IChannel), IIn).InputRange.Maximum = tRange.Maximum
-                            DirectCast(CType(currentDevice.Channels(myEnabledChannelNumber), IChannel), IIn).InputRange.Minimum = tRange.Minimum
-                            DirectCast(CType(currentDevice.Channels(myEnabledChannelNumber), IWelrovanChannel), IWelrovanChannel).gGainIndex = aHeader.ChannelInfo(myIndex).GainIndex
-                            DirectCast(CType(currentDevice.Channels(myEnabledChannelNumber), IWelrovanChannel), IWelrovanChannel).acquisitionMode = aHeader.ChannelInfo(myIndex).AcquisitionMode
+                            DirectCast(currentDevice.Channels(myEnabledChannelNumber), IIn).InputRange.Maximum = tRange.Maximum
+                            DirectCast(currentDevice.Channels(myEnabledChannelNumber), IIn).InputRange.Minimum = tRange.Minimum
+                            CType(currentDevice.Channels(myEnabledChannelNumber), IWelrovanChannel).gGainIndex = aHeader.ChannelInfo(myIndex).GainIndex
+                            CType(currentDevice.Channels(myEnabledChannelNumber), IWelrovanChannel).acquisitionMode = aHeader.ChannelInfo(myIndex).AcquisitionMode
                             ' The reporting method is matched against myHeader, not aHeader. The
                             ' storage-mode and remote-storage reads below also use myHeader, so it
                             ' must describe the same recording as aHeader. With no matching key
                             ' the method stays as it was, and with several matches the last one
                             ' wins.
-                            For Each apair As KeyValuePair(Of Int32, String) In DirectCast(CType(currentDevice.Channels(myEnabledChannelNumber), IChannel), IIn).PossibleReportingMethods
+                            For Each apair As KeyValuePair(Of Int32, String) In DirectCast(currentDevice.Channels(myEnabledChannelNumber), IIn).PossibleReportingMethods
                                 If apair.Key = myHeader.ChannelInfo(myIndex).AcquisitionMode Then
                                     currentDevice.Channels(myEnabledChannelNumber).OversamplingMethod = apair
                                 End If
                             Next apair
 
                             ' Get the sensor details
-                            DirectCast(CType(currentDevice.Channels(myEnabledChannelNumber), IChannel), ISensor).SensorInputRange.Maximum = ((aHeader.ChannelInfo(myIndex).DataScaling * 8192.0) + (aHeader.ChannelInfo(myIndex).DataOffset))
-                            DirectCast(CType(currentDevice.Channels(myEnabledChannelNumber), IChannel), ISensor).SensorInputRange.Minimum = ((aHeader.ChannelInfo(myIndex).DataScaling * -8192.0) + (aHeader.ChannelInfo(myIndex).DataOffset))
-                            DirectCast(CType(currentDevice.Channels(myEnabledChannelNumber), IChannel), ISensor).SensorUnits = aHeader.ChannelInfo(myIndex).EngineeringUnits
+                            DirectCast(currentDevice.Channels(myEnabledChannelNumber), ISensor).SensorInputRange.Maximum = ((aHeader.ChannelInfo(myIndex).DataScaling * 8192.0) + (aHeader.ChannelInfo(myIndex).DataOffset))
+                            DirectCast(currentDevice.Channels(myEnabledChannelNumber), ISensor).SensorInputRange.Minimum = ((aHeader.ChannelInfo(myIndex).DataScaling * -8192.0) + (aHeader.ChannelInfo(myIndex).DataOffset))
+                            DirectCast(currentDevice.Channels(myEnabledChannelNumber), ISensor).SensorUnits = aHeader.ChannelInfo(myIndex).EngineeringUnits
                             currentDevice.Channels(myEnabledChannelNumber).Annotation = aHeader.ChannelInfo(myIndex).UserAnnotation
                             ' Counts header channels matched by a checkbox in either group. The
                             ' total sets the lower bound in the interval label.
