@@ -23,7 +23,7 @@ Public Class ConnectionTests
 
     <Fact>
     Public Sub FtdiConnectionToAMissingComPortStaysUnconnectedAndLogs()
-        ' As UsbComEnumerateRegistry builds it for a DI-245 (Discovery.2.vb:417, 433).
+        ' As UsbComEnumerateRegistry builds it for a DI-245 (Discovery.LibUsbAndSerial.vb).
         Dim connection As New Pribero.Connections.UsbConnection(GetType(Pribero.Devices.DI245))
         connection.Port = "COM250"
         Assert.Equal("COM250", connection._SerialPort.PortName)
@@ -71,7 +71,7 @@ Public Class ConnectionTests
 
     <Fact>
     Public Sub DI4730IsBuiltOverUsbAndOverEthernetAsDiscoveryBuildsIt()
-        ' Discovery.2.vb:303 gets a LibUsbRegistry from AllLibUsbDevices; here one is made as the
+        ' DiscoverLibUsb gets a LibUsbRegistry from AllLibUsbDevices; here one is made as the
         ' replacement library's scan makes it (index, bus, address, vendor, product).
         Dim flags = Reflection.BindingFlags.Instance Or Reflection.BindingFlags.NonPublic
         Dim registry = CType(Activator.CreateInstance(GetType(LibUsbDotNet.LibUsb.LibUsbRegistry), flags, Nothing,
@@ -83,7 +83,7 @@ Public Class ConnectionTests
         Assert.Equal("DI-4730", usb.Connection.Model)
         Assert.Equal("4730", CType(usb.Connection, Pribero.Connections.LibUSBConnection).PID)
 
-        ' Discovery.8.vb:228-231.
+        ' As ConfigureUDPDevice builds it.
         Dim udp As New Pribero.Connections.UDPConnection(GetType(Pribero.Devices.DI4730))
         Dim ethernet As New Pribero.Devices.DI4730(udp)
         ethernet._serialNumber(0) = "0000C002"
@@ -118,7 +118,7 @@ Public Class ConnectionTests
 
     <Fact>
     Public Sub XPortProbeListsADI710ThatAnswersA0A1AndNZ()
-        ' UpdateXPORT (Discovery.6.vb:21) talks to TCP 10001 of the adapter that answered the
+        ' UpdateXPORT talks to TCP 10001 of the adapter that answered the
         ' broadcast; here that adapter is a listener on 127.0.0.1.
         Dim listener As New Net.Sockets.TcpListener(Net.IPAddress.Loopback, 10001)
         listener.Start()

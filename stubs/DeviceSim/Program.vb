@@ -16,8 +16,8 @@
 ' Ports: UDP 1235 takes "probe47219053disc,<port>" and answers one line to the prober's port.
 ' UDP 51235 takes commands; "port N" is answered with nothing, every other command
 ' gets one datagram "<command> <value>" + CR sent from 51235 to the sender's address and port: the
-' program reconnects from a new local port without a "port" command (Form1.12:55,
-' frmStandaloneSetup.3:86, frmSetClock:46) and reads the replies there.
+' program reconnects from a new local port without a "port" command (btnStartRecording_Click,
+' Standalone_setup_Load, frmSetClock) and reads the replies there.
 Module Program
 
     Private model As String = "4108"
