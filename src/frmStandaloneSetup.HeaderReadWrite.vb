@@ -115,7 +115,7 @@ Partial Public Class frmStandaloneSetup
                     response = MsgBox(sampleAsString, 0)
                     Return -1
                 Else
-                    If myHeader.FileStorageMode = FileStorageModeEnum.CSV Then
+                    If rbCSVformat.Checked Then
                     ' In CSV storage the floor is a fixed 0.001 s instead of the device minimum.
                     If sampleInterval < 0.001 Or sampleInterval > currentDevice.SampleIntervalRange.Maximum Then
                         sampleAsString = "The sample interval specified is outside the allowable range. "
@@ -322,8 +322,8 @@ Partial Public Class frmStandaloneSetup
 
     ''' <summary>
     ''' Reads the 1536-byte header one byte per ud_cfgrd request. Only LibUSB and UDP connections
-    ''' are read. For any other connection the array is returned all zero. On an exception it
-    ''' returns Nothing, and Disconnect is skipped.
+    ''' are read. For any other connection the array is returned all zero. An exception is logged
+    ''' and passed on to the caller, and Disconnect is skipped.
     ''' </summary>
     Private Function GetHeaderFromDevice(ByVal myTempDevice As IDevice) As Byte()
         Dim myByteArray(20) As Byte
@@ -357,7 +357,7 @@ Partial Public Class frmStandaloneSetup
 
             logText = "Error in " + ex.TargetSite.Name + vbCrLf + ex.Message + vbCrLf + ex.StackTrace 'UPDATE ERROR LOG
             SaveToLogFile(logFileName, logText) 'SAVE ERROR LOG
-            Return Nothing
+            Throw
         End Try
     End Function
     Private Function ReadHeaderByte(ByVal myConnection As UDPConnection, ByVal Offset As Integer, ByVal bLeaveConnected As Boolean) As Byte
@@ -378,28 +378,29 @@ Partial Public Class frmStandaloneSetup
             ' chooses which overload runs.
             If TypeOf currentDevice.Connection Is IConnectionIO Then
                 result = System.Text.Encoding.ASCII.GetBytes(command)
-                ' The attempts have no cap. The loop ends only when a read returns at least one
-                ' byte or an exception is thrown. nTimesTried is counted but never checked.
+                ' The loop ends when a read returns at least one byte. After three silent
+                ' attempts the read fails with a TimeoutException.
                 While bContinue
                     CType(currentDevice.Connection, IConnectionIO).Write(result, 0, command.Length)
-                    ' At most 13 bytes of the echoed reply are read per request, so only what fits
-                    ' in those 13 bytes is parsed.
+                    ' The size of 13 is not a limit: Read returns the whole reply datagram, so a
+                    ' reply to a three- or four-digit offset is parsed whole.
                     bytesRead = CType(currentDevice.Connection, IConnectionIO).Read(resultBytes, 0, 13) 'len("ud_cfgrd 2000 152")
                     If bytesRead > 0 Then
                         bContinue = False
                     End If
                     nTimesTried = nTimesTried + 1
+                    If bContinue And nTimesTried >= 3 Then Throw New TimeoutException("The device did not answer " & command.Trim)
                 End While
 
                 sampleAsString = Encoding.ASCII.GetString(resultBytes, 0, bytesRead)
                 ' The space search starts 10 characters past the start of "ud_cfgrd ", which is
                 ' one character beyond the space after the command word, so it lands on the space
                 ' after the offset. If no such space exists, IndexOf gives -1 and Substring
-                ' throws, so the byte comes back as 0.
+                ' throws, and the Catch passes the failure on.
                 cmdStartIndex = sampleAsString.IndexOf(" ", sampleAsString.IndexOf("ud_cfgrd ") + 10)
                 subString = sampleAsString.Substring(cmdStartIndex)
-                ' CByte throws on any value above 255. The exception lands in the Catch, so a bad
-                ' reply reads as 0, the same as a real 0 byte.
+                ' CByte throws on any value above 255. The exception lands in the Catch, which
+                ' logs it and passes it on, so a bad reply fails the header read.
                 myOneReturnedByte = CByte(Val(subString))
 
             Else
@@ -413,6 +414,7 @@ Partial Public Class frmStandaloneSetup
             myOneReturnedByte = 0
             logText = "Error in " + ex.TargetSite.Name + vbCrLf + ex.Message + vbCrLf + ex.StackTrace 'UPDATE ERROR LOG
             SaveToLogFile(logFileName, logText) 'SAVE ERROR LOG
+            Throw
         End Try
     End Function
 
@@ -441,7 +443,7 @@ Partial Public Class frmStandaloneSetup
 
                 sampleAsString = Encoding.ASCII.GetString(resultBytes, 0, bytesRead)
                 ' Same parsing as the UDP overload. A reply without the expected spaces throws,
-                ' and 0 is returned.
+                ' and the Catch passes the failure on.
                 cmdStartIndex = sampleAsString.IndexOf(" ", sampleAsString.IndexOf("ud_cfgrd ") + 10)
                 subString = sampleAsString.Substring(cmdStartIndex)
                 myOneReturnedByte = CByte(Val(subString))
@@ -457,6 +459,7 @@ Partial Public Class frmStandaloneSetup
             logText = "Error in " + ex.TargetSite.Name + vbCrLf + ex.Message + vbCrLf + ex.StackTrace 'UPDATE ERROR LOG
             SaveToLogFile(logFileName, logText) 'SAVE ERROR LOG
             myOneReturnedByte = 0
+            Throw
         End Try
     End Function
 

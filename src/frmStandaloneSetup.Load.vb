@@ -147,6 +147,7 @@ Partial Public Class frmStandaloneSetup
                 logText = "Error in " & ex.TargetSite.Name & vbCrLf & _
                  ex.Message & vbCrLf & ex.StackTrace
                 SaveToLogFile(logFileName, logText)
+                Throw
             End Try
 
             If TypeOf currentDevice.Channels(0) Is WindowsApplication1.Pribero.Channels.I8BModule Then

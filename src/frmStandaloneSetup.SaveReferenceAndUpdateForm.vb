@@ -419,7 +419,7 @@ Partial Public Class frmStandaloneSetup
 
             'Now update the trigger values
             If (TypeOf currentDevice Is IStorage) Then
-                DirectCast(currentDevice, IStorage).RemoteStorageLevel = myHeader.RemoteStorageEnabled
+                DirectCast(currentDevice, IStorage).RemoteStorageEnabled = myHeader.RemoteStorageEnabled
                 DirectCast(currentDevice, IStorage).RemoteStorageLevel = myHeader.StorageTriggerSlope
 
             End If

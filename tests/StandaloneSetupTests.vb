@@ -232,4 +232,21 @@ Public Class StandaloneSetupTests
         Assert.Contains("The sample interval specified is outside the allowable range.", boxes)
         Assert.DoesNotContain(sim.Received, Function(line) line.StartsWith("<- ud_cfgwr"))
     End Sub
+
+    <Fact>
+    Public Sub ADeviceThatStopsAnsweringEndsTheLoadWithTheErrorShown()
+        main.ConfigureToolStripMenuItem.ShowDropDown()
+        sim.Dispose()
+        main.ConfigureChannelsToolStripMenuItem.PerformClick()
+        Assert.Contains(boxes, Function(b) b.Contains("The device did not answer ud_cfgrd 0"))
+        Assert.DoesNotContain(Application.OpenForms.OfType(Of frmStandaloneSetup)(), Function(f) f.Visible)
+    End Sub
+
+    <Fact>
+    Public Sub ADI4718ModuleChannelHasAGainCodeForBothItsRanges()
+        Dim channel As Pribero.Channels.IChannel = New Pribero.Devices.DI4718(New Pribero.Connections.UDPConnection(GetType(Pribero.Devices.DI4718))).Channels(0)
+        CType(channel, Pribero.Channels.IIn).InputRangeIndex = 1
+        Assert.Equal(1, CType(channel, Pribero.Channels.IIn).InputRangeIndex)
+        Assert.Equal(0, CInt(CType(channel, Pribero.IWelrovanChannel).gGainIndex))
+    End Sub
 End Class

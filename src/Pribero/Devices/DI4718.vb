@@ -1431,7 +1431,7 @@ Namespace Pribero.Devices
             Private _acquisitionMode As Integer = 0 'this is the default mode?
             Private _thermocoupleIndex As Integer = 0
             Private _inputRangeIndex As Integer = 0
-            Private _possibleGainIndexes As New List(Of Int32) From {0}
+            Private _possibleGainIndexes As New List(Of Int32) From {0, 0}
             Private _unipolarFlag As Boolean = False
             ''' <summary>
             ''' Explicit-range constructor. _possibleInputRanges ends with ±5 first and the given
@@ -1888,8 +1888,8 @@ Namespace Pribero.Devices
 
             Public Property gGainIndex() As Byte Implements IWelrovanChannel.gGainIndex
                 Get
-                    ' Looks up _possibleGainIndexes by the input range index; that list holds a
-                    ' single entry, 0.
+                    ' Looks up _possibleGainIndexes by the input range index. Both ranges take
+                    ' gain code 0.
                     Return _possibleGainIndexes(_inputRangeIndex)
                 End Get
                 Set(ByVal value As Byte)
