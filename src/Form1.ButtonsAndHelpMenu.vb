@@ -63,14 +63,19 @@ Partial Public Class Form1
                 ' this exact text sends ud_stop.
                 If btnStartRecording.Text = "Start Stand Alone Recording" Then
                     Response = myDevice.SendCommandWithEcho("ud_start", 1, 200)
-                    ' The caption flips whatever Response holds, because the reply is never
-                    ' inspected.
-                    btnStartRecording.Text = "Stop Stand Alone Recording"
+                    ' The caption flips only when the device answered. An empty or timed-out
+                    ' reply leaves it, and the user is told below.
+                    If Response <> "" AndAlso Response <> "timeout" Then btnStartRecording.Text = "Stop Stand Alone Recording"
                 Else
                     Response = myDevice.SendCommandWithEcho("ud_stop", 1, 200)
-                    btnStartRecording.Text = "Start Stand Alone Recording"
-                    ' Live viewing is only offered while recording, so stopping turns it off.
-                    btnViewLiveData.Enabled = False
+                    If Response <> "" AndAlso Response <> "timeout" Then
+                        btnStartRecording.Text = "Start Stand Alone Recording"
+                        ' Live viewing is only offered while recording, so stopping turns it off.
+                        btnViewLiveData.Enabled = False
+                    End If
+                End If
+                If Response = "" OrElse Response = "timeout" Then
+                    MsgBox("WelroVan Dashboard is not able to communicate with the selected device.  Confirm device is not being used by another application.")
                 End If
                 ' The device is disconnected after every command, even if it was connected before
                 ' the click.

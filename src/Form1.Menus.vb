@@ -43,11 +43,13 @@ Partial Public Class Form1
                 singleDevSerialNumber = ListView1.CheckedItems.Item(0).SubItems.Item(3).Text()
                 ' VB string literals have no escape sequences, so "\\" here is two backslash
                 ' characters, not one. With column 3 holding "DI-1000\\000001", idx is 7 and the
-                ' model folder becomes "<parent of app folder>\DI-1000".
+                ' model folder becomes "<parent of app folder>\DI-1000". A USB row's text has no
+                ' double backslash and names the model folder whole.
                 idx = singleDevSerialNumber.IndexOf("\\")
                 If idx >= 0 Then
                     combinedPath = root.FullName & "\" & ListView1.CheckedItems(0).SubItems(3).Text.Substring(0, idx)
                 Else
+                    combinedPath = root.FullName & "\" & singleDevSerialNumber
                     result = CreateSyncGroupFolderName(SelectedDevicesList, folderName)
                 End If
             Else

@@ -400,7 +400,7 @@ Partial Public Class Form1
             Dim lList As New List(Of ListViewItem)
 
             lList = DeviceList.OrderBy(Function(x) x.Name).ToList
-            lList = DeviceList.OrderByDescending(Function(x) x.Group) _
+            lList = DeviceList.OrderByDescending(Function(x) x.Group.Name) _
             .ThenBy(Function(x) x.Name).ToList
 
             'sort the list by serial number
@@ -413,7 +413,7 @@ Partial Public Class Form1
             Next
             list.Sort()
 
-            sFolder = list.ToString.Substring(0, 5)
+            sFolder = list(0).Substring(0, 5)
             Folder = sFolder
             Return 0
         Catch ex As Exception

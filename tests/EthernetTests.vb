@@ -95,6 +95,13 @@ Public Class EthernetTests
                 Assert.True(PumpUntil(Function() status() = "Recording"))
                 main.btnStartRecording.PerformClick()
                 Assert.True(PumpUntil(Function() status() = "Available"))
+                ' A device that no longer answers leaves the caption as it was and says so.
+                Dim shown As New List(Of String)
+                CloseMessageBoxes(main, shown)
+                sim.Dispose()
+                main.btnStartRecording.PerformClick()
+                Assert.Equal("Start Stand Alone Recording", main.btnStartRecording.Text)
+                Assert.Equal({"WelroVan Dashboard is not able to communicate with the selected device.  Confirm device is not being used by another application."}, shown)
             Finally
                 main.Close()
             End Try
