@@ -82,6 +82,10 @@ Public Class ConnectionTests
         Assert.Equal("0000C001", usb.SerialNumber(0))
         Assert.Equal("DI-4730", usb.Connection.Model)
         Assert.Equal("4730", CType(usb.Connection, Pribero.Connections.LibUSBConnection).PID)
+        ' The device is not plugged in here: Connect fails, and Disconnect still returns.
+        usb.Connection.Connect()
+        usb.Connection.Disconnect()
+        Assert.False(usb.Connection.IsConnected)
 
         ' As ConfigureUDPDevice builds it.
         Dim udp As New Pribero.Connections.UDPConnection(GetType(Pribero.Devices.DI4730))

@@ -197,9 +197,10 @@ Namespace Pribero.Connections
 
         Public Sub Disconnect() Implements IConnection.Disconnect
             ' The flag is cleared before Close, so IsConnected reads False even if Close throws.
+            ' A device that was never opened has nothing to close.
             _IsConnected = False
             'Cleanup code:
-            _myLibUSBDevice.Close()
+            If _myLibUSBDevice IsNot Nothing Then _myLibUSBDevice.Close()
         End Sub
 
         Public Sub UsbReader_DataReceived(ByVal sender As Object, ByVal eventArgs As EndpointDataEventArgs)

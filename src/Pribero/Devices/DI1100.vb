@@ -92,6 +92,9 @@ Public Class DI1100
     Public Property SampleInterval As Double Implements IDevice.SampleInterval
         Set(ByVal Value As Double)
             _sampleInterval = Value
+            ' The interval sets the divider that the getter reads. BurstRateDivider ignores a
+            ' divider outside its range.
+            BurstRateDivider = CInt(Value * _baseClockFrequency / _decimationFactor)
         End Set
         Get
             Return GetSampleInterval()

@@ -109,6 +109,7 @@ Public Class DI1100old
         End Get
         Set(value As Double)
             _sampleInterval = value
+            BurstRateDivider = CInt(value * _baseClockFrequency / _decimationFactor)
         End Set
     End Property
     ReadOnly Property SampleIntervalRange As Range(Of Double) Implements IDevice.SampleIntervalRange
@@ -277,7 +278,7 @@ Public Class DI1100old
             Dim dummy As String = ex.Message
         End Try
 
-        Return ActualInterval
+        Return _sampleIntervalDouble
     End Function
     Public Function SetSampleInterval(ByVal Interval As Double) As Double Implements IDevice.SetSampleInterval
         Const ActualInterval As Double = 0

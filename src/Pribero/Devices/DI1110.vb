@@ -113,6 +113,7 @@ Public Class DI1110
         End Get
         Set(value As Double)
             _sampleInterval = value
+            BurstRateDivider = CInt(value * _baseClockFrequency / _decimationFactor)
         End Set
     End Property
     ReadOnly Property SampleIntervalRange As Range(Of Double) Implements IDevice.SampleIntervalRange
@@ -283,7 +284,7 @@ Public Class DI1110
             Dim dummy As String = ex.Message
         End Try
 
-        Return ActualInterval
+        Return _sampleIntervalDouble
     End Function
 
     Public Function SetSampleInterval(ByVal Interval As Double) As Double Implements IDevice.SetSampleInterval

@@ -114,6 +114,7 @@ Public Class DI1120
         End Get
         Set(ByVal value As Double)
             Me._sampleInterval = value
+            Me.BurstRateDivider = CInt(value * Me._baseClockFrequency / Me._decimationFactor)
         End Set
     End Property
 
