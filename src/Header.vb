@@ -536,12 +536,12 @@ Module Header
             Array.Copy(myRegisterArray, 0, myByteArray, iHeaderSize - 2, 2)
 
             ' In a 1536-byte header, offsets 1520-1535 hold two 32-bit trigger counts, a 32-bit
-            ' event index, then a fixed word of mode 1 and 0x80 at HeaderSize - 2.
+            ' event index, then the storage mode and 0x80 at HeaderSize - 2.
             If myByteArray.Length >= (1536) Then
                 Array.Copy(BitConverter.GetBytes(myWDHHeader.PretriggerCount), 0, myByteArray, 1520, 4)
                 Array.Copy(BitConverter.GetBytes(myWDHHeader.PostTriggerCount), 0, myByteArray, 1524, 4)
                 Array.Copy(BitConverter.GetBytes(myWDHHeader.EventIndex), 0, myByteArray, 1528, 4)
-                myRegisterArray(0) = &H1S
+                myRegisterArray(0) = myWDHHeader.FileStorageMode
                 myRegisterArray(1) = 128
                 Array.Copy(myRegisterArray, 0, myByteArray, 1534, 2) 'This word is reserved
             End If
