@@ -526,10 +526,14 @@ Partial Public Class frmStandaloneSetup
                 End If
 
                 ' Recording starts only after the power-up flag, the header commit and the module
-                ' list have been sent. The reply is not checked.
+                ' list have been sent. The caption flips only when the device answered.
                 aString = currentDevice.SendCommandWithEcho("ud_start", 1, 200)
 
-                btnStartRecord.Text = "Stop Recording"
+                If aString <> "" AndAlso aString <> "timeout" Then
+                    btnStartRecord.Text = "Stop Recording"
+                Else
+                    MsgBox("WelroVan Dashboard is not able to communicate with the selected device.  Confirm device is not being used by another application.")
+                End If
                 Form1.Update()
             Else  ' you want to stop recording
 
@@ -540,7 +544,11 @@ Partial Public Class frmStandaloneSetup
                     Exit Sub
                 End If
                 aString = myDevice.SendCommandWithEcho("ud_stop", 1, 200)
-                btnStartRecord.Text = "Start Recording"
+                If aString <> "" AndAlso aString <> "timeout" Then
+                    btnStartRecord.Text = "Start Recording"
+                Else
+                    MsgBox("WelroVan Dashboard is not able to communicate with the selected device.  Confirm device is not being used by another application.")
+                End If
                 Form1.ListView1.Update()
 
             End If
